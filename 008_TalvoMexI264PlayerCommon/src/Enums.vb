@@ -1,0 +1,57 @@
+''' <summary>
+''' Members have implicit values from 0 upward, so inserting or reordering them changes their
+''' numbers.
+''' </summary>
+Public Enum RotateFlipMode
+    Normal
+    RotateCounterClockwise90Flip
+    RotateClockwise90
+    RotateCounterClockwise90
+    RotateClockwise90Flip
+    Rotate180
+    FlipHorizontally
+    FlipVertically
+End Enum
+
+Public Enum PlayerState
+    VideoNotOpened
+    Opening
+    Playing
+    Paused
+    Stopped
+    Buffering
+    Disposed
+
+    ' A quick solution. Because we want to prevent use right click
+    ' to move 1 second when advertisement is being played.
+    OpeningAD
+    ''' <summary>
+    ''' Together with OpeningAD, this separates advertisement playback from the Opening and
+    ''' Playing states.
+    ''' </summary>
+    PlayingAD
+End Enum
+
+Public Enum VideoType
+    Normal
+    Advertisement
+End Enum
+
+''' <summary>
+''' Defines vertical alignment for subtitle text.
+''' </summary>
+Public Enum SubtitleAlignment
+    ''' <summary>
+    ''' Explicit values: Auto is -1, outside the 0 to 2 range used by Top, Center and Bottom.
+    ''' </summary>
+    Auto = -1
+    Top = 0
+    Center = 1
+    Bottom = 2
+End Enum
+
+
+Public Enum TrackType
+    Audio
+    Subtitle
+End Enum

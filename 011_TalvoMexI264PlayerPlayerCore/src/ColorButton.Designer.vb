@@ -1,0 +1,38 @@
+<Global.Microsoft.VisualBasic.CompilerServices.DesignerGenerated()> _
+Partial Class ColorButton
+    Inherits System.Windows.Forms.Button
+
+#Region " Component Designer Generated Code "
+    'Component overrides dispose to clean up component list.
+    <System.Diagnostics.DebuggerNonUserCode()> _
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        Try
+            If disposing AndAlso components IsNot Nothing Then
+                components.Dispose()
+            End If
+        Finally
+            MyBase.Dispose(disposing)
+        End Try
+    End Sub
+
+    ' Required by the Component Designer.
+    Private components As System.ComponentModel.IContainer
+
+    ' NOTE: The following procedure is required by the Component Designer.
+    ' It can be modified using the Component Designer.  Do not modify it 
+    ' using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> _
+    Private Sub InitializeComponent()
+        Me.ColorDialog1 = New System.Windows.Forms.ColorDialog
+        Me.SuspendLayout()
+        Me.ResumeLayout(False)
+
+    End Sub
+#End Region
+
+    '*****************************************************************
+    'Form Variable Declarations
+    '*****************************************************************
+    Friend WithEvents ColorDialog1 As System.Windows.Forms.ColorDialog
+
+End Class

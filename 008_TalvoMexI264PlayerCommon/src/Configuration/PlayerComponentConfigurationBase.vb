@@ -167,7 +167,7 @@ Namespace Configuration
         ''' <exception cref = "T:System.InvalidOperationException">The set property access doesn't apply.</exception>
         ''' <exception cref = "T:System.ArgumentException">The value doesn't meet the validation requirements.</exception>
         ''' <exception cref = "T:System.Collections.Generic.KeyNotFoundException"><paramref name = "name" /> is not found.</exception>   
-        Protected Property Item(ByVal name As String) As Object
+        Protected Default Property Item(ByVal name As String) As Object
             Get
                 ' The key is JsonProperty.PropertyName, the serialized name, which can differ from
                 ' the member name. An unknown name throws KeyNotFoundException.

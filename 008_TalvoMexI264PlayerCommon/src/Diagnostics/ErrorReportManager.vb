@@ -107,7 +107,7 @@ Namespace Diagnostics
         ''' <param name="additionalInformation">Any addition information to be serialized for the report. This could be null.</param>
         Public Overloads Sub GenerateReport(ByVal reportType As String, ByVal additionalInformation As System.Collections.IDictionary)
             Log.InfoFormat("Generating report, type: {0}", reportType)
-            For Each appender In LogManager.GetRepository().GetAppenders()
+            For Each appender As IAppender In LogManager.GetRepository().GetAppenders()
                 Dim buffering = TryCast(appender, BufferingAppenderSkeleton)
                 If buffering Is Nothing Then
                     Continue For

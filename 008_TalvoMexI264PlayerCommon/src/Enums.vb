@@ -30,11 +30,32 @@ Public Enum PlayerState
     ''' Playing states.
     ''' </summary>
     PlayingAD
+
+    ' The names the player core, the controller and the front end use for the states above.
+    Uninitialized = VideoNotOpened
+    Initializing = VideoNotOpened
+    Idle = Opening
+    Connecting = Opening
+    DirectShowPluginConfig = Opening
+    IdleFullScreen = OpeningAD
+    PlayingFullScreen = PlayingAD
+    Closed = Stopped
+    Close = Stopped
+    Stopping = Stopped
+    Ended = Stopped
+    Closing = Disposed
+    BufferingTimeOut = Buffering
 End Enum
 
 Public Enum VideoType
     Normal
     Advertisement
+
+    ' The names the controller and the player core use: a movie opens as a local file, an
+    ' advertisement as a network stream.
+    [Single] = Normal
+    LocalFile = Normal
+    NetworkStream = Advertisement
 End Enum
 
 ''' <summary>

@@ -75,7 +75,7 @@ Public Class MPlayerConfiguration
 
     Public Sub New()
         With Me
-            .RotateFlipMode = RotateFlipMode.None
+            .RotateFlipMode = RotateFlipMode.Normal
         End With
     End Sub
 

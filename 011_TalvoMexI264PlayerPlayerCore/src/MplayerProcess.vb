@@ -773,18 +773,18 @@ Friend Class MplayerProcess
 		arguments.Append(" -vf-add eq2")
 
 		Select Case config.RotateFlipMode
-			Case RotateFlipMode.None
-			Case RotateFlipMode.Rotate90FlipNone, _
-				RotateFlipMode.Rotate180FlipNone, _
-				RotateFlipMode.Rotate270FlipNone, _
-				RotateFlipMode.Rotate90FlipX
-				' Passes the enum value minus one, e.g. Rotate90FlipX (5) gives rotate=4.
+			Case RotateFlipMode.Normal
+			Case RotateFlipMode.RotateCounterClockwise90Flip, _
+				RotateFlipMode.RotateClockwise90, _
+				RotateFlipMode.RotateCounterClockwise90, _
+				RotateFlipMode.RotateClockwise90Flip
+				' Passes the enum value minus one, e.g. RotateClockwise90 (2) gives rotate=1.
 				arguments.AppendFormat(" -vf-add rotate={0}", config.RotateFlipMode - 1)
-			Case RotateFlipMode.RotateNoneFlipXY
+			Case RotateFlipMode.Rotate180
 				arguments.Append(" -vf-add flip -vf-add mirror")
-			Case RotateFlipMode.RotateNoneFlipX
+			Case RotateFlipMode.FlipHorizontally
 				arguments.Append(" -vf-add mirror")
-			Case RotateFlipMode.RotateNoneFlipY
+			Case RotateFlipMode.FlipVertically
 				arguments.Append(" -vf-add flip")
 		End Select
 

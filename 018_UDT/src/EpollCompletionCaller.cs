@@ -49,7 +49,7 @@ namespace UDT
                 {
                     // The pool thread starts with an empty stack, so the sync preference is
                     // dropped there.
-                    result.Complete(preferSyncCall: false, ex: ex);
+                    result.Complete(synchronously: false, ex: ex);
                 });
                 return;
             }
@@ -58,7 +58,7 @@ namespace UDT
             try
             {
                 ++_reentrantCount;
-                result.Complete(preferSyncCall: preferSyncCall, ex: ex);
+                result.Complete(synchronously: preferSyncCall, ex: ex);
             }
             finally
             {

@@ -227,8 +227,8 @@ namespace UDT
             localEndPoint = (IPEndPoint)localEndPoint.Create(socketAddress);
 
             // The accepted socket inherits the listener's socket type, which decides between send
-            // and sendmsg later.
-            return new UDTSocket(result, this._socketType, remoteEndPoint, localEndPoint);
+            // and sendmsg later, and its blocking mode, which the library copies from the listener.
+            return new UDTSocket(result, this._socketType, remoteEndPoint, localEndPoint) { _asyncMode = this._asyncMode };
         }
 
         /// <summary>

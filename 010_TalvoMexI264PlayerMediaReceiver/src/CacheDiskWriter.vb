@@ -80,7 +80,7 @@ Friend Class CacheDiskWriter
                 Call GC.Collect(0, GCCollectionMode.Forced)
                 Call GC.Collect(1, GCCollectionMode.Forced)
                 Call GC.Collect(2, GCCollectionMode.Forced)
-                EmptyWorkingSet(Process.GetCurrentProcess().Handle)
+                If Utils.IsRunningOnWindows Then EmptyWorkingSet(Process.GetCurrentProcess().Handle)
             End If
         End If
         Return True

@@ -326,6 +326,7 @@ Namespace Client
         Private ReadOnly _trackers As List(Of Tracker.Tracker)
         Private _announceTimer As Timer
         Private _halfOpen As SemaphoreSlim
+        Private _stopped As Boolean
 
         Public Event PeerConnected As EventHandler
         Public Event PeerDisconnected As EventHandler
@@ -379,6 +380,7 @@ Namespace Client
         ''' the trackers and connects to the peers they name.
         ''' </summary>
         Public Sub Start()
+            If _stopped Then Return
             State = TorrentState.Hashing
             _halfOpen = New SemaphoreSlim(Math.Max(1, Engine.Settings.GlobalMaxHalfOpenConnections))
             Dim buffer(Torrent.PieceLength - 1) As Byte
@@ -387,21 +389,31 @@ Namespace Client
                 Dim read = Engine.RunOnLoop(Function(w) w.ReadChunk(io))
                 If read = io.Count AndAlso Torrent.IsValidPiece(i, buffer, read) Then Bitfield(i) = True
             Next
-            State = If(Complete, TorrentState.Seeding, TorrentState.Downloading)
-            For Each t In _trackers
-                AddHandler t.AnnounceComplete, AddressOf OnAnnounceComplete
-            Next
-            Announce(TorrentEvent.Started)
-            Dim interval = If(_trackers.Count > 0, _trackers.Min(Function(t) t.UpdateInterval), TimeSpan.FromMinutes(30))
-            _announceTimer = New Timer(Sub() Announce(TorrentEvent.None), Nothing, interval, interval)
+            SyncLock _syncRoot
+                If _stopped Then Return
+                State = If(Bitfield.AllTrue, TorrentState.Seeding, TorrentState.Downloading)
+                For Each t In _trackers
+                    AddHandler t.AnnounceComplete, AddressOf OnAnnounceComplete
+                Next
+                Announce(TorrentEvent.Started)
+                Dim interval = If(_trackers.Count > 0, _trackers.Min(Function(t) t.UpdateInterval), TimeSpan.FromMinutes(30))
+                _announceTimer = New Timer(Sub() Announce(TorrentEvent.None), Nothing, interval, interval)
+            End SyncLock
         End Sub
 
         ''' <summary>
         ''' Tells the trackers the torrent stops and closes every peer connection.
         ''' </summary>
         Public Sub [Stop]()
-            If State = TorrentState.Stopped Then Return
-            State = TorrentState.Stopped
+            Dim wasRunning As Boolean
+            SyncLock _syncRoot
+                If _stopped Then Return
+                _stopped = True
+                wasRunning = State <> TorrentState.Stopped
+                State = TorrentState.Stopped
+            End SyncLock
+            Engine.Unregister(Me)
+            If Not wasRunning Then Return
             If _announceTimer IsNot Nothing Then _announceTimer.Dispose()
             Announce(TorrentEvent.Stopped)
             For Each t In _trackers
@@ -410,7 +422,6 @@ Namespace Client
             For Each peer In GetPeers()
                 peer.Stream.Dispose()
             Next
-            Engine.Unregister(Me)
         End Sub
 
         Private Sub Announce(clientEvent As TorrentEvent)

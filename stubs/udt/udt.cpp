@@ -8,19 +8,28 @@
 #include <udt/udt.h>
 #include <cstdlib>
 #include <cstring>
+#include <atomic>
 #include <map>
 #include <mutex>
+#include <vector>
 #include <stdint.h>
 
 #define EXPORT(name) __asm__(#name) __attribute__((visibility("default")))
 
 static int sock_family(int af) { return af == 23 ? AF_INET6 : af; }  // Windows AF_INET6 is 23
 
+// Mono here raises no ProcessExit, so UDT.dll's cleanup may never come; libudt's threads would then
+// outlive its static objects at exit. This exit handler, registered after libudt's (the shim is
+// initialised after it), stops them first.
+static std::atomic<int> started(0);
+static void cleanup_at_exit() { while (started-- > 0) UDT::cleanup(); }
+__attribute__((constructor)) static void register_cleanup() { atexit(cleanup_at_exit); }
+
 int shim_startup() EXPORT(startup);
-int shim_startup() { return UDT::startup(); }
+int shim_startup() { started++; return UDT::startup(); }
 
 int shim_cleanup() EXPORT(cleanup);
-int shim_cleanup() { return UDT::cleanup(); }
+int shim_cleanup() { started--; return UDT::cleanup(); }
 
 int shim_socket(int af, int type, int protocol) EXPORT(socket);
 int shim_socket(int af, int type, int protocol) { return UDT::socket(sock_family(af), type, protocol); }
@@ -32,8 +41,7 @@ int shim_listen(int u, int backlog) EXPORT(listen);
 int shim_listen(int u, int backlog) { return UDT::listen(u, backlog); }
 
 int shim_accept(int u, sockaddr* addr, int* addrlen) EXPORT(accept);
-int shim_accept(int u, sockaddr* addr, int* addrlen)
-{ return UDT::accept(u, addr, addrlen); }
+int shim_accept(int u, sockaddr* addr, int* addrlen) { return UDT::accept(u, addr, addrlen); }
 
 int shim_connect(int u, const sockaddr* name, int namelen) EXPORT(connect);
 int shim_connect(int u, const sockaddr* name, int namelen) { return UDT::connect(u, name, namelen); }
@@ -53,8 +61,24 @@ int shim_sendmsg(int u, const char* buf, int len, int ttl, int inorder)
     return UDT::sendmsg(u, buf, len, ttl, inorder != 0);
 }
 
+// UDT 4.11's blocking recvmsg drops a message that the peer's shutdown follows closely (it reads
+// the message, then reports the lost connection): a blocking call waits here instead, then reads
+// without blocking. Returns 0 when the receive timeout passes.
 int shim_recvmsg(int u, char* buf, int len) EXPORT(recvmsg);
-int shim_recvmsg(int u, char* buf, int len) { return UDT::recvmsg(u, buf, len); }
+int shim_recvmsg(int u, char* buf, int len)
+{
+    bool sync = false, async = false;
+    int timeout = -1, size = sizeof(sync);
+    if (UDT::getsockopt(u, 0, UDT_RCVSYN, &sync, &size) == UDT::ERROR || !sync) return UDT::recvmsg(u, buf, len);
+    size = sizeof(timeout);
+    UDT::getsockopt(u, 0, UDT_RCVTIMEO, &timeout, &size);
+    std::vector<UDTSOCKET> fds(1, u), readable, broken;
+    if (UDT::selectEx(fds, &readable, NULL, &broken, timeout) == 0) return 0;
+    UDT::setsockopt(u, 0, UDT_RCVSYN, &async, sizeof(async));
+    int result = UDT::recvmsg(u, buf, len);
+    UDT::setsockopt(u, 0, UDT_RCVSYN, &sync, sizeof(sync));
+    return result;
+}
 
 // Windows fd_set: element 0 is the count, the handles follow; the ready ones are written back.
 static void to_set(intptr_t* fds, ud_set& set) { for (intptr_t i = 1; fds && i <= fds[0]; i++) set.insert((int)fds[i]); }
@@ -112,12 +136,10 @@ int shim_getsockopt(int u, int level, int optname, void* optval, int* optlen)
 }
 
 int shim_getpeername(int u, sockaddr* name, int* namelen) EXPORT(getpeername);
-int shim_getpeername(int u, sockaddr* name, int* namelen)
-{ return UDT::getpeername(u, name, namelen); }
+int shim_getpeername(int u, sockaddr* name, int* namelen) { return UDT::getpeername(u, name, namelen); }
 
 int shim_getsockname(int u, sockaddr* name, int* namelen) EXPORT(getsockname);
-int shim_getsockname(int u, sockaddr* name, int* namelen)
-{ return UDT::getsockname(u, name, namelen); }
+int shim_getsockname(int u, sockaddr* name, int* namelen) { return UDT::getsockname(u, name, namelen); }
 
 // Readable: data (or a message) waits, or a listener has a connection queued; broken: the
 // connection is gone. Returns -1 for an unknown socket.

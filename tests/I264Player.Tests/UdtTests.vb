@@ -1,5 +1,9 @@
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports MonoTorrent.Udt
+Imports MonoTorrent.Udt.NatTraversal
 Imports UDT
 
 Public Class UdtTests
@@ -47,6 +51,54 @@ Public Class UdtTests
                 Assert.True(readResult.AsyncWaitHandle.WaitOne(WAIT))
                 Assert.Equal(0, serverStream.EndRead(readResult))
             End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientReachesARegisteredClientThroughTheServer()
+        Dim probe As New TcpListener(IPAddress.Loopback, 0)
+        probe.Start()
+        Dim serverPort = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
+        probe.Stop()
+        Dim serverEndPoint As New IPEndPoint(IPAddress.Loopback, serverPort)
+
+        Dim accepted As UDTSocket = Nothing
+        Dim acceptedEvent As New ManualResetEvent(False)
+        Dim processor As UdtSocketProcessor = Function(socket)
+                                                  accepted = socket
+                                                  acceptedEvent.Set()
+                                                  Return True
+                                              End Function
+        Using server As New NatTraversalServer(serverPort)
+            ' Client B listens on a port of its own and registers it with the server.
+            UdtSocketManager.LocalPort = 0
+            UdtSocketListenerManager.Start()
+            Dim portB = UdtSocketManager.LocalPort
+            UdtSocketListenerManager.RegisterProcessor(processor)
+            Try
+                Using clientB As New NatTraversalClient(serverEndPoint)
+                    Dim registered = DirectCast(GetType(NatTraversalServer).GetField("_connectedClients", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(server), IDictionary)
+                    Dim deadline = DateTime.Now.AddMilliseconds(WAIT)
+                    While Not registered.Contains(New IPEndPoint(IPAddress.Loopback, portB)) AndAlso DateTime.Now < deadline
+                        Thread.Sleep(50)
+                    End While
+
+                    ' Client A, on another port, asks the server for a connection to B.
+                    UdtSocketManager.LocalPort = 0
+                    Using clientA As New NatTraversalClient(serverEndPoint),
+                          socket = clientA.TryNatTraverse(New IPEndPoint(IPAddress.Loopback, portB))
+                        Assert.NotNull(socket)
+                        Assert.True(acceptedEvent.WaitOne(WAIT))
+                        socket.Send({7, 8, 9})
+                        Dim received(9) As Byte
+                        Assert.Equal(3, New UDTStream(accepted).Read(received, 0, received.Length))
+                        Assert.Equal(New Byte() {7, 8, 9}, received.Take(3).ToArray())
+                        accepted.Close()
+                    End Using
+                End Using
+            Finally
+                UdtSocketListenerManager.UnregisterProcessor(processor)
+            End Try
         End Using
     End Sub
 End Class

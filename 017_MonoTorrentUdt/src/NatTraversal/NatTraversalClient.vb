@@ -40,8 +40,10 @@ Namespace NatTraversal
 
             _serverEP = serverEndPoint
             ' A due time of 0 makes the first KeepAlive run immediately. _keepaliveClient is still
-            ' Nothing then, so that first tick opens the connection.
-            _timer = New Timer(AddressOf KeepAlive, Nothing, 0, KEEPALIVE_INTERVAL)
+            ' Nothing then, so that first tick opens the connection. The timer starts once _timer
+            ' is set, which that tick changes.
+            _timer = New Timer(AddressOf KeepAlive, Nothing, Timeout.Infinite, KEEPALIVE_INTERVAL)
+            _timer.Change(0, KEEPALIVE_INTERVAL)
         End Sub
 
         Private Sub KeepAlive(state As Object)

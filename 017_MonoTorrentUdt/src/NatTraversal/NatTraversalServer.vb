@@ -154,7 +154,9 @@ Namespace NatTraversal
         End Sub
 
         Private Sub SetupUdtListener()
-            Dim socket As New UDTSocket(AddressFamily.InterNetwork, SocketType.Stream)
+            ' Message sockets, as the clients' (NatTraversalClient.CreateDgramSocket): UDT refuses a
+            ' connection between a message socket and a stream socket.
+            Dim socket As New UDTSocket(AddressFamily.InterNetwork, SocketType.Dgram)
             UdtSocketManager.SetSocketOptions(socket)
             socket.Bind(New IPEndPoint(IPAddress.Any, _port))
             socket.Listen(100)

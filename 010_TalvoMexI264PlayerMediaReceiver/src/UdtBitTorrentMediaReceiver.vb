@@ -52,9 +52,13 @@ Public Class UdtBitTorrentMediaReceiver
             AddHandler diskWriter.DiskFull, Sub(sender, e) _log.ErrorFormat("{0} {1}", My.Resources.String_DiskFullMessage, e.Path)
             _cacheWriter = New CacheDiskWriter(New LoggingDiskWriter(diskWriter))
             _engine = New ClientEngine(New EngineSettings(), _cacheWriter) With {.PeerConnector = AddressOf ConnectPeer}
+            Dim config = ConfigurationManager.GetConfiguration(Of UdtBitTorrentConfiguration)()
+            UdtSocketManager.LocalPort = config.Port
+            UdtSocketManager.MaxPacketSize = config.MaxPacketSize
+            UdtSocketListenerManager.RegisterProcessor(New UdtSocketProcessor(AddressOf AcceptPeer))
+            UdtSocketListenerManager.Start()
             ApplyConfiguration()
             AddHandler ConfigurationManager.ConfigurationUpdated, Sub(sender, e) ApplyConfiguration()
-            UdtSocketListenerManager.RegisterProcessor(New UdtSocketProcessor(AddressOf AcceptPeer))
         End SyncLock
     End Sub
 
@@ -120,11 +124,16 @@ Public Class UdtBitTorrentMediaReceiver
         UseNatTraversalServer(data.NatTraversalServerAddress, data.NatTraversalServerPort)
 
         Dim trackers = If(data.TrackerAddresses, New String() {}).Select(Function(a) CType(New UdtTrackerClient(New Uri(a)), MonoTorrent.Client.Tracker.Tracker))
-        _manager = New TorrentManager(Torrent.Load(data.TorrentData), CacheManager.CacheDirectory, trackers)
-        AddHandler _manager.PieceHashed, AddressOf OnPieceHashed
-        _engine.Register(_manager)
-        Log.InfoFormat("Starting torrent {0}", _manager)
-        Threading.ThreadPool.QueueUserWorkItem(Sub() _manager.Start())
+        Dim manager As New TorrentManager(Torrent.Load(data.TorrentData), CacheManager.CacheDirectory, trackers)
+        AddHandler manager.PieceHashed, AddressOf OnPieceHashed
+        _engine.Register(manager)
+        _manager = manager
+        Log.InfoFormat("Starting torrent {0}", manager)
+        ' A movie found whole in the cache is complete as soon as its pieces are checked.
+        Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                   manager.Start()
+                                                   If manager.Complete Then RaiseEvent DownloadComplete(Me, EventArgs.Empty)
+                                               End Sub)
     End Sub
 
     Private Sub OnPieceHashed(sender As Object, e As PieceHashedEventArgs)

@@ -385,6 +385,7 @@ Namespace Client
             _halfOpen = New SemaphoreSlim(Math.Max(1, Engine.Settings.GlobalMaxHalfOpenConnections))
             Dim buffer(Torrent.PieceLength - 1) As Byte
             For i = 0 To Torrent.PieceCount - 1
+                If _stopped Then Return
                 Dim io = CreateIO(i, buffer)
                 Dim read = Engine.RunOnLoop(Function(w) w.ReadChunk(io))
                 If read = io.Count AndAlso Torrent.IsValidPiece(i, buffer, read) Then Bitfield(i) = True

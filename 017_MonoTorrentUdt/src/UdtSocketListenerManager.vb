@@ -18,10 +18,9 @@ Public NotInheritable Class UdtSocketListenerManager
     Private Shared WithEvents _listener As UdtSocketAsyncListener
 
     ''' <summary>
-    ''' Starts accepting connections on UdtSocketManager.LocalPort, once per process; when it is 0
-    ''' LocalPort keeps the port the system chose.
+    ''' Starts accepting connections on UdtSocketManager.LocalPort, once per process.
     ''' </summary>
-    Private Shared Sub Start()
+    Public Shared Sub Start()
         SyncLock _processors
             If _listener IsNot Nothing Then Return
             Dim socket = UdtSocketManager.CreateSocket()
@@ -32,12 +31,8 @@ Public NotInheritable Class UdtSocketListenerManager
         End SyncLock
     End Sub
 
-    ''' <summary>
-    ''' The first processor starts the listening.
-    ''' </summary>
     Public Shared Sub RegisterProcessor(processor As UdtSocketProcessor)
         SyncLock _processors
-            Start()
             _processors.Add(processor)
         End SyncLock
     End Sub

@@ -10,8 +10,8 @@ Imports UDT
 Public NotInheritable Class UdtSocketManager
 
     ''' <summary>
-    ''' The UDP port every socket binds; 0 lets the system choose, and the listener of
-    ''' UdtSocketListenerManager then keeps the port it got.
+    ''' The UDP port every socket binds; 0 lets the system choose (UdtSocketListenerManager.Start
+    ''' then keeps the port it got).
     ''' </summary>
     Public Shared Property LocalPort As Integer
 

@@ -72,8 +72,9 @@ Public Class UdtTests
         Using server As New NatTraversalServer(serverPort)
             ' Client B listens on a port of its own and registers it with the server.
             UdtSocketManager.LocalPort = 0
-            UdtSocketListenerManager.RegisterProcessor(processor)
+            UdtSocketListenerManager.Start()
             Dim portB = UdtSocketManager.LocalPort
+            UdtSocketListenerManager.RegisterProcessor(processor)
             Try
                 Using clientB As New NatTraversalClient(serverEndPoint)
                     Dim registered = DirectCast(GetType(NatTraversalServer).GetField("_connectedClients", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(server), IDictionary)

@@ -6,6 +6,7 @@ Imports MonoTorrent.Udt
 Imports MonoTorrent.Udt.NatTraversal
 Imports UDT
 
+<Collection("UDT sockets of the process")>
 Public Class UdtTests
     Private Const WAIT As Integer = 10000
 
@@ -70,8 +71,8 @@ Public Class UdtTests
                                                   Return True
                                               End Function
         Using server As New NatTraversalServer(serverPort)
-            ' Client B listens on a port of its own and registers it with the server.
-            UdtSocketManager.LocalPort = 0
+            ' Client B listens on a port of its own (the process's listener, which an earlier test
+            ' may have started) and registers it with the server.
             UdtSocketListenerManager.Start()
             Dim portB = UdtSocketManager.LocalPort
             UdtSocketListenerManager.RegisterProcessor(processor)

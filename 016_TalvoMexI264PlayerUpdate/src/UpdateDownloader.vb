@@ -100,7 +100,7 @@ Public Class UpdateDownloader
         Dim buffer As Byte() = New Byte(_receiver.BlockSize - 1) {}
         Dim count As Integer
         Using fs As New FileStream(temp, FileMode.Create, FileAccess.Write)
-            For i As Integer = 0 To CInt(Math.Ceiling(_receiver.FileLength / _receiver.BlockSize))
+            For i As Integer = 0 To CInt(Math.Ceiling(_receiver.FileLength / _receiver.BlockSize)) - 1
                 count = _receiver.ReadBlock(i, buffer, 0)
                 fs.Write(buffer, 0, count)
             Next
@@ -113,7 +113,7 @@ Public Class UpdateDownloader
         Dim fz As New FastZip()
         Try
             EnsureEntriesInside(temp, UpdateServices.UpdateFolderPath)
-            fz.ExtractZip(temp, UpdateServices.UpdateFolderPath, FastZip.Overwrite.Always, Nothing, Nothing, Nothing)
+            fz.ExtractZip(temp, UpdateServices.UpdateFolderPath, FastZip.Overwrite.Always, Nothing, Nothing, Nothing, False)
         Catch ex As Exception
             Log.Error("Unable to unpack the package.", ex)
         End Try

@@ -132,7 +132,7 @@ Public NotInheritable Class UpdateServices
                         Directory.CreateDirectory(destination)
 
                         Try
-                            fz.ExtractZip(updateFile, destination, FastZip.Overwrite.Always, Nothing, Nothing, Nothing)
+                            fz.ExtractZip(updateFile, destination, FastZip.Overwrite.Always, Nothing, Nothing, Nothing, False)
 
                             If InstallUpdateUtils.LockedAwareInstallDirectory(destination, targetDir) AndAlso InstallUpdateUtils.ProcessDelta(targetDir) Then
                                 File.Delete(updateFile)

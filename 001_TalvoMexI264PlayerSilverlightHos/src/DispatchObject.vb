@@ -344,7 +344,7 @@ Public NotInheritable Class DispatchObject
             ' and element 2 to args(0). With cArgs = 0 the array is empty and the loop does
             ' not run.
             For i As Integer = CInt(pDispParams.cArgs) - 1 To 0 Step -1
-                Dim variantAdr As New IntPtr(pDispParams.rgvarg.ToInt64 + (i * 16))
+                Dim variantAdr As New IntPtr(pDispParams.rgvarg.ToInt64 + (i * System.Runtime.InteropServices.Marshal.SizeOf(GetType(ComVariant))))
                 Dim compared = System.Runtime.InteropServices.Marshal.PtrToStructure(variantAdr, GetType(ComVariant))
                 Dim [variant] = If(compared Is Nothing, New ComVariant, CType(compared, ComVariant))
 

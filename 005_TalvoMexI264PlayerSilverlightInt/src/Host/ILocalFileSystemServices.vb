@@ -34,5 +34,10 @@ Namespace Host
         ''' </summary>
         Function FileExists(ByVal fileName As String) As Boolean
 
+        ''' <summary>
+        ''' The owner of the dialogs above.
+        ''' </summary>
+        ReadOnly Property MainWindow() As System.Windows.Forms.IWin32Window
+
     End Interface
 End Namespace

@@ -10,6 +10,16 @@ Imports TalvoMex.I264Player.Silverlight.InteropContracts.Silverlight
 Namespace Host
 
     Public Interface IPlayerCore
+        ''' <summary>
+        ''' Takes the engine from the controller and starts the status updates sent to the sink.
+        ''' </summary>
+        Sub Initialize(ByVal services As IPlayerController)
+
+        ''' <summary>
+        ''' Notifies ClosingObservable, stops playback, disposes the engine and exits the application.
+        ''' </summary>
+        Sub Shutdown()
+
         ' The margins are specified relative to the video area (do not including the 2 borders). 
         Sub SetVideoAreaMargin(ByVal left As Int32, ByVal top As Int32, ByVal right As Int32, ByVal bottom As Int32)
 

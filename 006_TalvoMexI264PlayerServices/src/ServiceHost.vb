@@ -41,7 +41,7 @@ Public NotInheritable Class ServiceHost
             Using startupCompletedEvent As EventWaitHandle = CreateStartupCompletedEvent()
                 ' A zero timeout checks without blocking. If the event is already set, a host has
                 ' finished starting and nothing is launched.
-                If startupCompletedEvent.WaitOne(0) Then
+                If WaitForStartup(startupCompletedEvent, 0) Then
                     Return
                 End If
 
@@ -55,7 +55,7 @@ Public NotInheritable Class ServiceHost
                 ' UGLY HACK - we prevent the "bouncing" start task bar button after service host started it's own process 
                 serviceHostProcess.Close()
                 ' There is no timeout, so this returns only once the child sets the event.
-                startupCompletedEvent.WaitOne()
+                WaitForStartup(startupCompletedEvent, Timeout.Infinite)
 
                 ' add event handler for force reload of configuration file
                 AddHandler ConfigurationManager.ConfigurationUpdated, AddressOf OnConfigurationUpdated
@@ -65,7 +65,40 @@ Public NotInheritable Class ServiceHost
 
     Public Shared Sub SignalStop()
         _exitSignal.Set()
+        ' Mono keeps named events inside one process: there the host is asked to set its own.
+        If Not Utils.IsRunningOnWindows AndAlso RemotingHelper.IsServerRunning() Then
+            Using invoker As IRemoteInvoker = RemotePlayerComponentFactory.CreateComponent(Of IRemoteInvoker, ExitInvoker)()
+                invoker.Invoke(Nothing)
+            End Using
+        End If
     End Sub
+
+    ''' <summary>
+    ''' Sets the exit signal in the process that makes it, the service host.
+    ''' </summary>
+    Private Class ExitInvoker
+        Inherits RemoteInvokerBase
+
+        Public Overrides Sub Invoke(state As Object)
+            _exitSignal.Set()
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' Mono keeps named events inside one process: there a host has started once its channel answers.
+    ''' </summary>
+    Private Shared Function WaitForStartup(startupCompletedEvent As EventWaitHandle, millisecondsTimeout As Integer) As Boolean
+        If Utils.IsRunningOnWindows Then
+            Return startupCompletedEvent.WaitOne(millisecondsTimeout)
+        End If
+        Do Until RemotingHelper.IsServerRunning()
+            If millisecondsTimeout = 0 Then
+                Return False
+            End If
+            Thread.Sleep(100)
+        Loop
+        Return True
+    End Function
 
     <STAThread()> _
     Friend Shared Sub Main()
@@ -87,8 +120,11 @@ Public NotInheritable Class ServiceHost
             End If
 
             ' The server is registered before startup is signalled, so clients released from Run
-            ' can call in at once.
-            RemotingHelper.RegisterServer()
+            ' can call in at once. Where named mutexes stay inside one process (Mono), the channel,
+            ' which one host alone can hold, keeps a second host out.
+            If Not RemotingHelper.RegisterServer() Then
+                Return
+            End If
 
             startupCompletedEvent = CreateStartupCompletedEvent()
             startupCompletedEvent.Set()

@@ -9,7 +9,7 @@ Public Class ExternalUrlMediaHost
     Inherits PlayerComponentBase
     Implements IMediaHost
 
-    Public Event FetcherBufferFull As EventHandler
+    Public Event FetcherBufferFull As EventHandler Implements IMediaHost.FetcherBufferFull
 
     Private _url As String
 

@@ -179,6 +179,62 @@ Public Class HttpMediaHost
             _processThread.Start()
         End Sub
 
+        ''' <summary>
+        ''' Serves _curPos.._endPos block by block: waits for each block to arrive, then hands the
+        ''' bytes to WriteThread. A write that stays blocked for WRITE_BLOCKED_INTERVAL means the
+        ''' player has stopped reading because its buffer is full, which raises FetcherBufferFull.
+        ''' Ends when the range is sent, the client goes away or Dispose is called, then disposes
+        ''' itself on the thread pool, because Dispose joins this thread.
+        ''' </summary>
+        Private Sub Process()
+            LoggingUtils.Enter(Log, "Process")
+            Dim blockSize As Integer = _receiver.BlockSize
+            Dim buffer(blockSize - 1) As Byte
+            Dim bufferFullEvent As New ManualResetEvent(False)
+            Dim bufferFullWait = ThreadPool.RegisterWaitForSingleObject(bufferFullEvent, AddressOf OnFetcherBufferFull, bufferFullEvent, -1, False)
+            Dim writeState As New WriteThreadState(_outputStream)
+            Dim writer As New Threading.Thread(AddressOf WriteThread)
+            writer.IsBackground = True
+            writer.Start(writeState)
+            Try
+                Do While Interlocked.Read(_curPos) <= _endPos
+                    Dim blockIndex As Integer = CInt(_curPos \ blockSize)
+                    Do Until _receiver.ReceiveBlock(blockIndex)
+                        If WaitHandle.WaitAny(New WaitHandle() {_terminationEvent, _blockArrivedEvent}, READ_TRIAL_INTERVAL) = 0 Then Exit Sub
+                    Loop
+                    Dim start As Integer = CInt(_curPos - CLng(blockIndex) * blockSize)
+                    Dim count As Integer = CInt(Math.Min(_receiver.ReadBlock(blockIndex, buffer, 0) - start, _endPos - _curPos + 1))
+                    If count <= 0 Then
+                        Log.WarnFormat("Block {0} holds no data at {1}, closing.", blockIndex, _curPos)
+                        Exit Sub
+                    End If
+
+                    writeState.Buffer = New ArraySegment(Of Byte)(buffer, start, count)
+                    writeState.StartWriteEvent.Set()
+                    Dim blockedFor As Integer = 0
+                    Do Until writeState.WriteCompleteEvent.WaitOne(WRITE_BLOCKED_PERIOD)
+                        If _terminationEvent.WaitOne(0) Then Exit Sub
+                        blockedFor += WRITE_BLOCKED_PERIOD
+                        If blockedFor = WRITE_BLOCKED_INTERVAL Then bufferFullEvent.Set()
+                    Loop
+                    If writeState.Exception IsNot Nothing Then Exit Sub
+                    Interlocked.Add(_curPos, count)
+                Loop
+                Log.Info("The requested range is sent.")
+            Catch ex As Exception
+                Log.Warn("Exception while serving the request: ", ex)
+            Finally
+                writeState.Stop = True
+                writeState.StartWriteEvent.Set()
+                writer.Join()
+                bufferFullWait.Unregister(Nothing)
+                bufferFullEvent.Close()
+                writeState.Dispose()
+                ThreadPool.QueueUserWorkItem(AddressOf Dispose)
+                LoggingUtils.Exit(Log, "Process")
+            End Try
+        End Sub
+
 #Region "Helper methods"
         ' IDisposable
         Protected Overridable Sub Dispose(ByVal disposing As Boolean)

@@ -111,7 +111,7 @@ Public Class MPlayerConfiguration
 
     <JsonProperty(propName_BlurOrSharpeningStrength)> _
     <BrowsableAttribute(False)> _
-    Public Property BlurOrSharpeningStrength() As Double
+    Public Property BlurOrSharpeningStrength() As Double Implements IMPlayerAdvancedSettings.BlurOrSharpeningStrength
         Get
             ' The stored value is converted implicitly to the property type on return, so
             ' anything stored under the key must be convertible.
@@ -126,7 +126,7 @@ Public Class MPlayerConfiguration
     <JsonProperty(propName_EnablePostProcessing)> _
     <DefaultValue(False)> _
     <BrowsableAttribute(False)> _
-    Public Property EnablePostProcessing() As Boolean
+    Public Property EnablePostProcessing() As Boolean Implements IMPlayerAdvancedSettings.EnablePostProcessing
         Get
             Return Me(propName_EnablePostProcessing)
         End Get
@@ -275,7 +275,7 @@ Public Class MPlayerConfiguration
 
     <JsonProperty(propName_CacheSize)> _
     <BrowsableAttribute(False)> _
-    Public Property CacheSize() As Integer
+    Public Property CacheSize() As Integer Implements IMPlayerAdvancedSettings.CacheSize
 
         Get
             Return Me(propName_CacheSize)
@@ -286,7 +286,8 @@ Public Class MPlayerConfiguration
         End Set
     End Property
 
-    Public Property VideoOutputDevice() As String
+    <JsonProperty(propName_VideoOutputDevice)> _
+    Public Property VideoOutputDevice() As String Implements IMPlayerAdvancedSettings.VideoOutputDevice
         Get
             ' Has no DefaultValue attribute; ResetToDefault assigns it. ToString throws while
             ' nothing is stored.
@@ -342,7 +343,7 @@ Public Class MPlayerConfiguration
     End Function
 
     <BrowsableAttribute(False)> _
-    Public ReadOnly Property AvailableVideoOutputDevices() As IEnumerable(Of KeyValuePair(Of String, String))
+    Public ReadOnly Property AvailableVideoOutputDevices() As IEnumerable(Of KeyValuePair(Of String, String)) Implements IMPlayerAdvancedSettings.AvailableVideoOutputDevices
         Get
             ' Pairs of display name and engine device string; the second value is the form
             ' VideoOutputDevice stores. A new array is built on every read.

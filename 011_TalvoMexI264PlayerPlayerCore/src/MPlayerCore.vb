@@ -109,6 +109,40 @@ Public Partial Class MPlayerCore
 
 #End Region
 
+    ''' <summary>
+    ''' Takes the engine settings from the configuration, follows their updates and pushes
+    ''' volume, mute and subtitle styles to each new engine once it plays. Until the front end
+    ''' lays out the video, subtitles are placed in the whole frame.
+    ''' </summary>
+    Public Sub New()
+        _syncRoot = New Object
+        _seekLock = New Object
+        _subtitleCalculationBounds = New RectangleF(0, 0, 1, 1)
+        InitVariables()
+        AddHandler StateChanged, AddressOf MPlayerCore_StateChanged
+        AddHandler ConfigurationManager.ConfigurationUpdated, AddressOf OnConfigurationUpdated
+        OnConfigurationUpdated(Nothing, EventArgs.Empty)
+    End Sub
+
+    ''' <summary>
+    ''' Clears what belongs to the file last opened, so the next one starts from its beginning,
+    ''' unpaused, with its size, duration and byte rate still to be learned.
+    ''' </summary>
+    Private Sub InitVariables()
+        _currentPos = 0
+        _totalDuration = 0
+        _byteRate = 0
+        _videoOrgWidth = -1
+        _videoOrgHeight = -1
+        _lastFetcherBufferFull = DateTime.MinValue
+        _seekTarget = Nothing
+        _lastSeek = 0
+        _lastForceStyleCommand = Nothing
+        _isPaused = False
+        _frameStepping = False
+        _temporarilyIncreaseMinCacheFill = False
+    End Sub
+
 #Region "IPlayerCore Members"
 
 #Region "Properties"
@@ -786,6 +820,22 @@ Public Partial Class MPlayerCore
     Private Sub _mplayerProcess_HotSwapping(sender As Object, e As CancelEventArgs) _
         Handles _mplayerProcess.HotSwapping
         e.Cancel = _state = 7 OrElse _state = 8
+    End Sub
+
+    ''' <summary>
+    ''' Takes over the new engine, which starts at the old position once this returns. The old
+    ''' one is stopped first, as both draw into the same window. The new engine opens like a new
+    ''' file, so its first status line brings back volume, mute and subtitle styles.
+    ''' </summary>
+    Private Sub _mplayerProcess_HotSwapped(sender As Object, e As HotSwapEventArgs) _
+        Handles _mplayerProcess.HotSwapped
+        SyncLock _syncRoot
+            _mplayerProcess = e.NewProcess
+            _lastForceStyleCommand = Nothing
+            SetState(PlayerState.Idle)
+            e.Processed = True
+        End SyncLock
+        DirectCast(sender, MplayerProcess).Dispose()
     End Sub
 
     Private Sub _mplayerProcess_UncategorizedStdOutDataReceived(sender As Object, e As StandardStreamDataReceivedEventArgs) _

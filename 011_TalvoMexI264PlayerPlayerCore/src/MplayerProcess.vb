@@ -567,6 +567,8 @@ Friend Class MplayerProcess
 	''' read, it counts as this process's name, so that engine is also killed.
 	''' </summary>
 	Private Shared Sub KillAbandonedMplayerProcess()
+		' The walk needs kernel32's Toolhelp; elsewhere it would kill every engine of that name.
+		If Not Utils.IsRunningOnWindows Then Return
 		Dim processes() As Process = Process.GetProcesses()
 		Dim mplayerProcessNameWithOutExt = Path.GetFileNameWithoutExtension(MPLAYER_FILENAME)
 		Dim currentProcessName As String

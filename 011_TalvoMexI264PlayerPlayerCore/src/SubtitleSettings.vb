@@ -63,7 +63,9 @@ Public Class SubtitleSettings
     ''' <summary>
     ''' Where should the subtitles be aligned on the screen?
     ''' </summary>
-    Public Property Alignment() As Common.SubtitleAlignment
+    <JsonProperty(propName_Alignment)> _
+    <DefaultValue(Common.SubtitleAlignment.Auto)> _
+    Public Property Alignment() As Common.SubtitleAlignment Implements Common.Interfaces.ISubtitleSettings.Alignment
         Get
             Return CType(Me(propName_Alignment), Common.SubtitleAlignment)
         End Get
@@ -183,6 +185,8 @@ Public Class SubtitleSettings
     ''' Value must be between Position_Min and Position_Max; 0 means most top of screen,
     ''' 100 means most bottom
     ''' </summary>
+    <JsonProperty(propName_Position)> _
+    <DefaultValue(90)> _
     Public Property Position() As Integer Implements Common.Interfaces.ISubtitleSettings.Position
         Get
             Return CInt(Me(propName_Position))
@@ -197,6 +201,7 @@ Public Class SubtitleSettings
     ''' How large should the shadow be behind the font? Value
     ''' must be between ShadowMin and ShadowMax; 0 means no shadow.
     ''' </summary>
+    <JsonProperty(propName_Shadow)> _
     Public Property Shadow() As Integer Implements Common.Interfaces.ISubtitleSettings.Shadow
         Get
             Return CInt(Me(propName_Shadow))
@@ -227,6 +232,8 @@ Public Class SubtitleSettings
     ''' <summary>
     ''' How large should the subtitles be?
     ''' </summary>
+    <JsonProperty(propName_Size)> _
+    <DefaultValue(5.0)> _
     Public Property Size() As Double Implements Common.Interfaces.ISubtitleSettings.Size
         Get
             Return CDbl(Me(propName_Size))
@@ -399,7 +406,7 @@ Public Class SubtitleSettings
 #End Region ' Private methods
 
 #Region "Overridden methods"
-    Public Overrides Sub ResetToDefault()
+    Public Overrides Sub ResetToDefault() Implements Common.Interfaces.ISubtitleSettings.ResetToDefault
         MyBase.ResetToDefault()
     End Sub
 #End Region ' Overridden methods

@@ -27,6 +27,10 @@ Namespace Interfaces
         Sub ApplySettings()
 
         Sub ResetToDefault()
+
+        Event PropertyChanged As EventHandler
+
+        Function GetAlignmentValue() As Integer
     End Interface
 
     ''' <summary>

@@ -39,7 +39,8 @@ Partial Public Class ColorButton : Inherits Button
         End If
         ' The bitmap is sized to the whole button, so it has to be rebuilt whenever the size
         ' changes.
-        Dim NewImage As New Bitmap(Me.Width, Me.Height, PixelFormat.Format24bppRgb)
+        ' libgdiplus draws no 24-bit image that fills the whole button, so Mono takes 32 bits.
+        Dim NewImage As New Bitmap(Me.Width, Me.Height, If(Common.Utils.IsRunningOnMono, PixelFormat.Format32bppRgb, PixelFormat.Format24bppRgb))
         Using g = Graphics.FromImage(NewImage)
             g.Clear(Me.Color)
         End Using

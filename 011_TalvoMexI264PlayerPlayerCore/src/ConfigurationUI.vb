@@ -90,6 +90,17 @@ Partial Public Class ConfigurationUI
         cboAO.DisplayMember = "Key"
         cboAO.ValueMember = "Value"
 
+        ' The device lists name Windows outputs only. Elsewhere the configured devices are kept:
+        ' the combos stay empty and never write back (Mono validates every control on closing).
+        If Not Utils.IsRunningOnWindows Then
+            cboVO.DataSource = Nothing
+            cboAO.DataSource = Nothing
+            cboVO.DataBindings(0).DataSourceUpdateMode = DataSourceUpdateMode.Never
+            cboAO.DataBindings(0).DataSourceUpdateMode = DataSourceUpdateMode.Never
+            cboVO.Enabled = False
+            cboAO.Enabled = False
+        End If
+
         DataBind(MPlayerConfigurationBindingSource, playerConfig)
         DataBind(SubtitleSettingsElementBindingSource, playerConfig.SubtitleSettings)
         DataBind(ConfigurationBindingsBindingSource, New ConfigurationBindings(playerConfig))

@@ -1,0 +1,44 @@
+Imports System.Threading
+Imports System.Windows.Forms
+Imports TalvoMex.I264Player.Common.Configuration
+Imports TalvoMex.I264Player.PlayerCore
+
+Public Class ConfigurationDialogTests
+    ' Opens the dialog as a caller of Common does, types a new cache size on the MPlayer page and
+    ' clicks OK: the value is in the configuration and in the saved file.
+    <Fact>
+    Public Sub OkSavesAChangedValue()
+        Dim original = ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize
+        Dim changed = original + 50
+        Dim idle As EventHandler =
+            Sub(sender, e)
+                Dim dialog = Application.OpenForms.OfType(Of ConfigurationDialog)().FirstOrDefault()
+                If dialog Is Nothing OrElse Not dialog.Visible Then Return
+                RemoveHandler Application.Idle, idle
+                Dim cacheSize = DirectCast(dialog.Controls.Find("nudBufferSize", True).Single(), NumericUpDown)
+                Dim page = DirectCast(cacheSize.Parent.Parent, TabPage)
+                DirectCast(page.Parent, TabControl).SelectedTab = page
+                cacheSize.Focus()
+                cacheSize.Value = changed
+                Dim ok = DirectCast(dialog.AcceptButton, Button)
+                ok.Focus()
+                ok.PerformClick()
+            End Sub
+        Dim ui As New Thread(Sub()
+                                 AddHandler Application.Idle, idle
+                                 ConfigurationManager.ShowConfigurationDialog(Nothing)
+                             End Sub)
+        ui.IsBackground = True
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Try
+            Assert.True(ui.Join(60000), "the dialog did not close")
+            Assert.Equal(changed, ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize)
+            ConfigurationManager.Reload()
+            Assert.Equal(changed, ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize)
+        Finally
+            ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize = original
+            ConfigurationManager.Save()
+        End Try
+    End Sub
+End Class

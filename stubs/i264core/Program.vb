@@ -7,7 +7,9 @@
 ' - set_property pause (Debian answers NOT_IMPLEMENTED): mplayer is asked for its pause state and
 '   the pause command toggles it where it differs from the last state asked for;
 ' - set_property pause_before_seek: the next seek goes with the pausing prefix;
-' - ID_DEMUXER_SEEK_COMPLETED, printed once mplayer answers a query sent behind a seek;
+' - ID_DEMUXER_SEEK_COMPLETED, printed once mplayer answers a query sent behind a seek. While
+'   Debian's mplayer waits for the stream in a seek it reads and drops the commands it gets, so
+'   the query is repeated until answered and the core's commands wait for the seek to end;
 ' - get_property cache_fill: the cache fill of mplayer's latest status line, or 100 once the
 '   cache holds the rest of the stream (stream_pos and stream_length). A paused mplayer prints a
 '   status line only when it steps a frame, so the first of these queries steps one;
@@ -15,8 +17,9 @@
 '   (-ass-force-style, which the core passes), so a change waits for the next start;
 ' - screenshot2 0 "file": screenshot 0 (the core adds -vf screenshot), and the picture mplayer
 '   writes into its working directory is moved to the file once mplayer has moved on.
-' mplayer runs under setpriv --pdeathsig KILL, so it ends with this process even when the core
-' kills it. The exit code is mplayer's.
+' mplayer runs in a process group of its own under a shell that setpriv --pdeathsig TERM ends with
+' this process, even when the core kills it: the shell then kills the group, mplayer and the cache
+' process it forks. The exit code is mplayer's.
 Module Program
     Private ReadOnly PausingPrefix As New Regex("^(pausing_keep_force|pausing_keep|pausing_toggle|pausing)\s+")
     Private ReadOnly StatusLine As New Regex("^\s*(A:|V:).*\s(?<fill>\d+)%[^%]*$")
@@ -37,6 +40,8 @@ Module Program
     Private _pauseBeforeSeek As Boolean
     Private _wantPaused As Boolean
     Private _pauseQueries As Integer
+    Private _seeking As Boolean
+    Private ReadOnly _held As New Queue(Of String)
 
     Function Main(argv As String()) As Integer
         Dim args As New List(Of String)
@@ -54,7 +59,8 @@ Module Program
         Dim mplayer As New Process()
         With mplayer.StartInfo
             .FileName = "setpriv"
-            .Arguments = "--pdeathsig KILL -- mplayer " & String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))
+            .Arguments = "--pdeathsig TERM -- sh -c 'exec 3<&0; setsid mplayer ""$@"" <&3 3<&- & trap ""kill -9 -$!"" TERM; wait $!' i264core " &
+                         String.Join(" ", args.Select(Function(a) """" & a.Replace("\", "\\").Replace("""", "\""") & """"))
             .UseShellExecute = False
             .RedirectStandardInput = True
             .RedirectStandardOutput = True
@@ -64,10 +70,16 @@ Module Program
         _input = New StreamWriter(mplayer.StandardInput.BaseStream, New UTF8Encoding(False)) With {.AutoFlush = True, .NewLine = vbLf}
         _output = New StreamWriter(Console.OpenStandardOutput(), latin1) With {.AutoFlush = True, .NewLine = vbLf}
 
-        Dim reader As New Thread(Sub() ReadOutput(mplayer.StandardOutput))
+        ' This process ends with mplayer, when its output ends.
+        Dim reader As New Thread(Sub()
+                                     ReadOutput(mplayer.StandardOutput)
+                                     mplayer.WaitForExit()
+                                     Environment.Exit(mplayer.ExitCode)
+                                 End Sub)
         reader.Start()
 
-        ' Commands until the core closes the pipe; then mplayer is told to quit.
+        ' Commands until the core closes the pipe; then mplayer is told to quit. This thread
+        ' started mplayer and stays until the end, as setpriv's death signal follows it.
         Dim commands As New StreamReader(Console.OpenStandardInput(), New UTF8Encoding(False))
         Do
             Dim line = commands.ReadLine()
@@ -78,7 +90,6 @@ Module Program
             Send("quit")
         Catch ex As IOException
         End Try
-        mplayer.WaitForExit()
         reader.Join()
         Return mplayer.ExitCode
     End Function
@@ -107,6 +118,19 @@ Module Program
     End Sub
 
     Private Sub Translate(line As String)
+        SyncLock _lock
+            If _seeking OrElse _held.Count > 0 Then
+                _held.Enqueue(line)
+            Else
+                Hand(line)
+            End If
+        End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Runs under _lock, so commands go to mplayer in the order the core sent them.
+    ''' </summary>
+    Private Sub Hand(line As String)
         Dim prefixMatch = PausingPrefix.Match(line)
         Dim prefix = If(prefixMatch.Success, prefixMatch.Groups(1).Value, "")
         Dim command = line.Substring(prefixMatch.Length).Trim()
@@ -123,18 +147,22 @@ Module Program
                     _pauseBeforeSeek = (value = "yes" OrElse value = "1")
                     Return
                 Case "pause"
-                    SyncLock _lock
-                        _wantPaused = (value = "yes" OrElse value = "1")
-                        _pauseQueries += 1
-                        Query(prefix, "pause", AddressOf OnPauseAnswer)
-                    End SyncLock
+                    _wantPaused = (value = "yes" OrElse value = "1")
+                    _pauseQueries += 1
+                    Query(prefix, "pause", AddressOf OnPauseAnswer)
                     Return
                 Case "ass_force_styles"
                     Return
             End Select
         ElseIf words(0) = "seek" Then
             Send((If(_pauseBeforeSeek, "pausing", prefix) & " " & command).Trim())
-            Query("pausing_keep_force", "time_pos", Sub(answer) Emit("ID_DEMUXER_SEEK_COMPLETED"))
+            _seeking = True
+            ThreadPool.QueueUserWorkItem(Sub()
+                                             Do While _seeking
+                                                 Query("pausing_keep_force", "time_pos", AddressOf OnSeekCompleted)
+                                                 Thread.Sleep(250)
+                                             Loop
+                                         End Sub)
             Return
         ElseIf words(0) = "get_property" AndAlso words.Length > 1 Then
             If words(1) = "cache_fill" Then
@@ -160,6 +188,22 @@ Module Program
             End If
         End If
         Send(line)
+    End Sub
+
+    ''' <summary>
+    ''' The first answer behind a seek ends it; the other queries sent behind it were dropped or
+    ''' are answered to the core. Then the commands held meanwhile go on, up to the next seek.
+    ''' </summary>
+    Private Sub OnSeekCompleted(answer As String)
+        SyncLock _lock
+            If Not _seeking Then Return
+            _seeking = False
+            _pendingAnswers("time_pos").Clear()
+            Emit("ID_DEMUXER_SEEK_COMPLETED")
+            Do While _held.Count > 0 AndAlso Not _seeking
+                Hand(_held.Dequeue())
+            Loop
+        End SyncLock
     End Sub
 
     ''' <summary>

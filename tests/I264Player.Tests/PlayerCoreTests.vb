@@ -219,6 +219,9 @@ Public Class PlayerCoreTests
             settings.Size = 3
             WaitFor(Function() Math.Abs(Double.Parse(EngineProperty("sub_scale")) - 0.6) < 0.01, "the subtitle scale")
             settings.Position = 50
+            ' The English family name is read through GDI+ (libgdiplus on Mono).
+            settings.Font = FontFamily.GenericSansSerif.Name
+            Assert.Equal(FontFamily.GenericSansSerif.Name, settings.Font)
             settings.ApplySettings()
             ConfigurationManager.Reload()
             Assert.Equal(3.0, _core.SubtitleSettings.Size)

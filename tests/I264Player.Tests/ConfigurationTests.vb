@@ -1,5 +1,6 @@
 Imports TalvoMex.I264Player.Common.Configuration
 
+<Collection("Configuration file")>
 Public Class ConfigurationTests
     <Fact>
     Public Sub SavedValueComesBackAfterReload()

@@ -1,0 +1,38 @@
+' Stand-in for the product's content server, which can't be had here: a plain program listening on
+' 127.0.0.1 that answers from a folder of movie files. It serves the catalogue's newest movies
+' (GET /latestMovies: a JSON array of {"Name", "Timestamp"}, newest first).
+' Start: mono bin/I264Server.exe [-folder <movie folder>] [-port <HTTP port>]
+Imports System.Net
+Imports System.Text
+Imports Newtonsoft.Json
+
+Module Program
+    Public Sub Main(ByVal args As String())
+        Dim settings As New ServerSettings(args)
+        Dim catalogue As New Catalogue(settings.Folder)
+        Using listener As New HttpListener()
+            listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", settings.Port))
+            listener.Start()
+            Console.WriteLine("Listening on 127.0.0.1:{0}, movies from {1}", settings.Port, settings.Folder)
+            Do
+                Dim context As HttpListenerContext = listener.GetContext()
+                Try
+                    Dim body As Byte()
+                    If context.Request.Url.AbsolutePath = "/latestMovies" Then
+                        body = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(catalogue.GetLatestMovies()))
+                        context.Response.ContentType = "application/json; charset=utf-8"
+                    Else
+                        context.Response.StatusCode = 404
+                        body = New Byte() {}
+                    End If
+                    context.Response.OutputStream.Write(body, 0, body.Length)
+                Catch ex As Exception
+                    Console.Error.WriteLine(ex)
+                    context.Response.StatusCode = 500
+                Finally
+                    context.Response.Close()
+                End Try
+            Loop
+        End Using
+    End Sub
+End Module

@@ -3,6 +3,7 @@ Imports System.Net.Sockets
 Imports System.Threading
 Imports TalvoMex.I264Player.Common.Configuration
 Imports TalvoMex.I264Player.NewMovieNotification
+Imports TalvoMex.I264Player.Services
 
 <Collection("Configuration file")>
 Public Class NewMovieNotificationTests
@@ -54,14 +55,27 @@ Public Class NewMovieNotificationTests
         Directory.Delete(_movieFolder, True)
     End Sub
 
+    ''' <summary>
+    ''' The host runs the autoStart list of DefaultConfiguration.json, whatever other tests saved.
+    ''' </summary>
     <Fact>
     Public Sub ServiceHostAutoStartShowsNewMovieAndRecordsItsTime()
-        StartMono("I264Player.Services.exe", "", False)
+        Dim defaults As New JsonConfigurationProvider()
+        defaults.LoadDefaultConfigurations()
+        Dim hostConfig = ConfigurationManager.GetConfiguration(Of ServiceHostConfiguration)()
+        Dim savedAutoStart = hostConfig.AutoStartInvocations
+        hostConfig.AutoStartInvocations = CType(defaults.GetConfigurationObject(GetType(ServiceHostConfiguration)), ServiceHostConfiguration).AutoStartInvocations
+        ConfigurationManager.Save()
+        Try
+            StartMono("I264Player.Services.exe", "", False)
 
-        Assert.True(WaitFor(Function() NotificationHostsShowing(_movieName).Any()), "no notification host shows the movie")
-        Assert.True(WaitFor(Function() NewMovieChecker.GetRecordedTimestamp() = _movieTimestamp), "the movie's time is not recorded")
-        Thread.Sleep(1000)
-        Assert.True(NotificationHostsShowing(_movieName).All(Function(p) Not p.HasExited), "the notification host ended")
+            Assert.True(WaitFor(Function() NotificationHostsShowing(_movieName).Any()), "no notification host shows the movie")
+            Assert.True(WaitFor(Function() NewMovieChecker.GetRecordedTimestamp() = _movieTimestamp), "the movie's time is not recorded")
+            Thread.Sleep(1000)
+            Assert.True(NotificationHostsShowing(_movieName).All(Function(p) Not p.HasExited), "the notification host ended")
+        Finally
+            hostConfig.AutoStartInvocations = savedAutoStart
+        End Try
     End Sub
 
     <Fact>

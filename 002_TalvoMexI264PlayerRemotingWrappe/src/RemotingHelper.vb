@@ -93,7 +93,9 @@ Namespace Global.TalvoMex.I264Player.Remoting
             ChannelServices.RegisterChannel(channel, False)
             _ipcChannel = channel
             ' Under Mono the port is a socket file, which unregistering removes.
-            AddHandler AppDomain.CurrentDomain.ProcessExit, Sub(sender, e) ChannelServices.UnregisterChannel(channel)
+            Dim unregister As EventHandler = Sub(sender, e) ChannelServices.UnregisterChannel(channel)
+            AddHandler AppDomain.CurrentDomain.ProcessExit, unregister
+            AddHandler AppDomain.CurrentDomain.DomainUnload, unregister
         End Sub
     End Class
 

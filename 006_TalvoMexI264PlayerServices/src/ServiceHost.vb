@@ -64,6 +64,8 @@ Public NotInheritable Class ServiceHost
     End Sub
 
     Public Shared Sub SignalStop()
+        ' The host is going away, so configuration changes no longer go to it.
+        RemoveHandler ConfigurationManager.ConfigurationUpdated, AddressOf OnConfigurationUpdated
         _exitSignal.Set()
         ' Mono keeps named events inside one process: there the host is asked to set its own.
         If Not Utils.IsRunningOnWindows AndAlso RemotingHelper.IsServerRunning() Then

@@ -137,8 +137,10 @@ Public NotInheritable Class Utils
         Utils.FillManagedProcessStartInfo(fileName, startInfo)
 
         ' Quoted so paths with spaces survive, since the file is started directly rather than
-        ' through the shell.
-        startInfo.FileName = String.Format("""{0}""", startInfo.FileName)
+        ' through the shell. Mono on other systems takes the name as the path itself.
+        If IsRunningOnWindows Then
+            startInfo.FileName = String.Format("""{0}""", startInfo.FileName)
+        End If
         startInfo.UseShellExecute = False
 
         If Not String.IsNullOrEmpty(arguments) Then

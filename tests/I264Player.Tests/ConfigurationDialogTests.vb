@@ -3,6 +3,13 @@ Imports System.Windows.Forms
 Imports TalvoMex.I264Player.Common.Configuration
 Imports TalvoMex.I264Player.PlayerCore
 
+' The dialog saves the whole configuration: it runs alone, so no other test's values are saved
+' or reloaded meanwhile.
+<CollectionDefinition("ConfigurationDialog", DisableParallelization:=True)>
+Public Class ConfigurationDialogCollection
+End Class
+
+<Collection("ConfigurationDialog")>
 Public Class ConfigurationDialogTests
     ' Opens the dialog as a caller of Common does, types a new cache size on the MPlayer page and
     ' clicks OK: the value is in the configuration and in the saved file.
@@ -34,8 +41,7 @@ Public Class ConfigurationDialogTests
         Try
             Assert.True(ui.Join(60000), "the dialog did not close")
             Assert.Equal(changed, ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize)
-            ConfigurationManager.Reload()
-            Assert.Equal(changed, ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize)
+            Assert.Contains("""cacheSize"": " & changed, File.ReadAllText(Path.Combine(ConfigurationManager.ProfileDirectory, "i264player.config")))
         Finally
             ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize = original
             ConfigurationManager.Save()

@@ -41,7 +41,7 @@ Public NotInheritable Class EncryptionManager
 		Dim rawData As Byte()
 		' If the query fails, the key depends only on the fixed prefix and is the same on
 		' every such machine.
-		If Win32Utils.QueryStorageDeviceDescriptor(Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System)), deviceDesc, rawData) Then
+		If Utils.IsRunningOnWindows AndAlso Win32Utils.QueryStorageDeviceDescriptor(Path.GetPathRoot(Environment.GetFolderPath(Environment.SpecialFolder.System)), deviceDesc, rawData) Then
 			AppendIfAvailable(keyBuilder, rawData, deviceDesc.VendorIdOffset)
 			AppendIfAvailable(keyBuilder, rawData, deviceDesc.ProductIdOffset)
 			AppendIfAvailable(keyBuilder, rawData, deviceDesc.SerialNumberOffset)

@@ -11,4 +11,9 @@ Public Interface IProgressReportSink
     <OneWay()>
     Sub ReportError(ex As Exception)
 
+    ''' <summary>
+    ''' Raised by ReportError.
+    ''' </summary>
+    Event [Error] As EventHandler(Of UnhandledExceptionEventArgs)
+
 End Interface

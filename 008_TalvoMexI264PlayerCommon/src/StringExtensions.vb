@@ -1,8 +1,11 @@
+Imports System.Runtime.CompilerServices
+
 ''' <summary>
-''' These functions have no Extension attribute, so they are called as plain module functions, not
-''' on a string instance.
+''' IsNullOrEmpty is an extension and can be called on a string instance; the Format functions
+''' are plain module functions.
 ''' </summary>
 Public Module StringExtensions
+	<Extension()>
 	Public Function IsNullOrEmpty(s As String) As Boolean
 		Return String.IsNullOrEmpty(s)
 	End Function

@@ -197,6 +197,27 @@ Public Class BTEngineInfoRemoteHost
         Application.ExitThread()
     End Sub
 
+    ''' <summary>
+    ''' Starts the form's UI thread on first use and shows the form, also after the user has hidden
+    ''' it.
+    ''' </summary>
+    Public Overrides Sub Invoke(state As Object)
+        SyncLock _uiThreadStartedEvent
+            If _uiThread Is Nothing Then
+                _uiThread = New Threading.Thread(AddressOf UIThread)
+                _uiThread.IsBackground = True
+                _uiThread.SetApartmentState(Threading.ApartmentState.STA)
+                _uiThread.Start()
+            End If
+        End SyncLock
+
+        _uiThreadStartedEvent.WaitOne()
+        _form.BeginInvoke(New MethodInvoker(Sub()
+                                                _form.Show()
+                                                _form.Activate()
+                                            End Sub))
+    End Sub
+
     Private Shared Sub OnFormLoad(ByVal sender As Object, ByVal e As EventArgs)
         _uiThreadStartedEvent.[Set]()
         Return

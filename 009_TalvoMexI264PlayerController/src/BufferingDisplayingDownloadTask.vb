@@ -27,8 +27,8 @@ Public Class BufferingDisplayingDownloadTask
 
     Public ReadOnly Property BufferProgress As Double
         Get
-            ' Playback position as a fraction of the end position, e.g. 30 / 120 = 0.25.
-            Return _playerCore.Position / _playerCore.EndPosition
+            ' Playback position as a fraction of the total duration, e.g. 30 / 120 = 0.25.
+            Return _playerCore.Position / _playerCore.TotalDuration
         End Get
     End Property
 End Class

@@ -341,13 +341,13 @@ Partial Public Class DefaultController
         ThreadPool.QueueUserWorkItem(AddressOf Open_TP, CType(item, IControllerPlayListItem))
     End Sub
 
-    Public Sub DisplayDebugUI()
+    Public Sub DisplayDebugUI() Implements IPlayerController.DisplayDebugUI
         Using invoker As IRemoteInvoker = RemotePlayerComponentFactory.CreateComponent(Of IRemoteInvoker, BTEngineInfoRemoteHost)()
             invoker.Invoke(Nothing)
         End Using
     End Sub
 
-    Public ReadOnly Property IsDownloadCompleted As Boolean
+    Public ReadOnly Property IsDownloadCompleted As Boolean Implements IPlayerController.IsDownloadCompleted
         Get
             ' A local copy is taken because DisposeTransportComponents may clear the field
             ' concurrently. The receiver must report exactly 1.
@@ -425,7 +425,7 @@ Partial Public Class DefaultController
     ''' <summary>
     ''' Creates a <see cref="IPlayListItem" /> given file URL.
     ''' </summary>
-    Function CreatePlayListItem(ByVal url As String) As IPlayListItem
+    Function CreatePlayListItem(ByVal url As String) As IPlayListItem Implements IPlayerController.CreatePlayListItem
         Return PlayListItemFactory.Create(url).First
     End Function
 
@@ -445,10 +445,33 @@ Partial Public Class DefaultController
         PlayList.BeginEdit()
         PlayList.Clear()
         CreatePlayListFromUrlList(url)
+        If PlayList.Count = 0 Then Return
         ' The start position must be set before Play, because Open reads it to decide whether to
         ' skip the advert and preload.
         CType(PlayList(0), PlayListItemBase).StartPosition = startPosition
         Play(PlayList(0))
+    End Sub
+
+    ''' <summary>
+    ''' Fills the play list, which PlayUrl has opened for editing, with the items made from url and
+    ''' ends the edit. A url that makes no item leaves the list empty, and the error is shown
+    ''' through HandleCreatePlayListItemException.
+    ''' </summary>
+    Private Sub CreatePlayListFromUrlList(ByVal url As String)
+        Dim preferredItemIndex As Integer = 0
+        Dim failure As Exception = Nothing
+        Try
+            PlayListItemFactory.Create(url).ForEach(AddressOf PlayList.Add)
+            preferredItemIndex = PlayListItemFactory.GetPreferredItemIndex(url)
+        Catch ex As Exception
+            failure = ex
+        Finally
+            PlayList.EndEdit(False, preferredItemIndex)
+        End Try
+
+        If failure IsNot Nothing Then
+            HandleCreatePlayListItemException(failure, url)
+        End If
     End Sub
 
     ''' <summary>
@@ -480,7 +503,7 @@ Partial Public Class DefaultController
     ''' <summary>
     ''' Each call creates a new task that stays in the list until the controller is disposed.
     ''' </summary>
-    Public Function DownloadUrl(ByVal url As String) As IDownloadTask
+    Public Function DownloadUrl(ByVal url As String) As IDownloadTask Implements IPlayerController.DownloadUrl
         If String.IsNullOrEmpty(url) Then Throw New ArgumentException("url is nothing or empty.", "url")
 
         Dim item As IPlayListItem = PlayListItemFactory.Create(url).First

@@ -10,7 +10,7 @@ Imports System.IO
 <Serializable> _
 Public Class DownloadTask
     Inherits ProgressDisplayingComponentBase
-    Implements IDownloadTask
+    Implements IDownloadTask, ISavableOperationProgress
 
     Private _dataReceiver As IMediaDataReceiver
     Private _fileName As String
@@ -35,6 +35,12 @@ Public Class DownloadTask
         ' reach OperationError.
         AddHandler _dataReceiver.DataIntegrityError, AddressOf _dataReceiver_DataIntegrityError
         AddHandler _dataReceiver.DataCorruptionError, AddressOf _dataReceiver_DataCorruptionError
+        AddHandler _dataReceiver.DownloadComplete, AddressOf _dataReceiver_DownloadComplete
+    End Sub
+
+    Private Sub _dataReceiver_DownloadComplete(ByVal sender As Object, ByVal e As EventArgs)
+        RaiseEvent DownloadCompleted(Me, EventArgs.Empty)
+        RaiseEvent OperationComplete(Me, EventArgs.Empty)
     End Sub
 
     Private Sub _dataReceiver_DataCorruptionError(ByVal sender As Object, _
@@ -55,6 +61,7 @@ Public Class DownloadTask
 
             RemoveHandler _dataReceiver.DataIntegrityError, AddressOf _dataReceiver_DataIntegrityError
             RemoveHandler _dataReceiver.DataCorruptionError, AddressOf _dataReceiver_DataCorruptionError
+            RemoveHandler _dataReceiver.DownloadComplete, AddressOf _dataReceiver_DownloadComplete
         End If
         MyBase.Dispose(disposing)
     End Sub
@@ -141,6 +148,7 @@ Public Class DownloadTask
 
     Public Sub StartSave(ByVal path As String) Implements Common.Interfaces.ISavableOperationProgress.StartSave
         Dim info As FileInfo = _dataReceiver.Save(path)
+        RaiseEvent SaveComplete(Me, EventArgs.Empty, info)
     End Sub
 
     Public ReadOnly Property SaveSupported As Boolean Implements Common.Interfaces.ISavableOperationProgress.SaveSupported
@@ -150,6 +158,52 @@ Public Class DownloadTask
     End Property
 
     Public Event SaveComplete(ByVal sender As Object, ByVal e As System.EventArgs, ByVal info As System.IO.FileInfo) Implements Common.Interfaces.ISavableOperationProgress.SaveComplete
+
+    Public ReadOnly Property Url As String Implements IDownloadTask.Url
+        Get
+            Return _controllerItem.Url
+        End Get
+    End Property
+
+    Public Property DisplayName As String Implements IDownloadTask.DisplayName
+        Get
+            Return _controllerItem.DisplayName
+        End Get
+        Set(value As String)
+            _controllerItem.DisplayName = value
+        End Set
+    End Property
+
+    Public ReadOnly Property Progress As Double Implements IDownloadTask.Progress, IOperationProgress.Progress
+        Get
+            Return PercentCompleted
+        End Get
+    End Property
+
+    Public ReadOnly Property Speed As Integer Implements IDownloadTask.Speed
+        Get
+            Return TransferSpeed
+        End Get
+    End Property
+
+    Public ReadOnly Property Size As Long Implements IDownloadTask.Size
+        Get
+            Return FileLength
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Writes the received movie to targetFileName and returns when it is written.
+    ''' </summary>
+    Public Sub SaveAs(targetFileName As String) Implements IDownloadTask.SaveAs
+        StartSave(targetFileName)
+    End Sub
+
+    Public Event DownloadCompleted As EventHandler Implements IDownloadTask.DownloadCompleted
+
+    Public Event OperationComplete As EventHandler Implements IOperationProgress.OperationComplete
+
+    Public Event [Error] As EventHandler(Of Common.UnhandledExceptionEventArgs) Implements IOperationProgress.Error
 
     ''' <summary>
     ''' Lets derived tasks reach the play list item the download was created for.

@@ -2,7 +2,7 @@ Imports TalvoMex.I264Player.Common.Interfaces
 Imports TalvoMex.I264Player.Common.Interfaces.Components
 Imports TalvoMex.I264Server.ClientInterfaces
 
-Interface IControllerPlayListItem
+Public Interface IControllerPlayListItem
    Inherits IPlayListItem
    ReadOnly Property IsTrialMode() As Boolean
    ReadOnly Property TrialModeParameters() As TrialModeParameters
@@ -11,6 +11,10 @@ Interface IControllerPlayListItem
    ReadOnly Property InitData() As Object
    ReadOnly Property MediaHostFactory() As IFactory(Of IMediaHost)
    ReadOnly Property StartPosition() As Double
+   ''' <summary>
+   ''' The file name offered when the item is downloaded.
+   ''' </summary>
+   ReadOnly Property ProposedFileName() As String
    ''' <summary>
    ''' Replaces the value that the read-only Url property returns.
    ''' </summary>

@@ -199,6 +199,12 @@ Friend MustInherit Class PlayListItemBase
         End Get
     End Property
 
+    Private ReadOnly Property ProposedFileName As String Implements IControllerPlayListItem.ProposedFileName
+        Get
+            Return Me.DisplayName
+        End Get
+    End Property
+
     Private ReadOnly Property StartPosition1 As Double Implements IControllerPlayListItem.StartPosition
         Get
             Return Me.StartPosition

@@ -3,9 +3,11 @@ Namespace Interfaces
     ''' SavePlayingItem returns this type, so a save in progress can be cancelled.
     ''' </summary>
     Public Interface ICancellableOperationProgress
-        Inherits IOperationProgress
+        Inherits IOperationProgress, IOperationController
 
-        Sub Cancel()
+        ReadOnly Property IsDataCorrupted() As Boolean
+
+        ReadOnly Property CancelSupported() As Boolean
     End Interface
 
 End Namespace

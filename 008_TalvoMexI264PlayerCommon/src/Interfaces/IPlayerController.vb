@@ -1,5 +1,10 @@
 Namespace Interfaces
     Public Interface IPlayerController
+        ''' <summary>
+        ''' Creates the player core and the advert and starts the service host; runs once after New.
+        ''' </summary>
+        Sub DelayedInitialization()
+
         Function GetPlayerCore() As Components.IPlayerCore
 
         Function GetDownloadSpeed() As Integer

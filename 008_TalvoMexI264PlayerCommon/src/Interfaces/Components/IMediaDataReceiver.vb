@@ -35,6 +35,33 @@ Namespace Interfaces.Components
 
         ReadOnly Property DownloadSpeed() As Integer
 
+        Event DataIntegrityError As EventHandler
+
+        Event DataCorruptionError As EventHandler
+
+        ReadOnly Property DataCorrupted() As Boolean
+
+        ''' <summary>
+        ''' Bytes received so far, counting blocks that are not complete yet.
+        ''' </summary>
+        ReadOnly Property WipReceivedData() As UInt64
+
+        ''' <summary>
+        ''' Bytes of the complete blocks received so far.
+        ''' </summary>
+        ReadOnly Property ReceivedData() As UInt64
+
+        ''' <summary>
+        ''' Stops receiving.
+        ''' </summary>
+        Sub Cancel()
+
+        ReadOnly Property SaveSupported() As Boolean
+
+        ''' <summary>
+        ''' Writes the whole media data to path.
+        ''' </summary>
+        Function Save(path As String) As IO.FileInfo
 
     End Interface
 End Namespace

@@ -20,6 +20,8 @@ Friend Class MedaReceiverWrapper
     ' ------------------------------------------------------------------------------------------------------------
     Private Shared ReadOnly BlockReceivedEvent As Object = New Object
     Private Shared ReadOnly DownloadCompleteEvent As Object = New Object
+    Private Shared ReadOnly DataIntegrityErrorEvent As Object = New Object
+    Private Shared ReadOnly DataCorruptionErrorEvent As Object = New Object
 
     ' Event used to invoke registered delegates.
     ' ------------------------------------------------------------------------------------------------------------
@@ -56,6 +58,30 @@ Friend Class MedaReceiverWrapper
             Me.RaiseEvent(DownloadCompleteEvent, e)
         End RaiseEvent
     End Event
+
+    Public Custom Event DataIntegrityError As EventHandler Implements IMediaDataReceiver.DataIntegrityError
+        AddHandler(value As EventHandler)
+            Me.AddHandler(DataIntegrityErrorEvent, value)
+        End AddHandler
+        RemoveHandler(value As EventHandler)
+            Me.RemoveHandler(DataIntegrityErrorEvent, value)
+        End RemoveHandler
+        RaiseEvent(sender As Object, e As EventArgs)
+            Me.RaiseEvent(DataIntegrityErrorEvent, e)
+        End RaiseEvent
+    End Event
+
+    Public Custom Event DataCorruptionError As EventHandler Implements IMediaDataReceiver.DataCorruptionError
+        AddHandler(value As EventHandler)
+            Me.AddHandler(DataCorruptionErrorEvent, value)
+        End AddHandler
+        RemoveHandler(value As EventHandler)
+            Me.RemoveHandler(DataCorruptionErrorEvent, value)
+        End RemoveHandler
+        RaiseEvent(sender As Object, e As EventArgs)
+            Me.RaiseEvent(DataCorruptionErrorEvent, e)
+        End RaiseEvent
+    End Event
 #End Region
 
 #Region "Constructors"
@@ -73,6 +99,8 @@ Friend Class MedaReceiverWrapper
         ' is remote. These subscriptions stay in place until Dispose removes them.
         AddHandler actualObject.BlockReceived, AddressOf OnBlockReceived
         AddHandler actualObject.DownloadComplete, AddressOf OnDownloadComplete
+        AddHandler actualObject.DataIntegrityError, AddressOf OnDataIntegrityError
+        AddHandler actualObject.DataCorruptionError, AddressOf OnDataCorruptionError
     End Sub
 #End Region
 
@@ -161,6 +189,46 @@ Friend Class MedaReceiverWrapper
         RaiseEvent DownloadComplete(Me, e)
     End Sub
 
+    Public Sub OnDataIntegrityError(sender As Object, e As EventArgs)
+        RaiseEvent DataIntegrityError(Me, e)
+    End Sub
+
+    Public Sub OnDataCorruptionError(sender As Object, e As EventArgs)
+        RaiseEvent DataCorruptionError(Me, e)
+    End Sub
+
+    Public ReadOnly Property DataCorrupted() As Boolean Implements IMediaDataReceiver.DataCorrupted
+        Get
+            Return Me.ActualObject.DataCorrupted
+        End Get
+    End Property
+
+    Public ReadOnly Property WipReceivedData() As UInt64 Implements IMediaDataReceiver.WipReceivedData
+        Get
+            Return Me.ActualObject.WipReceivedData
+        End Get
+    End Property
+
+    Public ReadOnly Property ReceivedData() As UInt64 Implements IMediaDataReceiver.ReceivedData
+        Get
+            Return Me.ActualObject.ReceivedData
+        End Get
+    End Property
+
+    Public Sub Cancel() Implements IMediaDataReceiver.Cancel
+        Me.ActualObject.Cancel()
+    End Sub
+
+    Public ReadOnly Property SaveSupported() As Boolean Implements IMediaDataReceiver.SaveSupported
+        Get
+            Return Me.ActualObject.SaveSupported
+        End Get
+    End Property
+
+    Public Function Save(path As String) As IO.FileInfo Implements IMediaDataReceiver.Save
+        Return Me.ActualObject.Save(path)
+    End Function
+
     ' Reads the bytes correponding to the given block index, and returns the number of bytes read.
     ' ------------------------------------------------------------------------------------------------------------
     Public Function ReadBlock(blockIndex As Integer, <Out()> buffer() As Byte, offset As Integer) As Integer Implements IMediaDataReceiver.ReadBlock
@@ -188,6 +256,8 @@ Friend Class MedaReceiverWrapper
                 ' constructor (same target and method), so the removal matches. If the first
                 ' removal throws, the second is skipped.
                 RemoveHandler Me.ActualObject.DownloadComplete, AddressOf OnDownloadComplete
+                RemoveHandler Me.ActualObject.DataIntegrityError, AddressOf OnDataIntegrityError
+                RemoveHandler Me.ActualObject.DataCorruptionError, AddressOf OnDataCorruptionError
 
             Catch ex As RemotingException
                 ' Swallow these exceptions as we could be calling the object through the appDomain is being removed already.

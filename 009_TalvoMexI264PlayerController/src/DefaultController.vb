@@ -261,7 +261,7 @@ Partial Public Class DefaultController
     End Sub
 
     Private Shared Function CreateReceiver(ByVal item As IControllerPlayListItem) As IMediaDataReceiver
-        Return RemotePlayerComponentFactory.CreateComponent(Of IMediaDataReceiver)(New MediaReceiverFactory(item.ReceiverType.AssemblyQualifiedName, _
+        Return RemotePlayerComponentFactory.CreateRemoteComponentByFactory(Of IMediaDataReceiver)(New MediaReceiverFactory(item.ReceiverType.AssemblyQualifiedName, _
                                                                                                             item.InitData))
     End Function
 
@@ -319,7 +319,7 @@ Partial Public Class DefaultController
 
             ' A factory supplied by the item takes precedence over the configured host type.
             If item.MediaHostFactory IsNot Nothing Then
-                _host = RemotePlayerComponentFactory.CreateComponent(Of IMediaHost)(item.MediaHostFactory)
+                _host = RemotePlayerComponentFactory.CreateRemoteComponentByFactory(Of IMediaHost)(item.MediaHostFactory)
             Else
                 _host = RemotePlayerComponentFactory.CreateComponent(Of IMediaHost)(Type.GetType(_config.MediaHostType))
             End If

@@ -14,6 +14,8 @@ Public Class DummyMediaReceiver
     ''' </summary>
     Public Event BlockReceived(ByVal sender As Object, ByVal e As BlockReceivedEventArgs) Implements IMediaDataReceiver.BlockReceived
     Public Event DownloadComplete(ByVal sender As Object, ByVal e As EventArgs) Implements IMediaDataReceiver.DownloadComplete
+    Public Event DataIntegrityError As EventHandler Implements IMediaDataReceiver.DataIntegrityError
+    Public Event DataCorruptionError As EventHandler Implements IMediaDataReceiver.DataCorruptionError
 
 
     Public ReadOnly Property BlockSize() As Integer Implements IMediaDataReceiver.BlockSize
@@ -74,6 +76,40 @@ Public Class DummyMediaReceiver
     ''' </summary>
     Public Function ReadBlock(ByVal blockIndex As Integer, ByVal buffer() As Byte, ByVal offset As Integer) As Integer Implements IMediaDataReceiver.ReadBlock
         Return Me.BlockSize
+    End Function
+
+    ''' <summary>
+    ''' There is no data: nothing is received, nothing is corrupted and nothing can be saved.
+    ''' </summary>
+    Public ReadOnly Property DataCorrupted() As Boolean Implements IMediaDataReceiver.DataCorrupted
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property WipReceivedData() As UInt64 Implements IMediaDataReceiver.WipReceivedData
+        Get
+            Return 0
+        End Get
+    End Property
+
+    Public ReadOnly Property ReceivedData() As UInt64 Implements IMediaDataReceiver.ReceivedData
+        Get
+            Return 0
+        End Get
+    End Property
+
+    Public Sub Cancel() Implements IMediaDataReceiver.Cancel
+    End Sub
+
+    Public ReadOnly Property SaveSupported() As Boolean Implements IMediaDataReceiver.SaveSupported
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public Function Save(ByVal path As String) As IO.FileInfo Implements IMediaDataReceiver.Save
+        Throw New NotSupportedException()
     End Function
 
     Public Function ReceiveBlock(ByVal blockIndex As Integer) As Boolean Implements IMediaDataReceiver.ReceiveBlock

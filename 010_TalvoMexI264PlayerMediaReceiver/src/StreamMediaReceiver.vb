@@ -34,6 +34,9 @@ Public Class StreamMediaReceiver
 
     Private Event BlockReceived(ByVal sender As Object, ByVal e As BlockReceivedEventArgs) Implements IMediaDataReceiver.BlockReceived
     Public Event DownloadComplete(ByVal sender As Object, ByVal e As EventArgs) Implements IMediaDataReceiver.DownloadComplete
+    ' A stream holds its data already: nothing is received, so none of these is raised.
+    Private Event DataIntegrityError As EventHandler Implements IMediaDataReceiver.DataIntegrityError
+    Private Event DataCorruptionError As EventHandler Implements IMediaDataReceiver.DataCorruptionError
 
 
     ''' <summary>
@@ -86,6 +89,41 @@ Public Class StreamMediaReceiver
             Return 1.0
         End Get
     End Property
+
+    Public ReadOnly Property DataCorrupted() As Boolean Implements IMediaDataReceiver.DataCorrupted
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property WipReceivedData() As UInt64 Implements IMediaDataReceiver.WipReceivedData
+        Get
+            Return CULng(FileLength)
+        End Get
+    End Property
+
+    Public ReadOnly Property ReceivedData() As UInt64 Implements IMediaDataReceiver.ReceivedData
+        Get
+            Return CULng(FileLength)
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Nothing is being received, so there is nothing to stop.
+    ''' </summary>
+    Public Sub Cancel() Implements IMediaDataReceiver.Cancel
+    End Sub
+
+    Public Overridable ReadOnly Property SaveSupported() As Boolean Implements IMediaDataReceiver.SaveSupported
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Function Save(ByVal path As String) As FileInfo Implements IMediaDataReceiver.Save
+        If Not SaveSupported Then Throw New NotSupportedException()
+        Return Me.SaveBlocks(path)
+    End Function
 
     Public Overridable Function GetBlockCompletionPercentage(ByVal blockIndex As Integer) As Double Implements IMediaDataReceiver.GetBlockCompletionPercentage
         Return 1.0

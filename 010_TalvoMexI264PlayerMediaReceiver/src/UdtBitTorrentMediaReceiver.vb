@@ -33,6 +33,8 @@ Public Class UdtBitTorrentMediaReceiver
 
     Public Event BlockReceived As EventHandler(Of BlockReceivedEventArgs) Implements IMediaDataReceiver.BlockReceived
     Public Event DownloadComplete As EventHandler Implements IMediaDataReceiver.DownloadComplete
+    Public Event DataIntegrityError As EventHandler Implements IMediaDataReceiver.DataIntegrityError
+    Public Event DataCorruptionError As EventHandler Implements IMediaDataReceiver.DataCorruptionError
 
     ''' <summary>
     ''' The torrents of every receiver in this process, for the engine info window.
@@ -128,7 +130,10 @@ Public Class UdtBitTorrentMediaReceiver
     End Sub
 
     Private Sub OnPieceHashed(sender As Object, e As PieceHashedEventArgs)
-        If Not e.HashPassed Then Return
+        If Not e.HashPassed Then
+            RaiseEvent DataIntegrityError(Me, EventArgs.Empty)
+            Return
+        End If
         RaiseEvent BlockReceived(Me, New BlockReceivedEventArgs(e.PieceIndex))
         If _manager.Complete Then RaiseEvent DownloadComplete(Me, EventArgs.Empty)
     End Sub
@@ -171,6 +176,38 @@ Public Class UdtBitTorrentMediaReceiver
 
     Public Function GetBlockCompletionPercentage(ByVal blockIndex As Integer) As Double Implements IMediaDataReceiver.GetBlockCompletionPercentage
         Return If(_manager.Bitfield(blockIndex), 1.0, 0.0)
+    End Function
+
+    Public ReadOnly Property DataCorrupted() As Boolean Implements IMediaDataReceiver.DataCorrupted
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property WipReceivedData() As UInt64 Implements IMediaDataReceiver.WipReceivedData
+        Get
+            Return CULng(_manager.Monitor.DataBytesDownloaded)
+        End Get
+    End Property
+
+    Public ReadOnly Property ReceivedData() As UInt64 Implements IMediaDataReceiver.ReceivedData
+        Get
+            Return CULng(Math.Min(FileLength, CLng(_manager.Bitfield.TrueCount) * BlockSize))
+        End Get
+    End Property
+
+    Public Sub Cancel() Implements IMediaDataReceiver.Cancel
+        _manager.Stop()
+    End Sub
+
+    Public ReadOnly Property SaveSupported() As Boolean Implements IMediaDataReceiver.SaveSupported
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Function Save(ByVal path As String) As IO.FileInfo Implements IMediaDataReceiver.Save
+        Return Me.SaveBlocks(path)
     End Function
 
     ''' <summary>

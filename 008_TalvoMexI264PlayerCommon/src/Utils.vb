@@ -256,6 +256,8 @@ Public NotInheritable Class Utils
     End Function
 
     Public Shared Function GetMainWindow() As IWin32Window
+        ' The window walk is user32's: elsewhere no main window is found, and dialogs have no owner.
+        If Not IsRunningOnWindows Then Return Nothing
 		Return MainWindowFinder.GetMainWindow()
     End Function
 

@@ -178,7 +178,11 @@ Friend Class ADWrapper
     Private Sub _playerCore_StateChanged(sender As Object, e As PlayerStateChangedEventArgs) Handles _playerCore.StateChanged
         If e.NewState = PlayerState.Stopping Then
             If _totalDuration <= 0 Then
-                _totalDuration = _playerCore.TotalDuration
+                ' A core that has already closed its engine can't tell the duration any more.
+                Try
+                    _totalDuration = _playerCore.TotalDuration
+                Catch ex As InvalidOperationException
+                End Try
             End If
         End If
     End Sub

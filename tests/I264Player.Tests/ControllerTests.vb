@@ -42,7 +42,7 @@ Public Class ControllerFixture
         _ui.Start()
         shown.WaitOne(30000)
 
-        Controller.DelayedInitialization()
+        Assert.True(Tasks.Task.Run(AddressOf Controller.DelayedInitialization).Wait(60000), "The service host did not start")
         Controller.GetPlayerCore().Initialize(container)
     End Sub
 

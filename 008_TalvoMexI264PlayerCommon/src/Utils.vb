@@ -137,8 +137,10 @@ Public NotInheritable Class Utils
         Utils.FillManagedProcessStartInfo(fileName, startInfo)
 
         ' Quoted so paths with spaces survive, since the file is started directly rather than
-        ' through the shell.
-        startInfo.FileName = String.Format("""{0}""", startInfo.FileName)
+        ' through the shell. Mono on other systems takes the name as the path itself.
+        If IsRunningOnWindows Then
+            startInfo.FileName = String.Format("""{0}""", startInfo.FileName)
+        End If
         startInfo.UseShellExecute = False
 
         If Not String.IsNullOrEmpty(arguments) Then
@@ -254,6 +256,8 @@ Public NotInheritable Class Utils
     End Function
 
     Public Shared Function GetMainWindow() As IWin32Window
+        ' The window walk is user32's: elsewhere no main window is found, and dialogs have no owner.
+        If Not IsRunningOnWindows Then Return Nothing
 		Return MainWindowFinder.GetMainWindow()
     End Function
 

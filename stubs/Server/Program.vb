@@ -1,8 +1,13 @@
 ' Stand-in for the product's content server, which can't be had here: a plain program listening on
 ' 127.0.0.1 that answers from a folder of movie files. It serves the catalogue's newest movies
-' (GET /latestMovies: a JSON array of {"Name", "Timestamp"}, newest first).
+' (GET /latestMovies: a JSON array of {"Name", "Timestamp"}, newest first) over HTTP and the
+' player's IClientServices over .NET Remoting TCP (see Catalogue.vb for what it answers).
 ' Start: mono bin/I264Server.exe [-folder <movie folder>] [-port <HTTP port>]
+'        [-servicePort <Remoting port>] [-servicePath <object path>]
 Imports System.Net
+Imports System.Runtime.Remoting
+Imports System.Runtime.Remoting.Channels
+Imports System.Runtime.Remoting.Channels.Tcp
 Imports System.Text
 Imports Newtonsoft.Json
 
@@ -10,10 +15,13 @@ Module Program
     Public Sub Main(ByVal args As String())
         Dim settings As New ServerSettings(args)
         Dim catalogue As New Catalogue(settings.Folder)
+        Dim channelProperties As New Hashtable From {{"port", settings.ServicePort}, {"bindTo", "127.0.0.1"}, {"machineName", "127.0.0.1"}}
+        ChannelServices.RegisterChannel(New TcpServerChannel(channelProperties, Nothing), False)
+        RemotingServices.Marshal(New ClientServices(settings.Folder), settings.ServicePath)
         Using listener As New HttpListener()
             listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", settings.Port))
             listener.Start()
-            Console.WriteLine("Listening on 127.0.0.1:{0}, movies from {1}", settings.Port, settings.Folder)
+            Console.WriteLine("Listening on 127.0.0.1:{0} and tcp://127.0.0.1:{1}/{2}, movies from {3}", settings.Port, settings.ServicePort, settings.ServicePath, settings.Folder)
             Do
                 Dim context As HttpListenerContext = listener.GetContext()
                 Try

@@ -33,6 +33,8 @@ Public Class UdtBitTorrentMediaReceiver
 
     Public Event BlockReceived As EventHandler(Of BlockReceivedEventArgs) Implements IMediaDataReceiver.BlockReceived
     Public Event DownloadComplete As EventHandler Implements IMediaDataReceiver.DownloadComplete
+    Public Event DataIntegrityError As EventHandler Implements IMediaDataReceiver.DataIntegrityError
+    Public Event DataCorruptionError As EventHandler Implements IMediaDataReceiver.DataCorruptionError
 
     ''' <summary>
     ''' The torrents of every receiver in this process, for the engine info window.
@@ -52,9 +54,13 @@ Public Class UdtBitTorrentMediaReceiver
             AddHandler diskWriter.DiskFull, Sub(sender, e) _log.ErrorFormat("{0} {1}", My.Resources.String_DiskFullMessage, e.Path)
             _cacheWriter = New CacheDiskWriter(New LoggingDiskWriter(diskWriter))
             _engine = New ClientEngine(New EngineSettings(), _cacheWriter) With {.PeerConnector = AddressOf ConnectPeer}
+            Dim config = ConfigurationManager.GetConfiguration(Of UdtBitTorrentConfiguration)()
+            UdtSocketManager.LocalPort = config.Port
+            UdtSocketManager.MaxPacketSize = config.MaxPacketSize
+            UdtSocketListenerManager.RegisterProcessor(New UdtSocketProcessor(AddressOf AcceptPeer))
+            UdtSocketListenerManager.Start()
             ApplyConfiguration()
             AddHandler ConfigurationManager.ConfigurationUpdated, Sub(sender, e) ApplyConfiguration()
-            UdtSocketListenerManager.RegisterProcessor(New UdtSocketProcessor(AddressOf AcceptPeer))
         End SyncLock
     End Sub
 
@@ -120,15 +126,23 @@ Public Class UdtBitTorrentMediaReceiver
         UseNatTraversalServer(data.NatTraversalServerAddress, data.NatTraversalServerPort)
 
         Dim trackers = If(data.TrackerAddresses, New String() {}).Select(Function(a) CType(New UdtTrackerClient(New Uri(a)), MonoTorrent.Client.Tracker.Tracker))
-        _manager = New TorrentManager(Torrent.Load(data.TorrentData), CacheManager.CacheDirectory, trackers)
-        AddHandler _manager.PieceHashed, AddressOf OnPieceHashed
-        _engine.Register(_manager)
-        Log.InfoFormat("Starting torrent {0}", _manager)
-        Threading.ThreadPool.QueueUserWorkItem(Sub() _manager.Start())
+        Dim manager As New TorrentManager(Torrent.Load(data.TorrentData), CacheManager.CacheDirectory, trackers)
+        AddHandler manager.PieceHashed, AddressOf OnPieceHashed
+        _engine.Register(manager)
+        _manager = manager
+        Log.InfoFormat("Starting torrent {0}", manager)
+        ' A movie found whole in the cache is complete as soon as its pieces are checked.
+        Threading.ThreadPool.QueueUserWorkItem(Sub()
+                                                   manager.Start()
+                                                   If manager.Complete Then RaiseEvent DownloadComplete(Me, EventArgs.Empty)
+                                               End Sub)
     End Sub
 
     Private Sub OnPieceHashed(sender As Object, e As PieceHashedEventArgs)
-        If Not e.HashPassed Then Return
+        If Not e.HashPassed Then
+            RaiseEvent DataIntegrityError(Me, EventArgs.Empty)
+            Return
+        End If
         RaiseEvent BlockReceived(Me, New BlockReceivedEventArgs(e.PieceIndex))
         If _manager.Complete Then RaiseEvent DownloadComplete(Me, EventArgs.Empty)
     End Sub
@@ -171,6 +185,38 @@ Public Class UdtBitTorrentMediaReceiver
 
     Public Function GetBlockCompletionPercentage(ByVal blockIndex As Integer) As Double Implements IMediaDataReceiver.GetBlockCompletionPercentage
         Return If(_manager.Bitfield(blockIndex), 1.0, 0.0)
+    End Function
+
+    Public ReadOnly Property DataCorrupted() As Boolean Implements IMediaDataReceiver.DataCorrupted
+        Get
+            Return False
+        End Get
+    End Property
+
+    Public ReadOnly Property WipReceivedData() As UInt64 Implements IMediaDataReceiver.WipReceivedData
+        Get
+            Return CULng(_manager.Monitor.DataBytesDownloaded)
+        End Get
+    End Property
+
+    Public ReadOnly Property ReceivedData() As UInt64 Implements IMediaDataReceiver.ReceivedData
+        Get
+            Return CULng(Math.Min(FileLength, CLng(_manager.Bitfield.TrueCount) * BlockSize))
+        End Get
+    End Property
+
+    Public Sub Cancel() Implements IMediaDataReceiver.Cancel
+        _manager.Stop()
+    End Sub
+
+    Public ReadOnly Property SaveSupported() As Boolean Implements IMediaDataReceiver.SaveSupported
+        Get
+            Return True
+        End Get
+    End Property
+
+    Public Function Save(ByVal path As String) As IO.FileInfo Implements IMediaDataReceiver.Save
+        Return Me.SaveBlocks(path)
     End Function
 
     ''' <summary>

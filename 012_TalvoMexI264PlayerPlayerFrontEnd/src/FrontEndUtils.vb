@@ -55,6 +55,9 @@ Friend NotInheritable Class FrontEndUtils
     '''  To get extended error information, call <see cref="Marshal.GetLastWin32Error" />.
     ''' </returns>
     Public Shared Function ToggleScreenSaverEnable(ByVal isEnabled As Boolean) As Boolean
+        ' Both calls are Windows API; elsewhere nothing is changed.
+        If Not Utils.IsRunningOnWindows Then Return False
+
         ' The Win32 call takes the flag as an integer, not a Boolean.
         Dim boolParam As Integer = If(isEnabled, 1, 0) '' Convert to an integer value
 

@@ -137,7 +137,7 @@ Partial Public Class ImageButton
         End Get
     End Property
 
-    Private Sub ICustomPaint_Paint(ByVal g As System.Drawing.Graphics, ByVal location As System.Drawing.Point, ByVal clipRectangle As System.Drawing.Rectangle) Implements ICustomPaint.Paint
+    Private Sub CustomPaint(ByVal g As System.Drawing.Graphics, ByVal location As System.Drawing.Point, ByVal clipRectangle As System.Drawing.Rectangle) Implements ICustomPaint.Paint
         If _image Is Nothing Then
             ' With no image the clip area is filled with ForeColor.
             g.FillRectangle(ResPool.GetSolidBrush(Me.ForeColor), clipRectangle)

@@ -30,6 +30,8 @@ Friend Class PlayerWindowServices
     Private WithEvents _containerWindow As VideoContainerWindow
 
     Private Sub SendNcMessage(ByVal ht As UInt32)
+        ' Only Windows has the system move and size loop this starts; elsewhere nothing is done.
+        If Not Utils.IsRunningOnWindows Then Return
         ' Capture must be released first, or the control that got the button press keeps the
         ' mouse and the posted non-client press cannot start the system move or size loop.
         NativeMethods.ReleaseCapture()
@@ -38,11 +40,21 @@ Friend Class PlayerWindowServices
         Dim window = New HandleRef(_window, _window.Handle)
         ' Posting a non-client button press with a hit-test code makes Windows act as if the
         ' user pressed that part of the frame, e.g. HTCAPTION starts a window drag.
-        NativeMethods.PostMessage(window, CUInt(NativeMessages.WM_NCLBUTTONDOWN), New IntPtr(ht), New IntPtr(pos.X Or (CShort(pos.Y) << 0)))
+        NativeMethods.PostMessage(window, CUInt(NativeMessages.WM_NCLBUTTONDOWN), New IntPtr(ht), New IntPtr(pos.X Or (CShort(pos.Y) << 16)))
     End Sub
 
     Public Sub StartMove() Implements IApplicationWindow.StartMove
         SendNcMessage(NativeConstants.HTCAPTION)
+    End Sub
+
+    Public Sub StartResize(ByVal position As ResizePosition) Implements IApplicationWindow.StartResize
+        ' The frame's hit-test codes in the order of ResizePosition's members.
+        Dim codes As UInt32() = {NativeConstants.HTTOP, NativeConstants.HTBOTTOM, NativeConstants.HTRIGHT, NativeConstants.HTLEFT, NativeConstants.HTTOPRIGHT, NativeConstants.HTTOPLEFT, NativeConstants.HTBOTTOMRIGHT, NativeConstants.HTBOTTOMLEFT}
+        SendNcMessage(codes(position))
+    End Sub
+
+    Public Sub Close() Implements IApplicationWindow.Close
+        _window.BeginInvoke(New MethodInvoker(AddressOf _window.Close))
     End Sub
 
     Public ReadOnly Property ContainerWindow() As VideoContainerWindow
@@ -60,7 +72,7 @@ Friend Class PlayerWindowServices
 
     Public ReadOnly Property IsMaximized() As Boolean Implements IApplicationWindow.IsMaximized
         Get
-            Return (_window.WindowState = FormWindowState.Normal)
+            Return (_window.WindowState = FormWindowState.Maximized)
         End Get
     End Property
 
@@ -196,7 +208,8 @@ Friend Class PlayerWindowServices
             wParam = wParam Or NativeConstants.MK_SHIFT
         End If
         ' lParam holds x in the low word and y in the high word, e.g. x = 20, y = 30 gives
-        ' &H1E0014. PostMessage does not wait for the plugin to handle it.
+        ' &H1E0014. PostMessage does not wait for the plugin to handle it. Only Windows has it.
+        If Not Utils.IsRunningOnWindows Then Return
         NativeMethods.PostMessage(_window.SilverlightWindowHandle, msg, New IntPtr(wParam), New IntPtr(x + xOffset Or ((y + yOffset) << 16)))
     End Sub
 
@@ -262,7 +275,7 @@ Friend Class PlayerWindowServices
     ''' <summary>
     ''' Width in pixels of the band along each edge that shows a resize cursor.
     ''' </summary>
-    Property ResizeHandleRegionSize As Integer = 10
+    Property ResizeHandleRegionSize As Integer = 10 Implements IApplicationWindow.ResizeHandleRegionSize
 
     Private Sub OnUpdateResizeHandle(ByVal sender As Object, ByVal e As MouseEventArgs)
         Dim pos = _containerWindow.PointToClient(System.Windows.Forms.Control.MousePosition)
@@ -315,7 +328,7 @@ Friend Class PlayerWindowServices
     End Sub
 
     Private _showResizeHandle As Boolean
-    Property ShowResizeHandle() As Boolean
+    Property ShowResizeHandle() As Boolean Implements IApplicationWindow.ShowResizeHandle
         Get
             Return _showResizeHandle
         End Get

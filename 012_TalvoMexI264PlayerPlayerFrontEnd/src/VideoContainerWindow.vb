@@ -138,7 +138,8 @@ Public Class VideoContainerWindow
     End Sub
 
     Friend Sub SetZOrder()
-        If Not Me.Visible Then Return
+        ' SetWindowPos is Windows API; elsewhere the z-order is left as it is.
+        If Not Me.Visible OrElse Not Utils.IsRunningOnWindows Then Return
 
         ' A VB Static local keeps its value across calls. This guard stops re-entry while
         ' SetWindowPos is running.

@@ -19,7 +19,7 @@ Class DownloadTaskInterop
         _inner = inner
     End Sub
 
-    Public Event DownloadCompleted As EventHandler
+    Public Event DownloadCompleted As EventHandler Implements IDownloadTaskInterop.DownloadCompleted
 
     Public ReadOnly Property Inner() As IDownloadTask
         Get

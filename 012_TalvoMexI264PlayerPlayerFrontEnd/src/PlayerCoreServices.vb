@@ -75,7 +75,7 @@ Friend Class PlayerCoreServices
 		_window.BeginInvoke(DirectCast(AddressOf CreateVideoContainer, MethodInvoker))
 	End Sub
 
-	Public Sub SetVideoAreaMargin(ByVal left As Integer, ByVal top As Integer, ByVal right As Integer, ByVal bottom As Integer)
+	Public Sub SetVideoAreaMargin(ByVal left As Integer, ByVal top As Integer, ByVal right As Integer, ByVal bottom As Integer) Implements IPlayerCore.SetVideoAreaMargin
 		' Negative margins are clamped to 0. For example, (-5, 10, 0, -1) is stored as (0, 10,
 		' 0, 0).
 		left = Math.Max(0, left)

@@ -4,6 +4,7 @@ Imports TalvoMex.I264Player.Silverlight.Hosting
 Imports TalvoMex.I264Player.Silverlight.InteropContracts.Host
 Imports TalvoMex.I264Player.Silverlight.InteropContracts.Structures
 Imports Point = System.Drawing.Point
+Imports Size = System.Drawing.Size
 Imports TalvoMex.I264Player.Common.Configuration
 Friend Class PlayerWindowServices
     Inherits DispatchObjectImplementerBase

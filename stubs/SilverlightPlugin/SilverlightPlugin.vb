@@ -11,7 +11,7 @@ Imports TalvoMex.I264Player.Silverlight.InteropContracts.Silverlight
 Public Class SilverlightPlugin
     Inherits Control
 
-    Private ReadOnly _serviceConsumer As New ServiceConsumer()
+    Private ReadOnly _serviceConsumer As New ServiceConsumerObject()
     Private ReadOnly _serviceConsumerDispatch As New DispatchObject(_serviceConsumer)
 
     ''' <summary>
@@ -44,7 +44,7 @@ Public Class SilverlightPlugin
         BeginInvoke(New MethodInvoker(Sub() RaiseEvent DownloadUrl(Me, "http://HOSTSERVICE/SERVICE_CONSUMER_READY")))
     End Sub
 
-    Private Class ServiceConsumer
+    Private Class ServiceConsumerObject
         Inherits DispatchObjectImplementerBase
         Implements IServiceConsumer
 

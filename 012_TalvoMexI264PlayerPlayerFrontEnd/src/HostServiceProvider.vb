@@ -4,7 +4,7 @@ Imports TalvoMex.I264Player.Silverlight.InteropContracts.Host
 
 ''' <summary>
 ''' The provider handed to the GUI: it answers each service by the name of its contract interface,
-''' made on the first request and kept, in a DispatchObject through which the GUI calls it by name.
+''' made on the first request and kept; the GUI calls it by name through its DispatchObject.
 ''' </summary>
 Friend Class HostServiceProvider
     Inherits DispatchObjectImplementerBase
@@ -12,7 +12,7 @@ Friend Class HostServiceProvider
 
     Private ReadOnly _window As SilverlightFrontEndWindow
     Private ReadOnly _controller As IPlayerController
-    Private ReadOnly _services As New Dictionary(Of String, DispatchObject)
+    Private ReadOnly _services As New Dictionary(Of String, DispatchObjectImplementerBase)
 
     Public Sub New(ByVal window As SilverlightFrontEndWindow, ByVal controller As IPlayerController)
         _window = window
@@ -21,9 +21,9 @@ Friend Class HostServiceProvider
 
     Public Function GetService(ByVal serviceName As String) As IComDispatchWrapper Implements IHostServiceProvider.GetService
         SyncLock _services
-            Dim service As DispatchObject = Nothing
+            Dim service As DispatchObjectImplementerBase = Nothing
             If Not _services.TryGetValue(serviceName, service) Then
-                service = New DispatchObject(CreateService(serviceName))
+                service = CreateService(serviceName)
                 _services.Add(serviceName, service)
             End If
             Return service

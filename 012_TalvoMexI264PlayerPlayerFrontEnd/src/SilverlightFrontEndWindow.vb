@@ -57,7 +57,7 @@ Public Class SilverlightFrontEndWindow
         If url <> SERVICE_CONSUMER_READY_URL Then Return
 
         Using consumer As New ScriptObject(silverlightControl.ServiceConsumer.GetPointer(), False, SynchronizationContext.Current, Thread.CurrentThread.ManagedThreadId)
-            consumer.Invoke("SetServiceProvider", New DispatchObject(_serviceProvider))
+            consumer.Invoke("SetServiceProvider", _serviceProvider)
         End Using
     End Sub
 

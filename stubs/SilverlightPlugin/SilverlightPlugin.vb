@@ -12,7 +12,6 @@ Public Class SilverlightPlugin
     Inherits Control
 
     Private ReadOnly _serviceConsumer As New ServiceConsumerObject()
-    Private ReadOnly _serviceConsumerDispatch As New DispatchObject(_serviceConsumer)
 
     ''' <summary>
     ''' Raised for each address the content requests through its host.
@@ -24,7 +23,7 @@ Public Class SilverlightPlugin
     ''' </summary>
     Public ReadOnly Property ServiceConsumer() As IComDispatchWrapper
         Get
-            Return _serviceConsumerDispatch
+            Return _serviceConsumer
         End Get
     End Property
 

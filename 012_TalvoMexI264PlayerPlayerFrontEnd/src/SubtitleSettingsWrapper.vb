@@ -208,4 +208,13 @@ Friend Class SubtitleSettingsWrapper
     Public Sub ResetToDefault() Implements ISubtitleSettings.ResetToDefault
         _inner.ResetToDefault()
     End Sub
+
+    ''' <summary>
+    ''' Script reaches no event through the wrapper; the settings object raises its own.
+    ''' </summary>
+    Public Event PropertyChanged As EventHandler Implements ISubtitleSettings.PropertyChanged
+
+    Public Function GetAlignmentValue() As Integer Implements ISubtitleSettings.GetAlignmentValue
+        Return _inner.GetAlignmentValue()
+    End Function
 End Class

@@ -40,7 +40,7 @@ Public Enum PlayerState
     IdleFullScreen = OpeningAD
     PlayingFullScreen = PlayingAD
     Closed = Stopped
-    Close = Stopped
+    Close = Disposed
     Stopping = Stopped
     Ended = Stopped
     Closing = Disposed

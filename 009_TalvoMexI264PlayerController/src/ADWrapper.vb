@@ -178,7 +178,12 @@ Friend Class ADWrapper
     Private Sub _playerCore_StateChanged(sender As Object, e As PlayerStateChangedEventArgs) Handles _playerCore.StateChanged
         If e.NewState = PlayerState.Stopping Then
             If _totalDuration <= 0 Then
-                _totalDuration = _playerCore.TotalDuration
+                ' Stopping is the stopped state here, raised once the engine has gone, which then
+                ' has no duration to give.
+                Try
+                    _totalDuration = _playerCore.TotalDuration
+                Catch ex As InvalidOperationException
+                End Try
             End If
         End If
     End Sub

@@ -97,7 +97,10 @@ Public Class LocalFileSystemServices
 
     Public Sub OpenFileContainingFolder(ByVal fileName As String) Implements ILocalFileSystemServices.OpenFileContainingFolder
         fileName = Path.GetFullPath(fileName)
-        If File.Exists(fileName) Then
+        If Not Utils.IsRunningOnWindows Then
+            ' Explorer is a Windows program; elsewhere the folder is opened as the desktop opens it.
+            Process.Start(Path.GetDirectoryName(fileName))
+        ElseIf File.Exists(fileName) Then
             Process.Start("explorer", String.Format("/select,""{0}""", fileName))
         Else
             Process.Start("explorer", String.Format("""{0}""", Path.GetDirectoryName(fileName)))

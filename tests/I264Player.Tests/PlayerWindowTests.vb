@@ -2,9 +2,11 @@ Imports System.Drawing
 Imports System.Threading
 Imports System.Windows.Forms
 Imports ICSharpCode.SharpZipLib.Zip
+Imports Microsoft.VisualBasic.ApplicationServices
 Imports Xunit.Abstractions
 Imports Xunit.Sdk
 Imports TalvoMex.I264Player.Common.Configuration
+Imports TalvoMex.I264Player.Controller
 Imports TalvoMex.I264Player.PlayerFrontEnd
 Imports TalvoMex.I264Player.Silverlight.Hosting
 
@@ -17,56 +19,37 @@ Public Class PlayerCollection
 End Class
 
 ''' <summary>
-''' The player started as `mono I264Player.exe` starts it, in an application domain of this process
-''' (its entry assembly is the player's), on a thread of its own.
+''' The player made as its start makes it (DefaultController, DelayedInitialization, the main window
+''' initialized with the controller), its window run on a thread of its own.
 ''' </summary>
 Public Class Player
     Implements IDisposable
 
-    Public ReadOnly Thread As Thread
-    Public ReadOnly Gui As GuiProbe
-    Private ReadOnly _domain As AppDomain
+    Public Controller As DefaultController
+    Public Window As SilverlightFrontEndWindow
+    Public ReadOnly UiThread As Thread
     Private ReadOnly _windowManager As Process = Process.Start(New ProcessStartInfo("evilwm") With {.UseShellExecute = False})
 
     Public Sub New()
-        Dim bin = AppDomain.CurrentDomain.BaseDirectory
-        Dim domain = AppDomain.CreateDomain("player", Nothing, New AppDomainSetup With {.ApplicationBase = bin, .ConfigurationFile = Path.Combine(bin, "I264Player.exe.config")})
-        _domain = domain
-        Thread = New Thread(Sub() domain.ExecuteAssembly(Path.Combine(bin, "I264Player.exe")))
-        Thread.SetApartmentState(ApartmentState.STA)
-        Thread.Start()
-        Gui = CType(domain.CreateInstanceAndUnwrap(GetType(GuiProbe).Assembly.FullName, GetType(GuiProbe).FullName), GuiProbe)
-        WaitFor(AddressOf Gui.HasProvider, "the GUI's stand-in to be handed the provider")
+        Dim created As New ManualResetEventSlim()
+        UiThread = New Thread(
+            Sub()
+                Controller = New DefaultController()
+                Controller.DelayedInitialization()
+                Window = New SilverlightFrontEndWindow()
+                Window.Initialize(Controller)
+                created.Set()
+                Application.Run(Window)
+            End Sub)
+        UiThread.SetApartmentState(ApartmentState.STA)
+        UiThread.Start()
+        Assert.True(created.Wait(60000), "The window was not made.")
+        WaitFor(Function() Plugin.ServiceProvider IsNot Nothing, "the GUI's stand-in to be handed the provider")
     End Sub
 
     Public Shared Sub WaitFor(ByVal condition As Func(Of Boolean), ByVal what As String)
         Assert.True(SpinWait.SpinUntil(condition, 60000), "Timed out waiting for " & what)
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        If Thread.IsAlive Then Gui.CallService("IApplicationWindow", "Close")
-        Thread.Join(60000)
-        AppDomain.Unload(_domain)
-        ServiceHostFixture.StopHosts()
-        If Not _windowManager.HasExited Then _windowManager.Kill()
-    End Sub
-End Class
-
-''' <summary>
-''' Works in the player's domain as the GUI does: it takes the services from the provider the
-''' plug-in's stand-in received and calls their members by name through IDispatch. What it reads
-''' of the window it reads on the window's thread.
-''' </summary>
-Public Class GuiProbe
-    Inherits MarshalByRefObject
-
-    Private ReadOnly _nextInstances As New GuiObserver()
-
-    Private ReadOnly Property Window() As SilverlightFrontEndWindow
-        Get
-            Return Application.OpenForms.OfType(Of SilverlightFrontEndWindow)().FirstOrDefault()
-        End Get
-    End Property
 
     Private ReadOnly Property Plugin() As SilverlightPlugin.SilverlightPlugin
         Get
@@ -74,50 +57,42 @@ Public Class GuiProbe
         End Get
     End Property
 
-    Public Function HasProvider() As Boolean
-        Return Window IsNot Nothing AndAlso Plugin.ServiceProvider IsNot Nothing
+    ''' <summary>
+    ''' Runs on the window's thread. The calls as the GUI's go there too: Mono's
+    ''' WindowsFormsSynchronizationContext sends to the first UI thread of the process, which in
+    ''' a test run is another test's, ended.
+    ''' </summary>
+    Public Function OnUi(Of T)(ByVal f As Func(Of T)) As T
+        Return CType(Window.Invoke(f), T)
     End Function
 
-    Private Function Service(ByVal name As String) As ScriptObject
-        Dim provider As ScriptObject = Nothing
-        ScriptObject.TryUnwrapTypedObject(Plugin.ServiceProvider, provider)
-        Return CType(provider.Invoke("GetService", name), ScriptObject)
-    End Function
-
+    ''' <summary>
+    ''' Calls a member of a service as the GUI does: the service taken by name from the provider
+    ''' the plug-in's stand-in received, the member called by name through IDispatch.
+    ''' </summary>
     Public Function CallService(ByVal name As String, ByVal member As String, ByVal ParamArray args As Object()) As Object
-        Return Service(name).Invoke(member, args)
-    End Function
-
-    Public Sub SubscribeToNextInstances()
-        CType(Service("IMiscServices").Invoke("GetStartupNextInstanceObservable"), ScriptObject).Invoke("Subscribe", _nextInstances)
-    End Sub
-
-    Public Function NextInstances() As String()
-        Return _nextInstances.Received.ToArray()
-    End Function
-
-    Private Function OnWindow(Of T)(ByVal read As Func(Of SilverlightFrontEndWindow, T)) As T
-        Return CType(Window.Invoke(read, Window), T)
-    End Function
-
-    Public Function IsTopMost() As Boolean
-        Return OnWindow(Function(w) w.TopMost)
-    End Function
-
-    Public Function Size() As Size
-        Return OnWindow(Function(w) w.Size)
+        Return OnUi(Function()
+                        Dim provider As ScriptObject = Nothing
+                        ScriptObject.TryUnwrapTypedObject(Plugin.ServiceProvider, provider)
+                        Return CType(provider.Invoke("GetService", name), ScriptObject).Invoke(member, args)
+                    End Function)
     End Function
 
     ''' <summary>
     ''' The video container's bounds in the window, or an empty rectangle while it is hidden.
     ''' </summary>
     Public Function VideoArea() As Rectangle
-        Return OnWindow(Function(w) If(w.PlayerCoreServices.ContainerWindow.Visible, w.RectangleToClient(w.PlayerCoreServices.ContainerWindow.Bounds), Rectangle.Empty))
+        Dim container = Window.PlayerCoreServices.ContainerWindow
+        Return OnUi(Function() If(container.Visible, Window.RectangleToClient(container.Bounds), Rectangle.Empty))
     End Function
 
-    Public Function IsInWindow(ByVal point As Point) As Boolean
-        Return OnWindow(Function(w) w.Region.IsVisible(point))
-    End Function
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If UiThread.IsAlive Then CallService("IApplicationWindow", "Close")
+        UiThread.Join(60000)
+        Controller.Dispose()
+        ServiceHostFixture.StopHosts()
+        If Not _windowManager.HasExited Then _windowManager.Kill()
+    End Sub
 End Class
 
 ''' <summary>
@@ -151,44 +126,45 @@ Public Class CloseLastOrderer
     End Function
 End Class
 
+''' <summary>
+''' The test acts as the GUI, through the provider the plug-in's stand-in received.
+''' </summary>
 <Collection("Player")>
 <TestCaseOrderer("TalvoMex.I264Player.Tests.CloseLastOrderer", "I264Player.Tests")>
 Public Class PlayerTests
     Implements IClassFixture(Of Player)
 
     Private ReadOnly _player As Player
-    Private ReadOnly _gui As GuiProbe
 
     Public Sub New(ByVal player As Player)
         _player = player
-        _gui = player.Gui
     End Sub
 
     <Fact>
     Public Sub StartsTheServiceHostAndAnswersTheGuiByName()
         Assert.NotEmpty(ServiceHostFixture.HostProcessIds())
-        Assert.Equal(False, _gui.CallService("IPlayerCore", "get_IsInTrialMode"))
-        Assert.Equal(False, _gui.CallService("IApplicationWindow", "get_IsTopMost"))
-        _gui.CallService("ISettingManager", "Save")
+        Assert.Equal(False, _player.CallService("IPlayerCore", "get_IsInTrialMode"))
+        Assert.Equal(False, _player.CallService("IApplicationWindow", "get_IsTopMost"))
+        _player.CallService("ISettingManager", "Save")
     End Sub
 
     <Fact>
     Public Sub WindowFollowsTheGui()
-        _gui.CallService("IApplicationWindow", "ToggleMaximized")
-        Player.WaitFor(Function() CBool(_gui.CallService("IApplicationWindow", "get_IsMaximized")), "the window to be maximised")
-        _gui.CallService("IApplicationWindow", "ToggleMaximized")
-        Player.WaitFor(Function() Not CBool(_gui.CallService("IApplicationWindow", "get_IsMaximized")), "the window to be restored")
+        _player.CallService("IApplicationWindow", "ToggleMaximized")
+        Player.WaitFor(Function() CBool(_player.CallService("IApplicationWindow", "get_IsMaximized")), "the window to be maximised")
+        _player.CallService("IApplicationWindow", "ToggleMaximized")
+        Player.WaitFor(Function() Not CBool(_player.CallService("IApplicationWindow", "get_IsMaximized")), "the window to be restored")
 
-        _gui.CallService("IApplicationWindow", "ToggleTopMost")
-        Assert.True(_gui.IsTopMost())
-        _gui.CallService("IApplicationWindow", "ToggleTopMost")
-        Assert.False(_gui.IsTopMost())
+        _player.CallService("IApplicationWindow", "ToggleTopMost")
+        Assert.True(_player.OnUi(Function() _player.Window.TopMost))
+        _player.CallService("IApplicationWindow", "ToggleTopMost")
+        Assert.False(_player.OnUi(Function() _player.Window.TopMost))
 
-        _gui.CallService("IApplicationWindow", "SetWindowSize", 640.0R, 360.0R)
-        Player.WaitFor(Function() _gui.Size() = New Size(640, 360), "the window's new size")
+        _player.CallService("IApplicationWindow", "SetWindowSize", 640.0R, 360.0R)
+        Player.WaitFor(Function() _player.OnUi(Function() _player.Window.Size) = New Size(640, 360), "the window's new size")
 
-        _gui.CallService("IApplicationWindow", "SetCursorVisible", False)
-        _gui.CallService("IApplicationWindow", "SetCursorVisible", True)
+        _player.CallService("IApplicationWindow", "SetCursorVisible", False)
+        _player.CallService("IApplicationWindow", "SetCursorVisible", True)
     End Sub
 
     ''' <summary>
@@ -197,20 +173,22 @@ Public Class PlayerTests
     <Fact>
     Public Sub RegionOverTheVideoStaysInTheWindow()
         Dim clip = Path.Combine(Path.GetTempPath(), "i264player-region-" & Guid.NewGuid().ToString("N") & ".avi")
-        Using ffmpeg = Process.Start(New ProcessStartInfo("ffmpeg", "-v error -f lavfi -i testsrc=size=160x120:rate=25:duration=3 -c:v mpeg4 """ & clip & """") With {.UseShellExecute = False})
+        Using ffmpeg = Process.Start(New ProcessStartInfo("ffmpeg", "-v error -f lavfi -i testsrc=size=160x120:rate=25:duration=10 -c:v mpeg4 """ & clip & """") With {.UseShellExecute = False})
             ffmpeg.WaitForExit(60000)
         End Using
         Try
-            _gui.CallService("IPlayerCore", "PlayUrl", "i264-local:///" & clip)
-            Player.WaitFor(Function() Not _gui.VideoArea().IsEmpty, "the video container")
-            Dim video = _gui.VideoArea()
+            _player.CallService("IPlayerCore", "PlayUrl", "i264-local:///" & clip)
+            Player.WaitFor(Function() CDbl(_player.CallService("IPlayerCore", "get_Position")) > 1, "the clip to play")
+            Player.WaitFor(Function() Not _player.VideoArea().IsEmpty, "the video container")
+            Dim video = _player.VideoArea()
+            Dim inWindow = Function(p As Point) _player.OnUi(Function() _player.Window.Region.IsVisible(p))
 
-            _gui.CallService("IApplicationWindow", "AddRegion", video.X + 20.0R, video.Y + 20.0R, 40.0R, 30.0R)
+            _player.CallService("IApplicationWindow", "AddRegion", video.X + 20.0R, video.Y + 20.0R, 40.0R, 30.0R)
 
-            Player.WaitFor(Function() _gui.IsInWindow(New Point(video.X + 30, video.Y + 30)), "the region to be in the window")
-            Assert.False(_gui.IsInWindow(New Point(video.X + 70, video.Y + 30)))
-            _gui.CallService("IPlayerCore", "Stop")
-            Player.WaitFor(Function() _gui.VideoArea().IsEmpty, "the video container to hide")
+            Player.WaitFor(Function() inWindow(New Point(video.X + 30, video.Y + 30)), "the region to be in the window")
+            Assert.False(inWindow(New Point(video.X + 70, video.Y + 30)))
+            _player.CallService("IPlayerCore", "Stop")
+            Player.WaitFor(Function() _player.VideoArea().IsEmpty, "the video container to hide")
         Finally
             File.Delete(clip)
         End Try
@@ -219,15 +197,15 @@ Public Class PlayerTests
     <Fact>
     Public Sub FileExistsAnswersBothWays()
         Dim existing = GetType(PlayerTests).Assembly.Location
-        Assert.Equal(True, _gui.CallService("ILocalFileSystemServices", "FileExists", existing))
-        Assert.Equal(False, _gui.CallService("ILocalFileSystemServices", "FileExists", existing & ".missing"))
+        Assert.Equal(True, _player.CallService("ILocalFileSystemServices", "FileExists", existing))
+        Assert.Equal(False, _player.CallService("ILocalFileSystemServices", "FileExists", existing & ".missing"))
     End Sub
 
     <Fact>
     Public Sub ReportedErrorIsZippedWithItsMessage()
         Dim message = "GUI failure " & Guid.NewGuid().ToString("N")
 
-        _gui.CallService("IErrorReporter", "ReportError", message)
+        _player.CallService("IErrorReporter", "ReportError", message)
 
         Dim report = Directory.GetFiles(Path.Combine(ConfigurationManager.ProfileDirectory, "errorReports"), "*.zip").OrderBy(Function(f) File.GetLastWriteTimeUtc(f)).Last()
         Using zip As New ZipFile(report), reader As New StreamReader(zip.GetInputStream(zip.GetEntry("information.txt")))
@@ -236,36 +214,76 @@ Public Class PlayerTests
         File.Delete(report)
     End Sub
 
+    ''' <summary>
+    ''' The player's start hands a second start's command line to the controller, on the window's
+    ''' thread.
+    ''' </summary>
     <Fact>
-    Public Sub SecondStartHandsItsCommandLineToTheGui()
-        _gui.SubscribeToNextInstances()
+    Public Sub SecondStartsCommandLineReachesTheGui()
+        Dim observer As New GuiObserver()
+        _player.OnUi(Function()
+                         Dim observable = CType(_player.CallService("IMiscServices", "GetStartupNextInstanceObservable"), ScriptObject)
+                         observable.Invoke("Subscribe", observer)
+                         _player.Controller.OnStartupNextInstance(New StartupNextInstanceEventArgs(New ObjectModel.ReadOnlyCollection(Of String)({"i264-local:///a.movie", "-showLatest"}), True))
+                         Return True
+                     End Function)
 
-        Using second = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Player.exe") & """ i264-local:///a.movie -showLatest") With {.UseShellExecute = False})
-            Assert.True(second.WaitForExit(60000), "The second start did not leave.")
-            Assert.Equal(0, second.ExitCode)
-        End Using
-
-        Player.WaitFor(Function() _gui.NextInstances().Length > 0, "the command line")
-        Assert.Equal({"[""i264-local:///a.movie"",""-showLatest""]"}, _gui.NextInstances())
+        Assert.Equal({"[""i264-local:///a.movie"",""-showLatest""]"}, observer.Received)
     End Sub
 
     <Fact>
     Public Sub SavedSettingIsInTheConfigurationFile()
         Try
-            _gui.CallService("INetworkSettings", "set_DownloadSpeedLimitKBPS", 123.0R)
-            _gui.CallService("ISettingManager", "Save")
+            _player.CallService("INetworkSettings", "set_DownloadSpeedLimitKBPS", 123.0R)
+            _player.CallService("ISettingManager", "Save")
 
             Assert.Contains("""maxDownloadKBPS"": 123", File.ReadAllText(Path.Combine(ConfigurationManager.ProfileDirectory, "i264player.config")))
         Finally
-            _gui.CallService("INetworkSettings", "set_DownloadSpeedLimitKBPS", 0.0R)
-            _gui.CallService("ISettingManager", "Save")
+            _player.CallService("INetworkSettings", "set_DownloadSpeedLimitKBPS", 0.0R)
+            _player.CallService("ISettingManager", "Save")
         End Try
     End Sub
 
     <Fact>
     Public Sub ClosingTheWindowEndsThePlayer()
-        _gui.CallService("IApplicationWindow", "Close")
+        _player.CallService("IApplicationWindow", "Close")
 
-        Assert.True(_player.Thread.Join(60000), "The player did not end.")
+        Assert.True(_player.UiThread.Join(60000), "The player did not end.")
+        Assert.Equal(Common.PlayerState.Disposed, _player.Controller.GetPlayerCore().State)
+    End Sub
+End Class
+
+''' <summary>
+''' The player run as `mono bin/I264Player.exe`.
+''' </summary>
+<Collection("Player")>
+Public Class PlayerProgramTests
+
+    Private Shared Function StartPlayer(ByVal arguments As String) As Process
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Player.exe") & """ " & arguments) With {.UseShellExecute = False})
+    End Function
+
+    <Fact>
+    Public Sub StartsTheServiceHostAndASecondStartHandsOverItsCommandLine()
+        Dim log = Path.Combine(ConfigurationManager.ProfileDirectory, "log", "log_I264Player.csv")
+        Dim logged = Function() If(File.Exists(log), File.ReadAllText(log), "")
+        Dim marker = "i264-local:///" & Guid.NewGuid().ToString("N") & ".movie"
+        ServiceHostFixture.StopHosts()
+        Using first = StartPlayer("")
+            Try
+                Player.WaitFor(Function() ServiceHostFixture.HostProcessIds().Count > 0, "the service host")
+
+                Using second = StartPlayer(marker & " -showLatest")
+                    Assert.True(second.WaitForExit(60000), "The second start did not leave.")
+                    Assert.Equal(0, second.ExitCode)
+                End Using
+
+                Player.WaitFor(Function() logged().Contains("Next instance started with: " & marker & " -showLatest"), "the first to take the command line")
+                Assert.False(first.HasExited)
+            Finally
+                first.Kill()
+                ServiceHostFixture.StopHosts()
+            End Try
+        End Using
     End Sub
 End Class

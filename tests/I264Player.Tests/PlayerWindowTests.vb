@@ -260,7 +260,7 @@ End Class
 Public Class PlayerProgramTests
 
     Private Shared Function StartPlayer(ByVal arguments As String) As Process
-        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Player.exe") & """ " & arguments) With {.UseShellExecute = False})
+        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(Path.GetDirectoryName(GetType(PlayerProgramTests).Assembly.Location), "I264Player.exe") & """ " & arguments) With {.UseShellExecute = False})
     End Function
 
     <Fact>

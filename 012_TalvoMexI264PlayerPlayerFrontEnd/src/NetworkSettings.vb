@@ -20,7 +20,7 @@ Public Class NetworkSettings
     End Property
 
     Public Sub New()
-        _configType = Type.GetType("TalvoMex.I264Player.MediaReceiver.UdtBitTorrentConfiguration, I264Player.MediaReceiver, Version=1.0.0.0, Culture=neutral, PublicKeyToken=6199ba5fedf25875", True)
+        _configType = Type.GetType("TalvoMex.I264Player.MediaReceiver.UdtBitTorrentConfiguration, I264Player.MediaReceiver", True)
         _downloadSpeedLimitConfigProperty = _configType.GetProperty("MaxDownloadKBPS")
 
     End Sub

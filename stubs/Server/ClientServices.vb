@@ -17,7 +17,7 @@ Public Class ClientServices
 
     Public Function GetInitializationData(ByVal id As String, ByVal parameters As Dictionary(Of String, String), ByVal clientVersion As Version) As ClientInitializationData Implements IClientServices.GetInitializationData
         Console.WriteLine("GetInitializationData {0} from {1}", id, clientVersion)
-        Return _catalogue.GetMovie(id)
+        Return Seeder.Current.Prepare(_catalogue.GetMovie(id))
     End Function
 
     Public Function GetUpdateData(ByVal clientVersion As Version) As UpdateData Implements IClientServices.GetUpdateData

@@ -1,14 +1,18 @@
 ' Stand-in for the product's content server, which can't be had here: a plain program listening on
 ' 127.0.0.1 that answers from a folder of movie files. It serves the catalogue's newest movies
 ' (GET /latestMovies: a JSON array of {"Name", "Timestamp"}, newest first) over HTTP and the
-' player's IClientServices over .NET Remoting TCP (see Catalogue.vb for what it answers).
+' player's IClientServices over .NET Remoting TCP (see Catalogue.vb for what it answers); it runs
+' the BitTorrent tracker (Tracker.vb), seeds its BitTorrent movies (Seeder.vb) and hosts the NAT
+' traversal server (017).
 ' Start: mono bin/I264Server.exe [-folder <movie folder>] [-port <HTTP port>]
 '        [-servicePort <Remoting port>] [-servicePath <object path>]
+'        [-trackerPort <TCP port>] [-seedPort <UDP port>] [-natTraversalPort <TCP and UDP port>]
 Imports System.Net
 Imports System.Runtime.Remoting
 Imports System.Runtime.Remoting.Channels
 Imports System.Runtime.Remoting.Channels.Tcp
 Imports System.Text
+Imports MonoTorrent.Udt.NatTraversal
 Imports Newtonsoft.Json
 
 Module Program
@@ -18,7 +22,8 @@ Module Program
         Dim channelProperties As New Hashtable From {{"port", settings.ServicePort}, {"bindTo", "127.0.0.1"}, {"machineName", "127.0.0.1"}}
         ChannelServices.RegisterChannel(New TcpServerChannel(channelProperties, Nothing), False)
         RemotingServices.Marshal(New ClientServices(settings.Folder), settings.ServicePath)
-        Using listener As New HttpListener()
+        Seeder.Current = New Seeder(settings.SeedPort, New Tracker(settings.TrackerPort), settings.NatTraversalPort)
+        Using listener As New HttpListener(), natTraversalServer As New NatTraversalServer(settings.NatTraversalPort)
             listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", settings.Port))
             listener.Start()
             Console.WriteLine("Listening on 127.0.0.1:{0} and tcp://127.0.0.1:{1}/{2}, movies from {3}", settings.Port, settings.ServicePort, settings.ServicePath, settings.Folder)

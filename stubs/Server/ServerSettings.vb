@@ -6,6 +6,10 @@ Public Class ServerSettings
     ''' <summary>The .NET Remoting TCP port and object path of IClientServices (i264://127.0.0.1:44264/ClientServices?id=...).</summary>
     Public Property ServicePort As Integer = 44264
     Public Property ServicePath As String = "ClientServices"
+    ''' <summary>The BitTorrent tracker's TCP port, the seeder's UDT (UDP) port and the NAT traversal server's port (TCP and UDT).</summary>
+    Public Property TrackerPort As Integer = 6969
+    Public Property SeedPort As Integer = 6881
+    Public Property NatTraversalPort As Integer = 6880
 
     Public Sub New(ByVal args As String())
         For i = 0 To args.Length - 2 Step 2
@@ -14,6 +18,9 @@ Public Class ServerSettings
                 Case "-port" : Port = Integer.Parse(args(i + 1))
                 Case "-servicePort" : ServicePort = Integer.Parse(args(i + 1))
                 Case "-servicePath" : ServicePath = args(i + 1)
+                Case "-trackerPort" : TrackerPort = Integer.Parse(args(i + 1))
+                Case "-seedPort" : SeedPort = Integer.Parse(args(i + 1))
+                Case "-natTraversalPort" : NatTraversalPort = Integer.Parse(args(i + 1))
                 Case Else : Throw New ArgumentException("Unknown setting " & args(i))
             End Select
         Next

@@ -154,7 +154,7 @@ Namespace Diagnostics
                 ' UTF8Encoding(True) writes a byte order mark. Disposing this writer also closes
                 ' the zip stream.
                 Using stream = New StreamWriter(snapshot, New UTF8Encoding(True))
-                    stream.WriteLine("Main assembly: {0}", Assembly.GetEntryAssembly())
+                    stream.WriteLine("Main assembly: {0}", Assembly.GetEntryAssembly().FullName)
                     stream.WriteLine("OS version: {0}", Environment.OSVersion)
                     stream.WriteLine("IsRunningOnMono: {0}", Utils.IsRunningOnMono)
                     stream.WriteLine()

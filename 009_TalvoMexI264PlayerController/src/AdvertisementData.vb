@@ -1,6 +1,7 @@
 ' Stand-in for the advertisement service: adverts are an outside service and are not rebuilt here.
 ' The advert is the clip that AdvertisementConfiguration names (by default advert.y4m beside this
-' assembly, a one-second grey clip).
+' assembly, a grey clip of 2.5 s: ADWrapper samples the position each second and takes a
+' position below the last one as the clip's end, which a clip of exactly one second never shows).
 Imports System.IO
 Imports Newtonsoft.Json
 Imports TalvoMex.I264Player.Common.Configuration

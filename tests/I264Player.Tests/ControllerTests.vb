@@ -48,7 +48,7 @@ Public Class ControllerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Controller.Dispose()
-        ServiceHost.SignalStop()
+        ServiceHostFixture.StopHosts() ' waits until the host has ended, so the next test starts its own
         _window.Invoke(New MethodInvoker(AddressOf _window.Close))
         _ui.Join(10000)
         Directory.Delete(Folder, True)

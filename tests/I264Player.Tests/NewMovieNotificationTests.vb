@@ -32,7 +32,7 @@ Public Class NewMovieNotificationTests
         probe.Start()
         Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
         probe.Stop()
-        Dim server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1}", _movieFolder, port), True)
+        Dim server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort 0", _movieFolder, port), True)
         Assert.StartsWith("Listening", server.StandardOutput.ReadLine())
 
         _config.LatestMoviesUrl = String.Format("http://127.0.0.1:{0}/latestMovies", port)

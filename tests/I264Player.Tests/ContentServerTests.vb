@@ -1,0 +1,145 @@
+Imports System.Net
+Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Threading
+Imports System.Windows.Forms
+Imports ICSharpCode.SharpZipLib.Zip
+Imports TalvoMex.I264Player.Common
+Imports TalvoMex.I264Player.Common.Configuration
+Imports TalvoMex.I264Player.Controller
+Imports Controller = TalvoMex.I264Player.Controller
+Imports TalvoMex.I264Player.Update
+
+''' <summary>
+''' i264:// URLs played by the controller (ControllerFixture) from the stand-in content server,
+''' started on free ports over the fixture's folder, whose catalogue.json each test writes.
+''' </summary>
+<Collection("ServiceHost")>
+Public Class ContentServerTests
+    Implements IClassFixture(Of ControllerFixture), IDisposable
+
+    Private ReadOnly _fixture As ControllerFixture
+    Private ReadOnly _controller As DefaultController
+    Private ReadOnly _server As Process
+    Private ReadOnly _url As String
+    Private ReadOnly _version As Version = UpdateServices.CurrentVersion
+    Private ReadOnly _newer As New Version(UpdateServices.CurrentVersion.Major, UpdateServices.CurrentVersion.Minor + 1)
+
+    Public Sub New(fixture As ControllerFixture)
+        _fixture = fixture
+        _controller = fixture.Controller
+        Dim ports = Enumerable.Range(0, 2).Select(Function(i) New TcpListener(IPAddress.Loopback, 0)).ToList()
+        ports.ForEach(Sub(l) l.Start())
+        Dim numbers = ports.Select(Function(l) CType(l.LocalEndpoint, IPEndPoint).Port).ToList()
+        ports.ForEach(Sub(l) l.Stop())
+        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" -folder ""{1}"" -port {2} -servicePort {3}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Server.exe"), fixture.Folder, numbers(0), numbers(1))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+        _server = Process.Start(info)
+        Assert.StartsWith("Listening", _server.StandardOutput.ReadLine())
+        _url = String.Format("i264://127.0.0.1:{0}/ClientServices?id=", numbers(1))
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        _server.Kill()
+        _server.WaitForExit(5000)
+    End Sub
+
+    Private Sub WriteCatalogue(minimumVersion As Version, latestVersion As Version, trialMinutes As Double, update As String)
+        File.WriteAllText(Path.Combine(_fixture.Folder, "catalogue.json"), String.Format(
+            "{{""movies"": {{""clip"": {{""displayName"": ""Clip"", ""receiverTypeName"": ""TalvoMex.I264Player.MediaReceiver.LocalFileMediaReceiver, I264Player.MediaReceiver"", ""receiverInitData"": ""{0}"", " &
+            """requiredMinimumVersion"": ""{1}"", ""latestVersion"": ""{2}"", ""trialModeParameters"": {{""isEnabled"": {3}, ""minutesLimit"": {4}}}}}}}, " &
+            """update"": {{""version"": ""{2}"", ""receiverTypeName"": ""TalvoMex.I264Player.MediaReceiver.LocalFileMediaReceiver, I264Player.MediaReceiver"", ""initData"": ""{5}""}}}}",
+            "movie.avi", minimumVersion, latestVersion, If(trialMinutes > 0, "true", "false"), trialMinutes.ToString(Globalization.CultureInfo.InvariantCulture), update))
+    End Sub
+
+    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 60)
+        Dim deadline = DateTime.Now.AddSeconds(seconds)
+        Do Until condition()
+            Assert.True(DateTime.Now < deadline, "Timed out waiting for " & what)
+            Thread.Sleep(100)
+        Loop
+    End Sub
+
+    <Fact>
+    Public Sub TrialMoviePlaysAfterTheAdvertAndStopsAtItsLimit()
+        ' Larger than the preload window (MediaDataReceiverPreloader loads its head and tail blocks).
+        Dim info As New ProcessStartInfo("ffmpeg", "-v error -y -f lavfi -i testsrc=size=320x240:rate=25:duration=10 -vf noise=alls=30:allf=t -c:v mpeg4 -b:v 2M movie.avi") With {.UseShellExecute = False, .WorkingDirectory = _fixture.Folder}
+        Using ffmpeg = Process.Start(info)
+            ffmpeg.WaitForExit(60000)
+        End Using
+        WriteCatalogue(_version, _version, 0.05, "")
+        Dim core = _controller.GetPlayerCore()
+        Dim states As New List(Of PlayerState)
+        Dim exceeded As New ManualResetEvent(False)
+        Dim playing As DateTime
+        AddHandler core.StateChanged, Sub(sender, e)
+                                          SyncLock states
+                                              states.Add(e.NewState)
+                                          End SyncLock
+                                          If e.NewState = PlayerState.Playing Then playing = DateTime.Now
+                                      End Sub
+        AddHandler _controller.TrialModeTimeLimitExceeded, Sub(sender, e) exceeded.Set()
+
+        _controller.PlayUrl(_url & "clip")
+        WaitFor(Function() core.State = PlayerState.Playing, "playing")
+        Assert.True(_controller.IsInTrialMode)
+        SyncLock states
+            Assert.InRange(states.IndexOf(PlayerState.PlayingAD), 0, states.IndexOf(PlayerState.Playing))
+        End SyncLock
+
+        Assert.True(exceeded.WaitOne(30000), "the trial limit was not reached")
+        Assert.InRange((DateTime.Now - playing).TotalSeconds, 2.5, 10)
+        WaitFor(Function() core.State = PlayerState.Stopped, "stopped")
+        Assert.False(_controller.IsInTrialMode)
+    End Sub
+
+    <Fact>
+    Public Sub ServerContactSendsErrorReportsAndDownloadsANewerVersion()
+        Dim reports = Path.Combine(ConfigurationManager.ProfileDirectory, "errorReports")
+        Directory.CreateDirectory(reports)
+        File.WriteAllText(Path.Combine(reports, "errorReport_test.zip"), "report")
+        Dim content = Path.Combine(_fixture.Folder, "update")
+        Directory.CreateDirectory(content)
+        File.WriteAllText(Path.Combine(content, _newer.ToString() & ".zipimmed"), "package")
+        Call New FastZip().CreateZip(Path.Combine(_fixture.Folder, "update.zip"), content, False, Nothing)
+        WriteCatalogue(_version, _newer, 0, "update.zip")
+        Dim downloaded = Path.Combine(ConfigurationManager.ProfileDirectory, "update", _newer.ToString() & ".zipimmed")
+        Try
+            _controller.CreatePlayListItem(_url & "clip")
+
+            WaitFor(Function() File.Exists(Path.Combine(_fixture.Folder, "errorReports", "errorReport_test.zip")), "the report at the server")
+            WaitFor(Function() Not Directory.Exists(reports), "the report to leave the profile")
+            WaitFor(Function() File.Exists(downloaded), "the update package in the profile")
+            Assert.Equal("package", File.ReadAllText(downloaded))
+        Finally
+            Directory.Delete(Path.GetDirectoryName(downloaded), True)
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Runs PlayUrl on a thread of its own, and answers the message box it shows with its text.
+    ''' </summary>
+    Private Function MessageOf(url As String) As String
+        Dim caller As New Thread(Sub() _controller.PlayUrl(url))
+        caller.Start()
+        Dim messageBox As Form = Nothing
+        WaitFor(Function()
+                    messageBox = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                    Return messageBox IsNot Nothing
+                End Function, "the message")
+        Dim text = CStr(messageBox.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(messageBox))
+        messageBox.Invoke(New MethodInvoker(AddressOf messageBox.Close))
+        Assert.True(caller.Join(10000))
+        Assert.Equal(0, _controller.PlayList.Count)
+        Assert.NotEqual(PlayerState.Playing, _controller.GetPlayerCore().State)
+        Return text
+    End Function
+
+    <Fact>
+    Public Sub AnOutdatedPlayerOrAnUnknownIdEndsInItsMessage()
+        WriteCatalogue(_newer, _newer, 0, "")
+        Assert.Contains(Controller.My.Resources.HomepageUrl, MessageOf(_url & "clip"))
+        WriteCatalogue(_version, _version, 0, "")
+        Assert.StartsWith("The video ID is invalid.", Assert.Throws(Of ArgumentException)(Function() _controller.CreatePlayListItem(_url & "unknown")).Message)
+        Assert.Equal(String.Format(Controller.My.Resources.InvalidUrlMessage, _url & "unknown"), MessageOf(_url & "unknown"))
+    End Sub
+End Class

@@ -699,7 +699,8 @@ namespace UDT
         /// <param name="e">The <see cref="EventArgs"/> instance containing the event data.</param>
         private static void CurrentDomain_ProcessExit(object sender, EventArgs e)
         {
-            ((AppDomain)sender).ProcessExit -=
+            // Mono 6.8 hands the handler no usable sender, so the domain is named here.
+            AppDomain.CurrentDomain.ProcessExit -=
                 new EventHandler(CurrentDomain_ProcessExit);
             ShutDownUDT();
         }

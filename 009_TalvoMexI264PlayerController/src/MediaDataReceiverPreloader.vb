@@ -14,6 +14,7 @@ Public Class MediaDataReceiverPreloader
     Private ReadOnly _blockCount As Integer
     Private _receiver As IMediaDataReceiver
     Private _currentBlockIndex As Integer = 0
+    Private _loadedBlockCount As Integer
 
     Private _syncRoot As New Object
     Private Sub DoPreload(state As Object)
@@ -42,8 +43,9 @@ Public Class MediaDataReceiverPreloader
                 End If
 
                 ' Done once the index leaves both ranges. With 10 blocks, 2 first and 3 last, it
-                ' loads 7, 8, 9, wraps, loads 0 and 1, then stops at 2.
-                If (_currentBlockIndex > _blocksAtFirst - 1 AndAlso _currentBlockIndex < _blockCount - _blocksAtLast) Then
+                ' loads 7, 8, 9, wraps, loads 0 and 1, then stops at 2. A file with no gap between
+                ' the ranges is done once each of its blocks is loaded.
+                If (_currentBlockIndex > _blocksAtFirst - 1 AndAlso _currentBlockIndex < _blockCount - _blocksAtLast) OrElse _loadedBlockCount >= _blockCount Then
                     Log.Info("All blocks requested have been preloaded.")
                     _preloadCompleted = True
                     RaiseEvent PreloadComplete(Me, EventArgs.Empty)
@@ -62,6 +64,7 @@ Public Class MediaDataReceiverPreloader
                     System.Threading.Thread.Sleep(500)
                 Else
                     _currentBlockIndex += 1
+                    _loadedBlockCount += 1
                 End If
 
             End While
@@ -103,7 +106,7 @@ Public Class MediaDataReceiverPreloader
             _blockCount = 0
         End If
         ' Starts at the tail so the end of the file loads first.
-        _currentBlockIndex = _blockCount - _blocksAtLast
+        _currentBlockIndex = Math.Max(_blockCount - _blocksAtLast, 0)
         ThreadPool.QueueUserWorkItem(AddressOf DoPreload)
     End Sub
 

@@ -115,3 +115,16 @@ Public Class ControllerTests
         Assert.NotEqual(PlayerState.Playing, _core.State)
     End Sub
 End Class
+
+Public Class MediaDataReceiverPreloaderTests
+    <Fact>
+    Public Sub AMovieSmallerThanThePreloadWindowCompletes()
+        Using receiver As New ByteArrayMediaReceiver(), completed As New ManualResetEvent(False)
+            receiver.Initialize(New Byte(3 * receiver.BlockSize - 1) {})
+            Using preloader As New MediaDataReceiverPreloader(receiver, 9, 2)
+                AddHandler preloader.PreloadComplete, Sub() completed.Set()
+                Assert.True(completed.WaitOne(10000) OrElse preloader.PreloadCompleted, "The preload never completed")
+            End Using
+        End Using
+    End Sub
+End Class

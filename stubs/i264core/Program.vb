@@ -3,7 +3,8 @@
 ' mplayer's slave mode. It runs Debian's mplayer with the same options and hands commands and
 ' output through, translating only what Debian's build lacks, each answer taken from mplayer's
 ' own output:
-' - the options -threaded-fontconfig-update (dropped) and -cache 0 (-nocache);
+' - the options -threaded-fontconfig-update (dropped) and -cache 0 (-nocache), and the Windows
+'   video outputs the settings offer (-vo directx, directx:noaccel, direct3d) as X11's;
 ' - set_property pause (Debian answers NOT_IMPLEMENTED): mplayer is asked for its pause state and
 '   the pause command toggles it where it differs from the last state asked for;
 ' - set_property pause_before_seek: the next seek goes with the pausing prefix;
@@ -25,6 +26,7 @@ Module Program
     Private ReadOnly StatusLine As New Regex("^\s*(A:|V:).*\s(?<fill>\d+)%[^%]*$")
     Private ReadOnly ScreenshotWritten As New Regex("^\*\*\* screenshot '(?<name>.+)' \*\*\*$")
     Private ReadOnly Screenshot2 As New Regex("^screenshot2\s+(?<mode>\d+)\s+""(?<file>.*)""\s*$")
+    Private ReadOnly X11VideoOutputs As New Dictionary(Of String, String) From {{"directx", "xv,x11"}, {"direct3d", "xv,x11"}, {"directx:noaccel", "x11"}}
 
     Private ReadOnly _lock As New Object
     Private _input As StreamWriter
@@ -50,6 +52,10 @@ Module Program
             If argv(i) = "-cache" AndAlso i + 1 < argv.Length AndAlso Integer.TryParse(argv(i + 1), _cacheSizeKB) AndAlso _cacheSizeKB = 0 Then
                 args.Add("-nocache")
                 i += 1
+                Continue For
+            End If
+            If i > 0 AndAlso argv(i - 1) = "-vo" Then
+                args.Add(String.Join(",", argv(i).Split(","c).Select(Function(vo) If(X11VideoOutputs.ContainsKey(vo), X11VideoOutputs(vo), vo))))
                 Continue For
             End If
             args.Add(argv(i))

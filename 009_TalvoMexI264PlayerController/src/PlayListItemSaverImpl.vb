@@ -41,6 +41,10 @@ Public Class PlayListItemSaverImpl
                    File.Delete(regularFilePath)
                End If
                File.Move(tempFilePath, regularFilePath)
+               ' The save is complete once the movie file stands under its own name.
+               If s.ProgressReportSink IsNot Nothing Then
+                   s.ProgressReportSink.ReportProgress(1)
+               End If
            Catch ex As Exception
                Log.Error("Error in SaverImpl.ThreadProc: ", ex)
                If Not String.IsNullOrEmpty(tempFilePath) AndAlso File.Exists(tempFilePath) Then

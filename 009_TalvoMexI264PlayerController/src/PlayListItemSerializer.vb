@@ -85,9 +85,6 @@ Friend NotInheritable Class PlayListItemSerializer
 
            ' 保存视频
            If receiver Is Nothing OrElse receiver.PercentCompleted < 1 Then
-               If progressReportSink IsNot Nothing Then
-                   progressReportSink.ReportProgress(1)
-               End If
                Return
            End If
 
@@ -108,9 +105,6 @@ Friend NotInheritable Class PlayListItemSerializer
                End If
                Thread.Sleep(10)
            Next i
-           If progressReportSink IsNot Nothing Then
-               progressReportSink.ReportProgress(1)
-           End If
        End Sub
 
        ''' <summary>

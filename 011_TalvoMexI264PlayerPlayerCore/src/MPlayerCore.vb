@@ -1163,42 +1163,46 @@ Public Partial Class MPlayerCore
             Return
         End If
 
-        Dim match = e.Match
+        Try
+            Dim match = e.Match
 
-        LoggingUtils.VerboseFormat(Log, "STATUSLINE: {0}", match.Value)
+            LoggingUtils.VerboseFormat(Log, "STATUSLINE: {0}", match.Value)
 
-        _currentPos = Double.Parse(match.Groups("pos").Value)
+            _currentPos = Double.Parse(match.Groups("pos").Value)
 
-        Dim cacheFill As Integer
+            Dim cacheFill As Integer
 
-        If _
-            (Date.Now - _lastFetcherBufferFull > TIMESPAN_1_SEC) AndAlso _
-            Int32.TryParse(match.Groups("cacheFill").Value, cacheFill) AndAlso State = PlayerState.Playing AndAlso
-            IsLowBuffer(cacheFill) Then
-            'State changes to Buffering
-            Log.Debug("Low buffer")
-            SendPauseCommand()
-            SetState(PlayerState.Buffering)
-            SendQueryCacheCommand(Nothing)
-        ElseIf State = PlayerState.IdleFullScreen Then
-            'Received first status line
-            SetState(PlayerState.PlayingFullScreen)
-            SendCommand("loop 9999 1")
-        ElseIf State = PlayerState.Idle AndAlso _isPaused Then
-            'Received first status line
-            SetState(PlayerState.Paused)
-        ElseIf State <> PlayerState.Buffering AndAlso Not _opening Then
-            ' Consumes the flag set by FrameStep, so the status line produced while paused
-            ' doesn't switch the state to Playing.
-            If _frameStepping Then
-                _frameStepping = False
-            ElseIf Not _isPaused Then
-                SetState(PlayerState.Playing)
+            If _
+                (Date.Now - _lastFetcherBufferFull > TIMESPAN_1_SEC) AndAlso _
+                Int32.TryParse(match.Groups("cacheFill").Value, cacheFill) AndAlso State = PlayerState.Playing AndAlso
+                IsLowBuffer(cacheFill) Then
+                'State changes to Buffering
+                Log.Debug("Low buffer")
+                SendPauseCommand()
+                SetState(PlayerState.Buffering)
+                SendQueryCacheCommand(Nothing)
+            ElseIf State = PlayerState.IdleFullScreen Then
+                'Received first status line
+                SetState(PlayerState.PlayingFullScreen)
+                SendCommand("loop 9999 1")
+            ElseIf State = PlayerState.Idle AndAlso _isPaused Then
+                'Received first status line
+                SetState(PlayerState.Paused)
+            ElseIf State <> PlayerState.Buffering AndAlso Not _opening Then
+                ' Consumes the flag set by FrameStep, so the status line produced while paused
+                ' doesn't switch the state to Playing.
+                If _frameStepping Then
+                    _frameStepping = False
+                ElseIf Not _isPaused Then
+                    SetState(PlayerState.Playing)
+                End If
+            ElseIf State = PlayerState.Buffering Then
+                'Restore pause
+                SendCommand("pausing_keep_force set_property pause yes")
             End If
-        ElseIf State = PlayerState.Buffering Then
-            'Restore pause
-            SendCommand("pausing_keep_force set_property pause yes")
-        End If
+        Catch ex As InvalidOperationException When _mplayerProcess IsNot sender
+            ' Stop closed the engine while its line was handled: the line is dropped.
+        End Try
     End Sub
 
 #Region "QueryProperty"

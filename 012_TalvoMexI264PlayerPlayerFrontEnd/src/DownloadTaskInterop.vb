@@ -19,7 +19,24 @@ Class DownloadTaskInterop
         _inner = inner
     End Sub
 
-    Public Event DownloadCompleted As EventHandler Implements IDownloadTaskInterop.DownloadCompleted
+    Private _downloadCompleted As EventHandler
+
+    ''' <summary>
+    ''' A handler added once the movie is whole (a local file is whole from the start, and its
+    ''' receiver raises no completion) is called at once, so a late subscriber sees the completion.
+    ''' </summary>
+    Public Custom Event DownloadCompleted As EventHandler Implements IDownloadTaskInterop.DownloadCompleted
+        AddHandler(value As EventHandler)
+            _downloadCompleted = CType([Delegate].Combine(_downloadCompleted, value), EventHandler)
+            If _inner IsNot Nothing AndAlso _inner.Progress >= 1 Then value(Me, EventArgs.Empty)
+        End AddHandler
+        RemoveHandler(value As EventHandler)
+            _downloadCompleted = CType([Delegate].Remove(_downloadCompleted, value), EventHandler)
+        End RemoveHandler
+        RaiseEvent(sender As Object, e As EventArgs)
+            If _downloadCompleted IsNot Nothing Then _downloadCompleted(sender, e)
+        End RaiseEvent
+    End Event
 
     Public ReadOnly Property Inner() As IDownloadTask
         Get

@@ -178,8 +178,7 @@ Friend Class ADWrapper
     Private Sub _playerCore_StateChanged(sender As Object, e As PlayerStateChangedEventArgs) Handles _playerCore.StateChanged
         If e.NewState = PlayerState.Stopping Then
             If _totalDuration <= 0 Then
-                ' Stopping is the stopped state here, raised once the engine has gone, which then
-                ' has no duration to give.
+                ' A core that has already closed its engine can't tell the duration any more.
                 Try
                     _totalDuration = _playerCore.TotalDuration
                 Catch ex As InvalidOperationException

@@ -140,6 +140,10 @@ Partial Public Class DefaultController
         If disposing Then
             Log.Info("Dispose called")
             RemoveHandler ConfigurationManager.ConfigurationUpdated, AddressOf OnConfigurationUpdated
+            ' A Stop still queued finds its flag cleared and leaves the disposed core alone.
+            SyncLock _openLock
+                _shouldStop = False
+            End SyncLock
 
             If _trialModeTimer IsNot Nothing Then
                 _trialModeTimer.Dispose()

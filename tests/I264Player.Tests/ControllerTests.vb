@@ -48,7 +48,7 @@ Public Class ControllerFixture
 
     Public Sub Dispose() Implements IDisposable.Dispose
         Controller.Dispose()
-        ServiceHost.SignalStop()
+        ServiceHostFixture.StopHosts() ' waits until the host has ended, so the next test starts its own
         _window.Invoke(New MethodInvoker(AddressOf _window.Close))
         _ui.Join(10000)
         Directory.Delete(Folder, True)
@@ -113,5 +113,18 @@ Public Class ControllerTests
 
         Assert.Equal(0, _controller.PlayList.Count)
         Assert.NotEqual(PlayerState.Playing, _core.State)
+    End Sub
+End Class
+
+Public Class MediaDataReceiverPreloaderTests
+    <Fact>
+    Public Sub AMovieSmallerThanThePreloadWindowCompletes()
+        Using receiver As New ByteArrayMediaReceiver(), completed As New ManualResetEvent(False)
+            receiver.Initialize(New Byte(3 * receiver.BlockSize - 1) {})
+            Using preloader As New MediaDataReceiverPreloader(receiver, 9, 2)
+                AddHandler preloader.PreloadComplete, Sub() completed.Set()
+                Assert.True(completed.WaitOne(10000) OrElse preloader.PreloadCompleted, "The preload never completed")
+            End Using
+        End Using
     End Sub
 End Class

@@ -394,7 +394,7 @@ Partial Public Class DefaultController
         Dim startInfo As ProcessStartInfo = New ProcessStartInfo()
         Utils.FillManagedProcessStartInfo(System.Reflection.Assembly.GetEntryAssembly().Location, startInfo)
         Microsoft.Win32.Registry.SetValue("HKEY_CURRENT_USER\Software\Classes\I264Movie\Shell\Open\Command", String.Empty, _
-                    String.Format("""{0}"" ""i264-local:///%1""", Path.GetFullPath(startInfo.FileName.Trim(""""c))))
+                    String.Format("""{0}"" {1} ""i264-local:///%1""", Path.GetFullPath(startInfo.FileName.Trim(""""c)), startInfo.Arguments))
     End Sub
 
     ''' <summary>

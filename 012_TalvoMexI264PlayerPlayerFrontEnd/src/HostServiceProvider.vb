@@ -48,4 +48,20 @@ Friend Class HostServiceProvider
         End Select
         Throw New ArgumentException("No service is named " & serviceName, "serviceName")
     End Function
+
+    ''' <summary>
+    ''' Disposes the services made here; the window's own PlayerCoreServices stays with the window.
+    ''' </summary>
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            SyncLock _services
+                For Each service In _services.Values
+                    If service IsNot _window.PlayerCoreServices Then
+                        service.Dispose()
+                    End If
+                Next
+            End SyncLock
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
 End Class

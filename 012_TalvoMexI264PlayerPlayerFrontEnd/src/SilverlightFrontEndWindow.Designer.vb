@@ -9,6 +9,10 @@ Partial Class SilverlightFrontEndWindow
             If disposing AndAlso components IsNot Nothing Then
                 components.Dispose()
             End If
+            ' The services the GUI was given end with the window, so their storage reaches the disk.
+            If disposing AndAlso _serviceProvider IsNot Nothing Then
+                _serviceProvider.Dispose()
+            End If
         Finally
             MyBase.Dispose(disposing)
         End Try

@@ -101,6 +101,7 @@ Public Class DownloadTests
         WaitForState(PlayerState.Playing, "the clip to play")
 
         Dim completed As New ManualResetEventSlim()
+        ConfigurationManager.GetConfiguration(Of DefaultControllerConfiguration)().LocalFileAssociationCreated = False
         Dim saver = _controller.SavePlayingItem(saved)
         AddHandler saver.OperationComplete, Sub() completed.Set()
         Assert.True(completed.Wait(30000), "The save did not complete.")
@@ -110,6 +111,7 @@ Public Class DownloadTests
         Dim latin1 = Text.Encoding.GetEncoding(28591)
         Assert.DoesNotContain(latin1.GetString(clip, 0, 4096), latin1.GetString(written))
         Assert.Equal("I264Movie", Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\" & _controller.LocalMovieExtension, String.Empty, Nothing))
+        Assert.Contains(Assembly.GetEntryAssembly().Location, CStr(Microsoft.Win32.Registry.GetValue("HKEY_CURRENT_USER\Software\Classes\I264Movie\Shell\Open\Command", String.Empty, Nothing)))
 
         _controller.Stop()
         WaitForState(PlayerState.Stopped, "the clip to stop")

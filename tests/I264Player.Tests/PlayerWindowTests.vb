@@ -246,10 +246,15 @@ Public Class PlayerTests
 
     <Fact>
     Public Sub ClosingTheWindowEndsThePlayer()
+        Dim storage = CType(_player.CallService("IPersistentStorageProvider", "GetStorage", "closing"), ScriptObject)
+        _player.OnUi(Function() storage.Invoke("SetValue", "key", "written before closing"))
         _player.CallService("IApplicationWindow", "Close")
 
         Assert.True(_player.UiThread.Join(60000), "The player did not end.")
         Assert.Equal(Common.PlayerState.Disposed, _player.Controller.GetPlayerCore().State)
+        Using reader As New PersistentStorageProvider()
+            Assert.Equal("written before closing", reader.GetStorage("closing").GetValue("key"))
+        End Using
     End Sub
 End Class
 

@@ -46,9 +46,9 @@ Public Class UdtTests
                 End While
                 Assert.Equal(data, back)
 
-                ' A closed peer ends the stream.
-                client.Close()
+                ' A closed peer ends the read waiting for it.
                 readResult = serverStream.BeginRead(received, 0, received.Length, Nothing, Nothing)
+                client.Close()
                 Assert.True(readResult.AsyncWaitHandle.WaitOne(WAIT))
                 Assert.Equal(0, serverStream.EndRead(readResult))
             End Using

@@ -34,17 +34,9 @@ Public Class MediaDataReceiverPreloader
                     _currentBlockIndex = 0
                 End If
 
-                'all blocks requested have been preloaded.
-                If _blockCount = 0 Then
-                    Log.Info("All blocks requested have been preloaded.")
-                    _preloadCompleted = True
-                    RaiseEvent PreloadComplete(Me, EventArgs.Empty)
-                    Exit While
-                End If
-
                 ' Done once the index leaves both ranges. With 10 blocks, 2 first and 3 last, it
                 ' loads 7, 8, 9, wraps, loads 0 and 1, then stops at 2. A file with no gap between
-                ' the ranges is done once each of its blocks is loaded.
+                ' the ranges (or none at all) is done once each of its blocks is loaded.
                 If (_currentBlockIndex > _blocksAtFirst - 1 AndAlso _currentBlockIndex < _blockCount - _blocksAtLast) OrElse _loadedBlockCount >= _blockCount Then
                     Log.Info("All blocks requested have been preloaded.")
                     _preloadCompleted = True

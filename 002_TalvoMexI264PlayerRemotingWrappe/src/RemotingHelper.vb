@@ -27,10 +27,18 @@ Namespace Global.TalvoMex.I264Player.Remoting
         Private Sub New()
         End Sub
 
+        ' The name stays the same for the life of the process, so it is worked out once, when first asked for.
+        Private Shared ReadOnly _serverPortName As New Lazy(Of String)(
+            Function()
+                Using hash = MD5.Create()
+                    Dim profileHash As Byte() = hash.ComputeHash(Encoding.UTF8.GetBytes(ConfigurationManager.ProfileDirectory))
+                    Return Utils.GenerateObjectName(GetType(RemotingHelper).Assembly, "PlayerServices" & BitConverter.ToString(profileHash, 0, 4).Replace("-", ""))
+                End Using
+            End Function)
+
         Private Shared ReadOnly Property ServerPortName() As String
             Get
-                Dim profileHash As Byte() = MD5.Create().ComputeHash(Encoding.UTF8.GetBytes(ConfigurationManager.ProfileDirectory))
-                Return Utils.GenerateObjectName(GetType(RemotingHelper).Assembly, "PlayerServices" & BitConverter.ToString(profileHash, 0, 4).Replace("-", ""))
+                Return _serverPortName.Value
             End Get
         End Property
 

@@ -110,12 +110,11 @@ Public MustInherit Class DispatchObjectImplementerBase
     ''' </summary>
     Friend Shared Function FromScript(ByVal type As Type, ByVal value As Object) As Object
         If value Is Nothing OrElse value Is DBNull.Value Then Return Nothing
+        If type.IsInstanceOfType(value) Then Return value
         If TypeOf value Is ScriptObject Then
-            If type.IsInstanceOfType(value) Then Return value
             If type.IsInterface Then Return CType(value, ScriptObject).GetTypedObject(type)
             Throw New ArgumentException("Can't convert a script object to " & type.Name)
         End If
-        If type.IsInstanceOfType(value) Then Return value
         If TypeOf value Is Double AndAlso type.IsEnum Then
             Return [Enum].ToObject(type, Convert.ChangeType(value, [Enum].GetUnderlyingType(type), Globalization.CultureInfo.InvariantCulture))
         End If

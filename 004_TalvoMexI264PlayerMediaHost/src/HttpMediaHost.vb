@@ -190,6 +190,7 @@ Public Class HttpMediaHost
             LoggingUtils.Enter(Log, "Process")
             Dim blockSize As Integer = _receiver.BlockSize
             Dim buffer(blockSize - 1) As Byte
+            Dim waitHandles As WaitHandle() = {_terminationEvent, _blockArrivedEvent}
             Dim bufferFullEvent As New ManualResetEvent(False)
             Dim bufferFullWait = ThreadPool.RegisterWaitForSingleObject(bufferFullEvent, AddressOf OnFetcherBufferFull, bufferFullEvent, -1, False)
             Dim writeState As New WriteThreadState(_outputStream)
@@ -200,7 +201,7 @@ Public Class HttpMediaHost
                 Do While Interlocked.Read(_curPos) <= _endPos
                     Dim blockIndex As Integer = CInt(_curPos \ blockSize)
                     Do Until _receiver.ReceiveBlock(blockIndex)
-                        If WaitHandle.WaitAny(New WaitHandle() {_terminationEvent, _blockArrivedEvent}, READ_TRIAL_INTERVAL) = 0 Then Exit Sub
+                        If WaitHandle.WaitAny(waitHandles, READ_TRIAL_INTERVAL) = 0 Then Exit Sub
                     Loop
                     Dim start As Integer = CInt(_curPos - CLng(blockIndex) * blockSize)
                     Dim count As Integer = CInt(Math.Min(_receiver.ReadBlock(blockIndex, buffer, 0) - start, _endPos - _curPos + 1))

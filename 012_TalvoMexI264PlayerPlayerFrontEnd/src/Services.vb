@@ -178,6 +178,8 @@ Friend Class PlayerWindowServices
     End Sub
 
     Private Sub PostMouseMessageToSilverlight(ByVal msg As Integer, ByVal wParam As Integer, ByVal x As Integer, ByVal y As Integer)
+        ' The message is posted with PostMessage, which only Windows has.
+        If Not Utils.IsRunningOnWindows Then Return
         ' Coordinates are shifted by the offset between the two windows, e.g. container Left
         ' 100 and window Left 90 give xOffset 10, so x = 5 is sent as 15.
         Dim xOffset As Integer = _containerWindow.Left - _window.Left
@@ -209,8 +211,7 @@ Friend Class PlayerWindowServices
             wParam = wParam Or NativeConstants.MK_SHIFT
         End If
         ' lParam holds x in the low word and y in the high word, e.g. x = 20, y = 30 gives
-        ' &H1E0014. PostMessage does not wait for the plugin to handle it. Only Windows has it.
-        If Not Utils.IsRunningOnWindows Then Return
+        ' &H1E0014. PostMessage does not wait for the plugin to handle it.
         NativeMethods.PostMessage(_window.SilverlightWindowHandle, msg, New IntPtr(wParam), New IntPtr(x + xOffset Or ((y + yOffset) << 16)))
     End Sub
 

@@ -44,9 +44,12 @@ Friend NotInheritable Class CacheManager
     ''' </summary>
     Public Shared Sub ReleaseDiskSpaceForFile(ByVal filePath As String, ByVal bytes As Long)
         Dim drive As New DriveInfo(Path.GetPathRoot(Path.GetFullPath(filePath)))
-        Dim candidates = New DirectoryInfo(CacheDirectory).GetFiles() _
-            .Where(Function(f) Not _located.Contains(f.FullName)) _
-            .OrderBy(Function(f) f.LastWriteTimeUtc)
+        Dim candidates As List(Of FileInfo)
+        SyncLock _located
+            candidates = New DirectoryInfo(CacheDirectory).GetFiles() _
+                .Where(Function(f) Not _located.Contains(f.FullName)) _
+                .OrderBy(Function(f) f.LastWriteTimeUtc).ToList()
+        End SyncLock
         For Each file As FileInfo In candidates
             If drive.AvailableFreeSpace >= bytes Then Return
             Try

@@ -14,7 +14,7 @@ Namespace My
     ''' </summary>
     Partial Friend Class MyApplication
 
-        Private Shared ReadOnly Log As log4net.ILog = LoggingUtils.GetStaticLog(GetType(MyApplication))
+        Private Shared Shadows ReadOnly Log As log4net.ILog = LoggingUtils.GetStaticLog(GetType(MyApplication))
 
         Private _controller As DefaultController
 

@@ -74,14 +74,7 @@ Namespace BEncoding
                     Return New BEncodedNumber(Long.Parse(ReadUntil(stream, "e"c), CultureInfo.InvariantCulture))
                 Case AscW("0"c) To AscW("9"c)
                     Dim length = Integer.Parse(ChrW(first) & ReadUntil(stream, ":"c), CultureInfo.InvariantCulture)
-                    Dim bytes(length - 1) As Byte
-                    Dim read = 0
-                    While read < length
-                        Dim n = stream.Read(bytes, read, length - read)
-                        If n <= 0 Then Throw New EndOfStreamException("The bencoded string ends early.")
-                        read += n
-                    End While
-                    Return New BEncodedString(bytes)
+                    Return New BEncodedString(Client.PeerConnection.ReadFully(stream, length))
                 Case Else
                     Throw New InvalidDataException(String.Format("Unexpected byte {0} in bencoded data.", first))
             End Select

@@ -249,8 +249,8 @@ Namespace Client
         Public Shared Function ReadMessage(stream As Stream) As KeyValuePair(Of Byte, Byte())
             Dim length = IPAddress.NetworkToHostOrder(BitConverter.ToInt32(ReadFully(stream, 4), 0))
             If length < 1 Then Throw New InvalidDataException("Bad message length.")
-            Dim body = ReadFully(stream, length)
-            Return New KeyValuePair(Of Byte, Byte())(body(0), body.Skip(1).ToArray())
+            Dim type = ReadFully(stream, 1)(0)
+            Return New KeyValuePair(Of Byte, Byte())(type, ReadFully(stream, length - 1))
         End Function
 
         Public Shared Function IndexBytes(index As Integer) As Byte()
@@ -541,7 +541,8 @@ Namespace Client
         ''' dropped.
         ''' </summary>
         Private Sub ReceivePiece(peer As PeerId, index As Integer, payload As Byte())
-            Dim data = payload.Skip(4).ToArray()
+            Dim data(payload.Length - 5) As Byte
+            Buffer.BlockCopy(payload, 4, data, 0, data.Length)
             peer.Monitor.Received(data.Length, 9)
             Monitor.Received(data.Length, 9)
             Engine.DownloadMonitor.Received(data.Length, 0)

@@ -38,12 +38,6 @@ Namespace Client
             Me.New(buffer, CLng(pieceIndex) * pieceLength + CLng(blockIndex) * BlockSize, count, pieceLength, files, path)
         End Sub
 
-        Public ReadOnly Property PieceIndex As Integer
-            Get
-                Return CInt(Offset \ PieceLength)
-            End Get
-        End Property
-
     End Class
 
     ''' <summary>

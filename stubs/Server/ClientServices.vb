@@ -9,15 +9,17 @@ Public Class ClientServices
 
     Private ReadOnly _folder As String
     Private ReadOnly _catalogue As Catalogue
+    Private ReadOnly _seeder As Seeder
 
-    Public Sub New(ByVal folder As String)
+    Public Sub New(ByVal folder As String, ByVal catalogue As Catalogue, ByVal seeder As Seeder)
         _folder = folder
-        _catalogue = New Catalogue(folder)
+        _catalogue = catalogue
+        _seeder = seeder
     End Sub
 
     Public Function GetInitializationData(ByVal id As String, ByVal parameters As Dictionary(Of String, String), ByVal clientVersion As Version) As ClientInitializationData Implements IClientServices.GetInitializationData
         Console.WriteLine("GetInitializationData {0} from {1}", id, clientVersion)
-        Return Seeder.Current.Prepare(_catalogue.GetMovie(id))
+        Return _seeder.Prepare(_catalogue.GetMovie(id))
     End Function
 
     Public Function GetUpdateData(ByVal clientVersion As Version) As UpdateData Implements IClientServices.GetUpdateData

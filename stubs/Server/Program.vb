@@ -20,9 +20,9 @@ Module Program
         Dim settings As New ServerSettings(args)
         Dim catalogue As New Catalogue(settings.Folder)
         Dim channelProperties As New Hashtable From {{"port", settings.ServicePort}, {"bindTo", "127.0.0.1"}, {"machineName", "127.0.0.1"}}
+        Dim seeder As New Seeder(settings.SeedPort, New Tracker(settings.TrackerPort), settings.NatTraversalPort)
         ChannelServices.RegisterChannel(New TcpServerChannel(channelProperties, Nothing), False)
-        RemotingServices.Marshal(New ClientServices(settings.Folder), settings.ServicePath)
-        Seeder.Current = New Seeder(settings.SeedPort, New Tracker(settings.TrackerPort), settings.NatTraversalPort)
+        RemotingServices.Marshal(New ClientServices(settings.Folder, catalogue, seeder), settings.ServicePath)
         Using listener As New HttpListener(), natTraversalServer As New NatTraversalServer(settings.NatTraversalPort)
             listener.Prefixes.Add(String.Format("http://127.0.0.1:{0}/", settings.Port))
             listener.Start()

@@ -22,9 +22,6 @@ Public Class Seeder
     Private ReadOnly _engine As ClientEngine
     Private ReadOnly _seeded As New Dictionary(Of String, UdtBitTorrentMediaReceiverInitData)
 
-    ''' <summary>The server's seeder, which ClientServices asks.</summary>
-    Public Shared Property Current As Seeder
-
     Public Sub New(ByVal port As Integer, ByVal tracker As Tracker, ByVal natTraversalPort As Integer)
         _tracker = tracker
         _natTraversalPort = natTraversalPort
@@ -35,7 +32,7 @@ Public Class Seeder
     End Sub
 
     Private Function Accept(ByVal socket As UDTSocket) As Boolean
-        _engine.HandleIncoming(New UDTStream(socket), New Uri("udt://" & socket.RemoteEndPoint.ToString()))
+        _engine.HandleIncoming(New UDTStream(socket), New Uri(UdtSupport.DEFAULT_PROTOCOL_SCHEME_FOR_PEERS & "://" & socket.RemoteEndPoint.ToString()))
         Return True
     End Function
 

@@ -53,7 +53,15 @@ int shim_send(int u, const char* buf, int len, int flags) EXPORT(send);
 int shim_send(int u, const char* buf, int len, int flags) { return UDT::send(u, buf, len, flags); }
 
 int shim_recv(int u, char* buf, int len, int flags) EXPORT(recv);
-int shim_recv(int u, char* buf, int len, int flags) { return UDT::recv(u, buf, len, flags); }
+// UDT's garbage collector closes a connection that the peer has ended within a second; a read
+// that comes after that finds the socket closed rather than broken, and reads the end of the
+// stream as one that came before does.
+int shim_recv(int u, char* buf, int len, int flags)
+{
+    int result = UDT::recv(u, buf, len, flags);
+    if (result == UDT::ERROR && UDT::getlasterror_code() == CUDTException::EINVSOCK && UDT::getsockstate(u) == CLOSED) return 0;
+    return result;
+}
 
 int shim_sendmsg(int u, const char* buf, int len, int ttl, int inorder) EXPORT(sendmsg);
 int shim_sendmsg(int u, const char* buf, int len, int ttl, int inorder)

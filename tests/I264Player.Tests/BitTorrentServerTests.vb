@@ -49,28 +49,12 @@ Public Class BitTorrentServerTests
     Private ReadOnly _server As Process
     Private ReadOnly _url As String
 
-    Private Shared Function FreePort(udp As Boolean) As Integer
-        If udp Then
-            Using client As New UdpClient(New IPEndPoint(IPAddress.Loopback, 0))
-                Return DirectCast(client.Client.LocalEndPoint, IPEndPoint).Port
-            End Using
-        End If
-        Dim listener As New TcpListener(IPAddress.Loopback, 0)
-        listener.Start()
-        Try
-            Return DirectCast(listener.LocalEndpoint, IPEndPoint).Port
-        Finally
-            listener.Stop()
-        End Try
-    End Function
-
     Public Sub New(fixture As ControllerFixture)
         _fixture = fixture
         _controller = fixture.Controller
         Dim servicePort = FreePort(False)
-        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" -folder ""{1}"" -port {2} -servicePort {3} -trackerPort {4} -seedPort {5} -natTraversalPort {6}",
-            Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Server.exe"), fixture.Folder, FreePort(False), servicePort, FreePort(False), FreePort(True), FreePort(False))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        _server = Process.Start(info)
+        _server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort {2} -trackerPort {3} -seedPort {4} -natTraversalPort {5}",
+            fixture.Folder, FreePort(False), servicePort, FreePort(False), FreePort(True), FreePort(False)), True)
         Assert.StartsWith("Listening", _server.StandardOutput.ReadLine())
         _url = String.Format("i264://127.0.0.1:{0}/ClientServices?id=", servicePort)
     End Sub
@@ -78,14 +62,6 @@ Public Class BitTorrentServerTests
     Public Sub Dispose() Implements IDisposable.Dispose
         _server.Kill()
         _server.WaitForExit(5000)
-    End Sub
-
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 60)
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(DateTime.Now < deadline, "Timed out waiting for " & what)
-            Thread.Sleep(100)
-        Loop
     End Sub
 
     Private Shared Function Probe(what As String) As Object

@@ -32,8 +32,7 @@ Public Class ContentServerTests
         ports.ForEach(Sub(l) l.Start())
         Dim numbers = ports.Select(Function(l) CType(l.LocalEndpoint, IPEndPoint).Port).ToList()
         ports.ForEach(Sub(l) l.Stop())
-        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" -folder ""{1}"" -port {2} -servicePort {3}", Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "I264Server.exe"), fixture.Folder, numbers(0), numbers(1))) With {.UseShellExecute = False, .RedirectStandardOutput = True}
-        _server = Process.Start(info)
+        _server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort {2}", fixture.Folder, numbers(0), numbers(1)), True)
         Assert.StartsWith("Listening", _server.StandardOutput.ReadLine())
         _url = String.Format("i264://127.0.0.1:{0}/ClientServices?id=", numbers(1))
     End Sub
@@ -49,14 +48,6 @@ Public Class ContentServerTests
             """requiredMinimumVersion"": ""{1}"", ""latestVersion"": ""{2}"", ""trialModeParameters"": {{""isEnabled"": {3}, ""minutesLimit"": {4}}}}}}}, " &
             """update"": {{""version"": ""{2}"", ""receiverTypeName"": ""TalvoMex.I264Player.MediaReceiver.LocalFileMediaReceiver, I264Player.MediaReceiver"", ""initData"": ""{5}""}}}}",
             "movie.avi", minimumVersion, latestVersion, If(trialMinutes > 0, "true", "false"), trialMinutes.ToString(Globalization.CultureInfo.InvariantCulture), update))
-    End Sub
-
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 60)
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(DateTime.Now < deadline, "Timed out waiting for " & what)
-            Thread.Sleep(100)
-        Loop
     End Sub
 
     <Fact>
@@ -115,31 +106,12 @@ Public Class ContentServerTests
         End Try
     End Sub
 
-    ''' <summary>
-    ''' Runs PlayUrl on a thread of its own, and answers the message box it shows with its text.
-    ''' </summary>
-    Private Function MessageOf(url As String) As String
-        Dim caller As New Thread(Sub() _controller.PlayUrl(url))
-        caller.Start()
-        Dim messageBox As Form = Nothing
-        WaitFor(Function()
-                    messageBox = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
-                    Return messageBox IsNot Nothing
-                End Function, "the message")
-        Dim text = CStr(messageBox.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(messageBox))
-        messageBox.Invoke(New MethodInvoker(AddressOf messageBox.Close))
-        Assert.True(caller.Join(10000))
-        Assert.Equal(0, _controller.PlayList.Count)
-        Assert.NotEqual(PlayerState.Playing, _controller.GetPlayerCore().State)
-        Return text
-    End Function
-
     <Fact>
     Public Sub AnOutdatedPlayerOrAnUnknownIdEndsInItsMessage()
         WriteCatalogue(_newer, _newer, 0, "")
-        Assert.Contains(Controller.My.Resources.HomepageUrl, MessageOf(_url & "clip"))
+        Assert.Contains(Controller.My.Resources.HomepageUrl, _fixture.MessageOf(_url & "clip", 60))
         WriteCatalogue(_version, _version, 0, "")
         Assert.StartsWith("The video ID is invalid.", Assert.Throws(Of ArgumentException)(Function() _controller.CreatePlayListItem(_url & "unknown")).Message)
-        Assert.Equal(String.Format(Controller.My.Resources.InvalidUrlMessage, _url & "unknown"), MessageOf(_url & "unknown"))
+        Assert.Equal(String.Format(Controller.My.Resources.InvalidUrlMessage, _url & "unknown"), _fixture.MessageOf(_url & "unknown", 60))
     End Sub
 End Class

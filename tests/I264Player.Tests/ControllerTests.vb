@@ -1,4 +1,5 @@
 Imports System.Drawing
+Imports System.Reflection
 Imports System.Threading
 Imports System.Windows.Forms
 Imports TalvoMex.I264Player.Common
@@ -46,6 +47,25 @@ Public Class ControllerFixture
         Controller.GetPlayerCore().Initialize(container)
     End Sub
 
+    ''' <summary>
+    ''' Runs PlayUrl on a thread of its own, and answers the message box it shows with its text.
+    ''' </summary>
+    Public Function MessageOf(url As String, seconds As Integer) As String
+        Dim caller As New Thread(Sub() Controller.PlayUrl(url))
+        caller.Start()
+        Dim messageBox As Form = Nothing
+        WaitFor(Function()
+                    messageBox = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
+                    Return messageBox IsNot Nothing
+                End Function, "the message", seconds)
+        Dim text = CStr(messageBox.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(messageBox))
+        messageBox.Invoke(New MethodInvoker(AddressOf messageBox.Close))
+        Assert.True(caller.Join(10000))
+        Assert.Equal(0, Controller.PlayList.Count)
+        Assert.NotEqual(PlayerState.Playing, Controller.GetPlayerCore().State)
+        Return text
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         Controller.Dispose()
         ServiceHostFixture.StopHosts() ' waits until the host has ended, so the next test starts its own
@@ -68,12 +88,8 @@ Public Class ControllerTests
         _core = _controller.GetPlayerCore()
     End Sub
 
-    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 30)
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(DateTime.Now < deadline, "Timed out waiting for " & what)
-            Thread.Sleep(100)
-        Loop
+    Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String)
+        TestSupport.WaitFor(condition, what, 30)
     End Sub
 
     Private Sub PlaysUntilStopped(url As String)
@@ -100,19 +116,7 @@ Public Class ControllerTests
 
     <Fact>
     Public Sub AMissingFileEndsInTheInvalidUrlMessage()
-        Dim caller As New Thread(Sub() _controller.PlayUrl("i264-local:///" & Path.Combine(_fixture.Folder, "missing.avi")))
-        caller.Start()
-
-        Dim messageBox As Form = Nothing
-        WaitFor(Function()
-                    messageBox = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.GetType().Name = "MessageBoxForm")
-                    Return messageBox IsNot Nothing
-                End Function, "the message")
-        messageBox.Invoke(New MethodInvoker(AddressOf messageBox.Close))
-        Assert.True(caller.Join(10000))
-
-        Assert.Equal(0, _controller.PlayList.Count)
-        Assert.NotEqual(PlayerState.Playing, _core.State)
+        _fixture.MessageOf("i264-local:///" & Path.Combine(_fixture.Folder, "missing.avi"), 30)
     End Sub
 End Class
 

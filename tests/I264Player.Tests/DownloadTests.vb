@@ -37,32 +37,18 @@ Public Class ValueObserver(Of T)
 End Class
 
 ''' <summary>
-''' The controller's fixture in the service host's collection: the host it stopped has ended before
-''' the collection's next test starts one.
-''' </summary>
-Public Class DownloadFixture
-    Inherits ControllerFixture
-    Implements IDisposable
-
-    Private Sub DisposeAndWait() Implements IDisposable.Dispose
-        Dispose()
-        ServiceHostFixture.StopHosts()
-    End Sub
-End Class
-
-''' <summary>
 ''' Downloads, saving the playing movie and playing it back, with the controller as the player makes
 ''' it; the download as the GUI asks the front end's download manager for it. Also the GUI's
 ''' persistent storage.
 ''' </summary>
 <Collection("ServiceHost")>
 Public Class DownloadTests
-    Implements IClassFixture(Of DownloadFixture)
+    Implements IClassFixture(Of ControllerFixture)
 
-    Private ReadOnly _fixture As DownloadFixture
+    Private ReadOnly _fixture As ControllerFixture
     Private ReadOnly _controller As DefaultController
 
-    Public Sub New(ByVal fixture As DownloadFixture)
+    Public Sub New(ByVal fixture As ControllerFixture)
         _fixture = fixture
         _controller = fixture.Controller
         ServiceHostFixture.RunHost()

@@ -9,14 +9,21 @@ Imports TalvoMex.I264Player.Services
 Public Class NewMovieNotificationTests
     Implements IDisposable
 
-    Private Shared ReadOnly BinDir As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly _movieFolder As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
     Private ReadOnly _movieName As String = "Movie " & Guid.NewGuid().ToString("N")
     Private ReadOnly _movieTime As New DateTime(2020, 1, 1, 0, 0, 0, DateTimeKind.Utc)
     Private ReadOnly _movieTimestamp As Long = 1577836800
     Private ReadOnly _started As New List(Of Process)
-    Private ReadOnly _config As NewMovieCheckerConfiguration = ConfigurationManager.GetConfiguration(Of NewMovieCheckerConfiguration)()
-    Private ReadOnly _saved As Object() = {_config.Enabled, _config.LatestMoviesUrl, _config.RecordedTimestamp}
+    ''' <summary>
+    ''' Asked for each time: a reload of the configuration file, which follows each save a second
+    ''' later, puts new objects in place of the old.
+    ''' </summary>
+    Private ReadOnly Property Config As NewMovieCheckerConfiguration
+        Get
+            Return ConfigurationManager.GetConfiguration(Of NewMovieCheckerConfiguration)()
+        End Get
+    End Property
+    Private ReadOnly _saved As Object() = {Config.Enabled, Config.LatestMoviesUrl, Config.RecordedTimestamp}
 
     ''' <summary>
     ''' Starts the stand-in server on a free port with one movie file, newer than the recorded time,
@@ -28,15 +35,12 @@ Public Class NewMovieNotificationTests
         File.WriteAllText(movieFile, "")
         File.SetLastWriteTimeUtc(movieFile, _movieTime)
 
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim port = FreePort(False)
         Dim server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort 0", _movieFolder, port), True)
         Assert.StartsWith("Listening", server.StandardOutput.ReadLine())
 
-        _config.LatestMoviesUrl = String.Format("http://127.0.0.1:{0}/latestMovies", port)
-        _config.RecordedTimestamp = _movieTimestamp - 1
+        Config.LatestMoviesUrl = String.Format("http://127.0.0.1:{0}/latestMovies", port)
+        Config.RecordedTimestamp = _movieTimestamp - 1
         NewMovieChecker.IsEnabled = True
     End Sub
 
@@ -48,9 +52,9 @@ Public Class NewMovieNotificationTests
             Catch ex As InvalidOperationException
             End Try
         Next
-        _config.Enabled = _saved(0)
-        _config.LatestMoviesUrl = _saved(1)
-        _config.RecordedTimestamp = _saved(2)
+        Config.Enabled = _saved(0)
+        Config.LatestMoviesUrl = _saved(1)
+        Config.RecordedTimestamp = _saved(2)
         ConfigurationManager.Save()
         Directory.Delete(_movieFolder, True)
     End Sub
@@ -74,7 +78,7 @@ Public Class NewMovieNotificationTests
             Thread.Sleep(1000)
             Assert.True(NotificationHostsShowing(_movieName).All(Function(p) Not p.HasExited), "the notification host ended")
         Finally
-            hostConfig.AutoStartInvocations = savedAutoStart
+            ConfigurationManager.GetConfiguration(Of ServiceHostConfiguration)().AutoStartInvocations = savedAutoStart
         End Try
     End Sub
 
@@ -93,7 +97,7 @@ Public Class NewMovieNotificationTests
         Dim older = Path.Combine(_movieFolder, "Older.mkv")
         File.WriteAllText(older, "")
         File.SetLastWriteTimeUtc(older, _movieTime.AddDays(-1))
-        _config.RecordedTimestamp = 0
+        Config.RecordedTimestamp = 0
 
         Assert.Equal(_movieTimestamp, NewMovieChecker.UpdateLatestMovieTimestamp())
         Assert.Equal(_movieTimestamp, NewMovieChecker.GetRecordedTimestamp())
@@ -108,10 +112,7 @@ Public Class NewMovieNotificationTests
     End Sub
 
     Private Function StartMono(ByVal exe As String, ByVal args As String, ByVal redirect As Boolean) As Process
-        Dim info As New ProcessStartInfo("mono", String.Format("""{0}"" {1}", Path.Combine(BinDir, exe), args))
-        info.UseShellExecute = False
-        info.RedirectStandardOutput = redirect
-        Dim p = Process.Start(info)
+        Dim p = TestSupport.StartMono(exe, args, redirect)
         _started.Add(p)
         Return p
     End Function

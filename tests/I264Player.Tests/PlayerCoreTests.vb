@@ -81,11 +81,7 @@ Public Class PlayerCoreTests
     End Sub
 
     Private Shared Sub WaitFor(condition As Func(Of Boolean), what As String, Optional seconds As Integer = 20)
-        Dim deadline = DateTime.Now.AddSeconds(seconds)
-        Do Until condition()
-            Assert.True(DateTime.Now < deadline, "Timed out waiting for " & what)
-            Thread.Sleep(100)
-        Loop
+        TestSupport.WaitFor(condition, what, seconds)
     End Sub
 
     ''' <summary>

@@ -265,7 +265,7 @@ End Class
 Public Class PlayerProgramTests
 
     Private Shared Function StartPlayer(ByVal arguments As String) As Process
-        Return Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(Path.GetDirectoryName(GetType(PlayerProgramTests).Assembly.Location), "I264Player.exe") & """ " & arguments) With {.UseShellExecute = False})
+        Return StartMono("I264Player.exe", arguments, False)
     End Function
 
     <Fact>

@@ -57,10 +57,7 @@ Public Class UdtTests
 
     <Fact>
     Public Sub ClientReachesARegisteredClientThroughTheServer()
-        Dim probe As New TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim serverPort = DirectCast(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
+        Dim serverPort = FreePort(False)
         Dim serverEndPoint As New IPEndPoint(IPAddress.Loopback, serverPort)
 
         Dim accepted As UDTSocket = Nothing

@@ -31,6 +31,10 @@ Public Class ConfigurationDialogTests
                 ok.Focus()
                 ok.PerformClick()
             End Sub
+        ' A reload of the file, a second after its last change, replaces the objects that the dialog
+        ' lists while it lists them: the dialog opens once the file has settled.
+        Dim configFile = Path.Combine(ConfigurationManager.ProfileDirectory, "i264player.config")
+        WaitFor(Function() DateTime.Now - File.GetLastWriteTime(configFile) > TimeSpan.FromSeconds(2), "the configuration file to settle")
         Dim ui As New Thread(Sub()
                                  AddHandler Application.Idle, idle
                                  ConfigurationManager.ShowConfigurationDialog(Nothing)
@@ -41,7 +45,7 @@ Public Class ConfigurationDialogTests
         Try
             Assert.True(ui.Join(60000), "the dialog did not close")
             Assert.Equal(changed, ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize)
-            Assert.Contains("""cacheSize"": " & changed, File.ReadAllText(Path.Combine(ConfigurationManager.ProfileDirectory, "i264player.config")))
+            Assert.Contains("""cacheSize"": " & changed, File.ReadAllText(configFile))
         Finally
             ConfigurationManager.GetConfiguration(Of MPlayerConfiguration)().CacheSize = original
             ConfigurationManager.Save()

@@ -41,7 +41,9 @@ Public Enum PlayerState
     PlayingFullScreen = PlayingAD
     Closed = Stopped
     Close = Disposed
-    Stopping = Stopped
+    ' A state of its own, outside the nine the GUI knows: the core stops at once and never
+    ' enters it, so a stopped core is not taken for a stopping one.
+    Stopping = PlayingAD + 1
     Ended = Stopped
     Closing = Disposed
     BufferingTimeOut = Buffering

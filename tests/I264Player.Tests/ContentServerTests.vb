@@ -51,7 +51,7 @@ Public Class ContentServerTests
     End Sub
 
     <Fact>
-    Public Sub TrialMoviePlaysAfterTheAdvertAndStopsAtItsLimit()
+    Public Sub TrialMovieStopsAtItsLimitAndTheNextMoviePlaysAfterTheAdvert()
         ' Larger than the preload window (MediaDataReceiverPreloader loads its head and tail blocks).
         Dim info As New ProcessStartInfo("ffmpeg", "-v error -y -f lavfi -i testsrc=size=320x240:rate=25:duration=10 -vf noise=alls=30:allf=t -c:v mpeg4 -b:v 2M movie.avi") With {.UseShellExecute = False, .WorkingDirectory = _fixture.Folder}
         Using ffmpeg = Process.Start(info)
@@ -81,6 +81,19 @@ Public Class ContentServerTests
         Assert.InRange((DateTime.Now - playing).TotalSeconds, 2.5, 10)
         WaitFor(Function() core.State = PlayerState.Stopped, "stopped")
         Assert.False(_controller.IsInTrialMode)
+
+        ' The stopped core plays the next movie, after the advert again.
+        SyncLock states
+            states.Clear()
+        End SyncLock
+        WriteCatalogue(_version, _version, 0, "")
+        _controller.PlayUrl(_url & "clip")
+        WaitFor(Function() core.State = PlayerState.Playing, "the next movie")
+        SyncLock states
+            Assert.InRange(states.IndexOf(PlayerState.PlayingAD), 0, states.IndexOf(PlayerState.Playing))
+        End SyncLock
+        _controller.Stop()
+        WaitFor(Function() core.State = PlayerState.Stopped, "the next movie to stop")
     End Sub
 
     <Fact>

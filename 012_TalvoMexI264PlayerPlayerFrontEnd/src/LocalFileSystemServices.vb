@@ -98,8 +98,8 @@ Public Class LocalFileSystemServices
     Public Sub OpenFileContainingFolder(ByVal fileName As String) Implements ILocalFileSystemServices.OpenFileContainingFolder
         fileName = Path.GetFullPath(fileName)
         If Not Utils.IsRunningOnWindows Then
-            ' Explorer is a Windows program; elsewhere the folder is opened as the desktop opens it.
-            Process.Start(Path.GetDirectoryName(fileName))
+            ' Explorer is a Windows program; elsewhere the desktop's opener opens the folder.
+            Process.Start("xdg-open", """" & Path.GetDirectoryName(fileName) & """")
         ElseIf File.Exists(fileName) Then
             Process.Start("explorer", String.Format("/select,""{0}""", fileName))
         Else

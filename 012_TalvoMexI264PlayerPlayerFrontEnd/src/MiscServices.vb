@@ -69,7 +69,12 @@ Public Class MiscServices
         End If
 
         Log.DebugFormat("LaunchFileOrUrl: ""{0}""", fileOrUrl)
-        System.Diagnostics.Process.Start(fileOrUrl)
+        If Common.Utils.IsRunningOnWindows Then
+            System.Diagnostics.Process.Start(fileOrUrl)
+        Else
+            ' Mono starts no file or URL by itself; the desktop's opener opens it.
+            System.Diagnostics.Process.Start("xdg-open", """" & fileOrUrl & """")
+        End If
     End Sub
 
 #End Region

@@ -202,6 +202,26 @@ Public Class PlayerTests
     End Sub
 
     <Fact>
+    Public Sub FileUrlAndFolderOpenWithTheDesktopsOpener()
+        Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "opener " & Guid.NewGuid().ToString("N"))).FullName
+        Dim opened = Path.Combine(folder, "opened"), movie = Path.Combine(folder, "a movie.avi")
+        File.WriteAllText(Path.Combine(folder, "xdg-open"), "#!/bin/sh" & vbLf & "echo ""$#:$1"" >> """ & opened & """" & vbLf)
+        Process.Start("chmod", "+x """ & Path.Combine(folder, "xdg-open") & """").WaitForExit()
+        Dim searchPath = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", folder & ":" & searchPath)
+        Try
+            _player.CallService("IMiscServices", "LaunchFileOrUrl", "http://127.0.0.1/?a b")
+            _player.CallService("IMiscServices", "LaunchFileOrUrl", movie)
+            _player.CallService("ILocalFileSystemServices", "OpenFileContainingFolder", movie)
+            Player.WaitFor(Function() File.Exists(opened) AndAlso File.ReadAllLines(opened).Length = 3, "the opener to be started three times")
+            Assert.Equal({"1:" & folder, "1:" & movie, "1:http://127.0.0.1/?a b"}, File.ReadAllLines(opened).OrderBy(Function(line) line))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", searchPath)
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ReportedErrorIsZippedWithItsMessage()
         Dim message = "GUI failure " & Guid.NewGuid().ToString("N")
 

@@ -204,7 +204,8 @@ Public Class ConfigurationManager
     End Sub
 
     Private Shared Sub OnProcessExit(ByVal sender As Object, ByVal e As EventArgs)
-        PerformSave()
+        ' The watcher stays off: one turned back on keeps a thread reading that can hold the exit.
+        PerformSave(False)
     End Sub
 
     Private Shared Sub ReloadConfiguration()
@@ -265,7 +266,7 @@ Public Class ConfigurationManager
         PerformSave()
     End Sub
 
-    Private Shared Sub PerformSave()
+    Private Shared Sub PerformSave(Optional ByVal watchAgain As Boolean = True)
         Log.Debug("PerformSave")
 
         SyncLock _provider
@@ -276,7 +277,7 @@ Public Class ConfigurationManager
             Catch ex As Exception
                 Log.Warn("Unable to save configuration: ", ex)
             Finally
-                _fsWatcher.EnableRaisingEvents = True
+                _fsWatcher.EnableRaisingEvents = watchAgain
             End Try
         End SyncLock
     End Sub

@@ -45,6 +45,7 @@ Public Class ConfigurationManager
 
     Private Shared WithEvents _fsWatcher As FileSystemWatcher
     Private Shared _fsWatcherSyncRoot As New Object()
+    Private Shared _exiting As Boolean
 
     Public Shared Event ConfigurationUpdated As EventHandler
 
@@ -205,7 +206,8 @@ Public Class ConfigurationManager
 
     Private Shared Sub OnProcessExit(ByVal sender As Object, ByVal e As EventArgs)
         ' The watcher stays off: one turned back on keeps a thread reading that can hold the exit.
-        PerformSave(False)
+        _exiting = True
+        PerformSave()
     End Sub
 
     Private Shared Sub ReloadConfiguration()
@@ -266,7 +268,7 @@ Public Class ConfigurationManager
         PerformSave()
     End Sub
 
-    Private Shared Sub PerformSave(Optional ByVal watchAgain As Boolean = True)
+    Private Shared Sub PerformSave()
         Log.Debug("PerformSave")
 
         SyncLock _provider
@@ -277,7 +279,7 @@ Public Class ConfigurationManager
             Catch ex As Exception
                 Log.Warn("Unable to save configuration: ", ex)
             Finally
-                _fsWatcher.EnableRaisingEvents = watchAgain
+                _fsWatcher.EnableRaisingEvents = Not _exiting
             End Try
         End SyncLock
     End Sub
@@ -292,7 +294,7 @@ Public Class ConfigurationManager
                 Loop
                 Reload()
             Finally
-                _fsWatcher.EnableRaisingEvents = True
+                _fsWatcher.EnableRaisingEvents = Not _exiting
                 Monitor.Exit(_fsWatcherSyncRoot)
             End Try
         End If

@@ -193,10 +193,15 @@ Public Class DownloadTask
     End Property
 
     ''' <summary>
-    ''' Writes the received movie to targetFileName and returns when it is written.
+    ''' Writes the received movie to targetFileName and returns when it is written; under the
+    ''' FileAssociationExtension it is written as SavePlayingItem writes it, the form i264-local reads.
     ''' </summary>
     Public Sub SaveAs(targetFileName As String) Implements IDownloadTask.SaveAs
-        StartSave(targetFileName)
+        If String.Equals(Path.GetExtension(targetFileName), My.Resources.FileAssociationExtension, StringComparison.InvariantCultureIgnoreCase) Then
+            PlayListItemSerializer.Serialize(targetFileName, _controllerItem, _dataReceiver, Nothing)
+        Else
+            StartSave(targetFileName)
+        End If
     End Sub
 
     Public Event DownloadCompleted As EventHandler Implements IDownloadTask.DownloadCompleted

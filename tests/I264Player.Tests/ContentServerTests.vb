@@ -21,8 +21,8 @@ Public Class ContentServerTests
     Private ReadOnly _fixture As ControllerFixture
     Private ReadOnly _controller As DefaultController
     Private ReadOnly _server As Process
-    Private ReadOnly _url As String
-    Private ReadOnly _version As Version = UpdateServices.CurrentVersion
+    Friend ReadOnly _url As String
+    Friend ReadOnly _version As Version = UpdateServices.CurrentVersion
     Private ReadOnly _newer As New Version(UpdateServices.CurrentVersion.Major, UpdateServices.CurrentVersion.Minor + 1)
 
     Public Sub New(fixture As ControllerFixture)
@@ -42,7 +42,7 @@ Public Class ContentServerTests
         _server.WaitForExit(5000)
     End Sub
 
-    Private Sub WriteCatalogue(minimumVersion As Version, latestVersion As Version, trialMinutes As Double, update As String)
+    Friend Sub WriteCatalogue(minimumVersion As Version, latestVersion As Version, trialMinutes As Double, update As String)
         File.WriteAllText(Path.Combine(_fixture.Folder, "catalogue.json"), String.Format(
             "{{""movies"": {{""clip"": {{""displayName"": ""Clip"", ""receiverTypeName"": ""TalvoMex.I264Player.MediaReceiver.LocalFileMediaReceiver, I264Player.MediaReceiver"", ""receiverInitData"": ""{0}"", " &
             """requiredMinimumVersion"": ""{1}"", ""latestVersion"": ""{2}"", ""trialModeParameters"": {{""isEnabled"": {3}, ""minutesLimit"": {4}}}}}}}, " &

@@ -112,6 +112,37 @@ Public Class DownloadTests
     End Sub
 
     <Fact>
+    Public Sub AServerMovieDownloadedAsALocalMovieIsEncryptedAndPlaysBackWithItsName()
+        File.Copy(_fixture.Clip, Path.Combine(_fixture.Folder, "movie.avi"), True)
+        Dim downloads As New DownloadManager(_controller)
+        Dim saved = Path.Combine(_fixture.Folder, "downloaded" & downloads.LocalMovieExtension)
+        Dim created As New ValueObserver(Of IDownloadTaskInterop)()
+        ' The server is started here, not among ContentServerTests, whose trial test needs a controller that has
+        ' not played a local movie (that marks the advert as played).
+        Using server As New ContentServerTests(_fixture)
+            server.WriteCatalogue(server._version, server._version, 0, "")
+            downloads.CreateTaskAsync(server._url & "clip", created)
+            Using task = CType(created.Take(), IDownloadTaskInterop)
+                Dim completed As New ValueObserver(Of Object)()
+                Dim written As New ValueObserver(Of Object)()
+                Using task.GetDownloadCompleted().Subscribe(completed)
+                    completed.Take()
+                End Using
+                task.SaveAsAsync(saved).Subscribe(written)
+                written.Take()
+            End Using
+        End Using
+        Dim latin1 = Text.Encoding.GetEncoding(28591)
+        Assert.DoesNotContain(latin1.GetString(File.ReadAllBytes(_fixture.Clip), 0, 4096), latin1.GetString(File.ReadAllBytes(saved)))
+
+        _controller.PlayUrl("i264-local:///" & saved)
+        WaitForState(PlayerState.Playing, "the downloaded movie to play")
+        Assert.Equal("Clip", _controller.PlayList(0).DisplayName)
+        _controller.Stop()
+        WaitForState(PlayerState.Stopped, "the downloaded movie to stop")
+    End Sub
+
+    <Fact>
     Public Sub PersistentStorageIsReadBackByANewProvider()
         Dim name = "download tests/" & Guid.NewGuid().ToString("N")
         Dim provider As New PersistentStorageProvider()

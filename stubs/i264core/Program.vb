@@ -16,8 +16,11 @@
 '   status line only when it steps a frame, so the first of these queries steps one;
 ' - set_property ass_force_styles: Debian's libass takes styles only at start
 '   (-ass-force-style, which the core passes), so a change waits for the next start;
-' - screenshot2 0 "file": screenshot 0 (the core adds -vf screenshot), and the picture mplayer
-'   writes into its working directory is moved to the file once mplayer has moved on.
+' - screenshot2 0 "file": screenshot 0 of the picture as shown, subtitles in it: the screenshot
+'   filter the core puts first in the chain goes last, behind expand's OSD and (with -ass)
+'   libass's filter, which mplayer would otherwise add at the end. The picture mplayer writes
+'   into its working directory is moved to the file, its folder made if need be, once mplayer
+'   has moved on.
 ' mplayer runs in a process group of its own under a shell that setpriv --pdeathsig TERM ends with
 ' this process, even when the core kills it: the shell then kills the group, mplayer and the cache
 ' process it forks. The exit code is mplayer's.
@@ -54,12 +57,17 @@ Module Program
                 i += 1
                 Continue For
             End If
+            If argv(i) = "-vf-add" AndAlso i + 1 < argv.Length AndAlso argv(i + 1) = "screenshot" Then
+                i += 1
+                Continue For
+            End If
             If i > 0 AndAlso argv(i - 1) = "-vo" Then
                 args.Add(String.Join(",", argv(i).Split(","c).Select(Function(vo) If(X11VideoOutputs.ContainsKey(vo), X11VideoOutputs(vo), vo))))
                 Continue For
             End If
             args.Add(argv(i))
         Next
+        args.AddRange({"-vf-add", If(args.Contains("-ass"), "ass,screenshot", "screenshot")})
 
         Dim latin1 = Encoding.GetEncoding(28591)
         Dim mplayer As New Process()
@@ -284,6 +292,7 @@ Module Program
     Private Sub MoveScreenshot(name As String, target As String)
         Try
             If File.Exists(target) Then File.Delete(target)
+            Directory.CreateDirectory(Path.GetDirectoryName(Path.GetFullPath(target)))
             File.Move(name, target)
         Catch ex As Exception
             Console.Error.WriteLine("i264core: unable to move screenshot {0} to {1}: {2}", name, target, ex.Message)

@@ -217,7 +217,9 @@ Public Class PlayerControlsTests
         CallCore("TakeScreenshot", shot)
         Player.WaitFor(Function() File.Exists(shot), "the screenshot")
         Using picture = Image.FromFile(shot)
-            Assert.Equal(New Size(160, 120), picture.Size)
+            ' The picture as shown: the clip in the engine's square frame (-vf expand), with the
+            ' subtitles' band below it.
+            Assert.Equal(New Size(160, 160), picture.Size)
         End Using
 
         Dim position = PlayPosition()

@@ -9,8 +9,9 @@ Imports TalvoMex.I264Player.MediaHost
 Imports TalvoMex.I264Player.MediaReceiver
 
 ''' <summary>
-''' A 20 s clip with two audio tracks (made by ffmpeg) and a window with a video container on
-''' its own UI thread, as the front end hands it to the player core.
+''' A 20 s clip with two audio tracks and an English subtitle line a second (made by ffmpeg)
+''' and a window with a video container on its own UI thread, as the front end hands it to the
+''' player core.
 ''' </summary>
 Public Class PlayerCoreFixture
     Implements IDisposable
@@ -23,8 +24,9 @@ Public Class PlayerCoreFixture
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
+        IO.File.WriteAllText(Path.Combine(Folder, "lines.srt"), String.Concat(Enumerable.Range(0, 20).Select(Function(i) String.Format("{1}{2}00:00:{0:00},000 --> 00:00:{1:00},000{2}HHHH{2}{2}", i, i + 1, vbLf))))
         Dim info As New ProcessStartInfo("ffmpeg", "-v error -y -f lavfi -i testsrc=size=160x120:rate=25:duration=20 -f lavfi -i sine=f=440:d=20 " &
-                                         "-f lavfi -i sine=f=880:d=20 -map 0 -map 1 -map 2 -c:v mpeg4 -c:a mp2 """ & Clip & """") With {.UseShellExecute = False}
+                                         "-f lavfi -i sine=f=880:d=20 -i lines.srt -map 0 -map 1 -map 2 -map 3 -c:v mpeg4 -c:a mp2 -metadata:s:s:0 language=eng """ & Clip & """") With {.UseShellExecute = False, .WorkingDirectory = Folder}
         Using ffmpeg = Process.Start(info)
             ffmpeg.WaitForExit(60000)
         End Using
@@ -190,14 +192,55 @@ Public Class PlayerCoreTests
     End Sub
 
     <Fact>
-    Public Sub TakesAScreenshotThatIsAPicture()
+    Public Sub TakesAScreenshotIntoANewFolder()
         OpenClip()
-        Dim file = Path.Combine(_fixture.Folder, "shot.png")
+        Dim file = Path.Combine(_fixture.Folder, "new folder", "shot.png")
         _core.TakeScreenShot(file)
         WaitFor(Function() IO.File.Exists(file), "the screenshot")
         Using picture = Image.FromFile(file)
             Assert.True(picture.Width >= 120 AndAlso picture.Height >= 120)
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' Takes a screenshot and counts its red pixels below the clip's 120 rows, which the engine
+    ''' centres in a taller frame (-vf expand) for the subtitle to go below.
+    ''' </summary>
+    Private Function RedSubtitlePixels() As Integer
+        Dim file = Path.Combine(_fixture.Folder, "subtitle.png")
+        IO.File.Delete(file)
+        _core.TakeScreenShot(file)
+        WaitFor(Function() IO.File.Exists(file), "the screenshot")
+        Dim count = 0
+        Using picture As New Bitmap(file)
+            For y = (picture.Height + 120) \ 2 To picture.Height - 1
+                For x = 0 To picture.Width - 1
+                    Dim c = picture.GetPixel(x, y)
+                    If c.R > 60 AndAlso c.R > 2 * (CInt(c.G) + c.B) Then count += 1
+                Next
+            Next
+        End Using
+        Return count
+    End Function
+
+    <Fact>
+    Public Sub DrawsTheSelectedSubtitleTrackInItsColourAndSize()
+        ConfigurationManager.GetConfiguration(Of PlayerCore.MPlayerConfiguration)().SubtitleSettings.Color = Color.Red
+        Try
+            OpenClip()
+            Assert.Equal("eng", _core.GetSubtitleInfos().Single().Language)
+            _core.CurrentSubtitleTrackId = 0
+            Dim count = 0
+            WaitFor(Function()
+                        count = RedSubtitlePixels()
+                        Return count > 0
+                    End Function, "the subtitle")
+            _core.SubtitleSettings.Size = 10
+            WaitFor(Function() RedSubtitlePixels() > 2 * count, "the larger subtitle")
+        Finally
+            _core.SubtitleSettings.ResetToDefault()
+            _core.SubtitleSettings.ApplySettings()
+        End Try
     End Sub
 
     <Fact>

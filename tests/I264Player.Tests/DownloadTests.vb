@@ -58,14 +58,15 @@ Public Class DownloadTests
         Assert.True(SpinWait.SpinUntil(Function() _controller.GetPlayerCore().State = state, 30000), "Timed out waiting for " & what)
     End Sub
 
-    <Fact>
-    Public Sub DownloadOfALocalMovieCompletesAndIsSavedAsTheSameFile()
-        Dim target = Path.Combine(_fixture.Folder, "downloaded.avi")
+    ''' <summary>
+    ''' Downloads url as the GUI does: a task from the download manager, checked first, then its
+    ''' completion, then SaveAsAsync to target.
+    ''' </summary>
+    Private Sub DownloadAndSave(ByVal url As String, ByVal target As String, Optional ByVal check As Action(Of IDownloadTaskInterop) = Nothing)
         Dim created As New ValueObserver(Of IDownloadTaskInterop)()
-        Call New DownloadManager(_controller).CreateTaskAsync("i264-local:///" & _fixture.Clip, created)
+        Call New DownloadManager(_controller).CreateTaskAsync(url, created)
         Using task = CType(created.Take(), IDownloadTaskInterop)
-            Assert.Equal(1.0R, task.Progress)
-            Assert.Equal(New FileInfo(_fixture.Clip).Length, task.Size)
+            If check IsNot Nothing Then check(task)
             Dim completed As New ValueObserver(Of Object)()
             Dim saved As New ValueObserver(Of Object)()
 
@@ -75,6 +76,16 @@ Public Class DownloadTests
             task.SaveAsAsync(target).Subscribe(saved)
             saved.Take()
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub DownloadOfALocalMovieCompletesAndIsSavedAsTheSameFile()
+        Dim target = Path.Combine(_fixture.Folder, "downloaded.avi")
+        DownloadAndSave("i264-local:///" & _fixture.Clip, target,
+                        Sub(task)
+                            Assert.Equal(1.0R, task.Progress)
+                            Assert.Equal(New FileInfo(_fixture.Clip).Length, task.Size)
+                        End Sub)
 
         Assert.Equal(File.ReadAllBytes(_fixture.Clip), File.ReadAllBytes(target))
     End Sub
@@ -114,23 +125,12 @@ Public Class DownloadTests
     <Fact>
     Public Sub AServerMovieDownloadedAsALocalMovieIsEncryptedAndPlaysBackWithItsName()
         File.Copy(_fixture.Clip, Path.Combine(_fixture.Folder, "movie.avi"), True)
-        Dim downloads As New DownloadManager(_controller)
-        Dim saved = Path.Combine(_fixture.Folder, "downloaded" & downloads.LocalMovieExtension)
-        Dim created As New ValueObserver(Of IDownloadTaskInterop)()
+        Dim saved = Path.Combine(_fixture.Folder, "downloaded" & New DownloadManager(_controller).LocalMovieExtension)
         ' The server is started here, not among ContentServerTests, whose trial test needs a controller that has
         ' not played a local movie (that marks the advert as played).
         Using server As New ContentServerTests(_fixture)
             server.WriteCatalogue(server._version, server._version, 0, "")
-            downloads.CreateTaskAsync(server._url & "clip", created)
-            Using task = CType(created.Take(), IDownloadTaskInterop)
-                Dim completed As New ValueObserver(Of Object)()
-                Dim written As New ValueObserver(Of Object)()
-                Using task.GetDownloadCompleted().Subscribe(completed)
-                    completed.Take()
-                End Using
-                task.SaveAsAsync(saved).Subscribe(written)
-                written.Take()
-            End Using
+            DownloadAndSave(server._url & "clip", saved)
         End Using
         Dim latin1 = Text.Encoding.GetEncoding(28591)
         Assert.DoesNotContain(latin1.GetString(File.ReadAllBytes(_fixture.Clip), 0, 4096), latin1.GetString(File.ReadAllBytes(saved)))

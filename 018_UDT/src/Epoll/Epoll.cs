@@ -219,8 +219,8 @@ namespace UDT.Epoll
                                 eventBufferPin.Free();
                             }
 
-                            // Nothing ready within the wait period; go straight to the next wait.
-                            if (fdsLen == 0) continue;
+                            // Nothing ready within the wait period; timeouts are still checked below.
+                            if (fdsLen == 0) readReady = writeReady = 0;
 
                             Exception waitError = null;
                             // A wait error fails every active request and empties the list; -2

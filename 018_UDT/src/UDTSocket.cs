@@ -180,7 +180,7 @@ namespace UDT
             ex = null;
             // The serialized any-address only sizes and shapes the buffer that accept fills with
             // the peer address.
-            EndPoint endPoint = new IPEndPoint(IPAddress.Parse("0.0.0.0"), 0);
+            EndPoint endPoint = new IPEndPoint(IPAddress.IPv6Any, 0);
             SocketAddress socketAddress = ((IPEndPoint)endPoint).Serialize();
             byte[] tempBuffer = new byte[socketAddress.Size];
             for (int i = 0; i < socketAddress.Size; i++)
@@ -191,7 +191,10 @@ namespace UDT
             var result = API_Accept(this._handle, tempBuffer, out nameLength);
             if (UDTSocket.UDT_INVALID_SOCK == result)
             {
-                ex = new InvalidOperationException("Unable to accept socket, accept() failed.", new UDTSocketException());
+                var acceptEx = new UDTSocketException();
+                ex = IsAsyncBlockingException(acceptEx)
+                    ? acceptEx
+                    : new InvalidOperationException("Unable to accept socket, accept() failed.", acceptEx);
                 return null;
             }
             for (int i = 0; i < socketAddress.Size; i++)
@@ -1101,7 +1104,8 @@ namespace UDT
         {
             get
             {
-                // A lost connection is latched, so once false this never asks the library again.
+                // A lost connection is latched, so once it is recorded this never asks the library
+                // again.
                 if (this._handle < 0 || this._connectionLost)
                 {
                     return false;
@@ -1109,12 +1113,14 @@ namespace UDT
                 var endPoint = new byte[256];
                 int namelen;
                 // A successful getpeername is taken as proof the peer is still connected. A
-                // failure latches _connectionLost, which also affects Send and Receive.
+                // failure after a connect or accept latches _connectionLost, which also affects
+                // Send and Receive.
                 if (API_Getpeername(this._handle, endPoint, out namelen) == 0)
                 {
                     return true;
                 }
-                this._connectionLost = true;
+                if (this._remoteEndPoint != null)
+                    this._connectionLost = true;
                 return false;
             }
         }

@@ -17,7 +17,16 @@ Public Class UdtTests
             listener.Bind(New IPEndPoint(IPAddress.Loopback, 0))
             listener.Listen(10)
             listener.AsyncMode = True
+
+            ' An accept that no connection answers ends at the receive timeout.
+            listener.ReceiveTimeOut = 500
             Dim acceptResult = listener.BeginAccept(Nothing, Nothing)
+            Assert.True(acceptResult.AsyncWaitHandle.WaitOne(WAIT))
+            Dim timedOut = Assert.Throws(Of UdtAsyncException)(Sub() listener.EndAccept(acceptResult))
+            Assert.IsType(Of TimeoutException)(timedOut.InnerException)
+            listener.ReceiveTimeOut = -1
+
+            acceptResult = listener.BeginAccept(Nothing, Nothing)
 
             client.Connect(listener.LocalEndPoint)
             Assert.True(acceptResult.AsyncWaitHandle.WaitOne(WAIT))

@@ -15,7 +15,7 @@ Class AsyncResultWrapper(Of TTargetObject)
     ''' would spin forever if it is never set.
     ''' </summary>
     Private Sub EnsureActualResult()
-        'SERVER-142: In case events are raised before ActualResult is set
+        ' In case events are raised before ActualResult is set
         If _actualResult Is Nothing Then
             ' CompareExchange with Nothing for both value and comparand never changes the
             ' field. It is used only as an atomic read.

@@ -303,7 +303,7 @@ Public Class HttpMediaHost
         ''' again.
         ''' </summary>
         Private Sub OnFetcherBufferFull(state As Object, timeout As Boolean)
-            Dim MutEx As EventWaitHandle = TryCast(state, EventWaitHandle)
+            Dim bufferFullEvent As EventWaitHandle = TryCast(state, EventWaitHandle)
             Try
                 ' A failing subscriber is logged rather than allowed to end the callback
                 ' thread.
@@ -312,7 +312,7 @@ Public Class HttpMediaHost
                 Log.Warn("Exception while processing FetcherBufferFull event: ", ex)
             End Try
             Try
-                MutEx.Reset()
+                bufferFullEvent.Reset()
             Catch ex As ObjectDisposedException
             End Try
         End Sub
@@ -322,13 +322,13 @@ Public Class HttpMediaHost
         ''' </summary>
         Private Sub WriteThread(state As Object)
             LoggingUtils.Enter(Log, "WriteThread")
-            Dim TState As WriteThreadState = TryCast(state, WriteThreadState)
-            If TState Is Nothing Then
+            Dim writeState As WriteThreadState = TryCast(state, WriteThreadState)
+            If writeState Is Nothing Then
                 Throw New ArgumentException("Invalid state object.", "state")
             End If
 
             Try
-                With TState
+                With writeState
                     Do
                         .StartWriteEvent.WaitOne()
                         If .Stop Then Exit Sub
@@ -343,8 +343,8 @@ Public Class HttpMediaHost
                 Log.Warn("Exception in WriteThread: ", ex)
                 ' The exception is stored and completion is still signaled, so a producer
                 ' waiting on WriteCompleteEvent doesn't block forever. The thread then ends.
-                TState.Exception = ex
-                TState.WriteCompleteEvent.Set()
+                writeState.Exception = ex
+                writeState.WriteCompleteEvent.Set()
             Finally
                 LoggingUtils.Exit(Log, "WriteThread")
             End Try

@@ -192,7 +192,7 @@ Public Class HttpMediaHost
             Dim buffer(blockSize - 1) As Byte
             Dim waitHandles As WaitHandle() = {_terminationEvent, _blockArrivedEvent}
             Dim bufferFullEvent As New ManualResetEvent(False)
-            Dim bufferFullWait = ThreadPool.RegisterWaitForSingleObject(bufferFullEvent, AddressOf OnFetcherBufferFull, bufferFullEvent, -1, False)
+            Dim bufferFullWait = ThreadPool.RegisterWaitForSingleObject(bufferFullEvent, AddressOf OnFetcherBufferFull, bufferFullEvent, Timeout.Infinite, False)
             Dim writeState As New WriteThreadState(_outputStream)
             Dim writer As New Threading.Thread(AddressOf WriteThread)
             writer.IsBackground = True

@@ -159,7 +159,7 @@ Public NotInheritable Class ServiceHost
             Utils.TrySetProcessPriorityByString(Process.GetCurrentProcess(), config.ProcessPriority)
 
             ' block until signaled to stop the service host
-            _exitSignal.WaitOne(-1, True)
+            _exitSignal.WaitOne(Timeout.Infinite, True)
 
             ' be nice to all our clients and wait for future remoting calls for a moment, so they will not get an error
             Thread.Sleep(5000)

@@ -345,8 +345,8 @@ Public NotInheritable Class DispatchObject
             ' not run.
             For i As Integer = CInt(pDispParams.cArgs) - 1 To 0 Step -1
                 Dim variantAdr As New IntPtr(pDispParams.rgvarg.ToInt64 + (i * System.Runtime.InteropServices.Marshal.SizeOf(GetType(ComVariant))))
-                Dim compared = System.Runtime.InteropServices.Marshal.PtrToStructure(variantAdr, GetType(ComVariant))
-                Dim [variant] = If(compared Is Nothing, New ComVariant, CType(compared, ComVariant))
+                Dim boxedVariant = System.Runtime.InteropServices.Marshal.PtrToStructure(variantAdr, GetType(ComVariant))
+                Dim [variant] = If(boxedVariant Is Nothing, New ComVariant, CType(boxedVariant, ComVariant))
 
                 ' Dispatch arguments are wrapped in a ScriptObject tied to the current thread
                 ' and synchronization context rather than converted by the runtime.

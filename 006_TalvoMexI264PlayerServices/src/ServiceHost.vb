@@ -145,10 +145,10 @@ Public NotInheritable Class ServiceHost
                 Try
                     ' With throwOnError set to True, an unknown type throws here. The exception is
                     ' logged and the loop moves on to the next entry.
-                    Dim instance As Type = Type.GetType(metadata.Type, True)
+                    Dim targetType As Type = Type.GetType(metadata.Type, True)
                     ' Only a public static method with no parameters matches. If none is found, mi
                     ' is Nothing and the Invoke below throws, so the entry is only logged.
-                    Dim mi As MethodInfo = instance.GetMethod(metadata.MethodName, BindingFlags.Static Or BindingFlags.Public, Nothing, Type.EmptyTypes, Nothing)
+                    Dim mi As MethodInfo = targetType.GetMethod(metadata.MethodName, BindingFlags.Static Or BindingFlags.Public, Nothing, Type.EmptyTypes, Nothing)
                     mi.Invoke(Nothing, Nothing)
                 Catch ex As Exception
                     Log.WarnFormat("Error while invoking {0}: {1}", metadata.MethodName, ex)

@@ -72,7 +72,7 @@ Public Class NewMovieNotificationWindow
         Me.tmrFadeIn.Start()
     End Sub
 
-    Private Sub Label3_Click(sender As Object, e As EventArgs) Handles lblLaunch.Click
+    Private Sub lblLaunch_Click(sender As Object, e As EventArgs) Handles lblLaunch.Click
         Dim p As Process = Utils.CreateManagedProcess("I264Player.exe", "-showLatest")
         p.Start()
         ' This releases only the process handle; the started player keeps running.

@@ -307,9 +307,9 @@ Public Class Win32Utils
                 Return False
             End If
 
-            Dim buffer As New Native.STORAGE_PROPERTY_QUERY()
-            buffer.QueryType = Native.STORAGE_QUERY_TYPE.PropertyStandardQuery
-            buffer.PropertyId = Native.STORAGE_PROPERTY_ID.StorageDeviceProperty
+            Dim query As New Native.STORAGE_PROPERTY_QUERY()
+            query.QueryType = Native.STORAGE_QUERY_TYPE.PropertyStandardQuery
+            query.PropertyId = Native.STORAGE_PROPERTY_ID.StorageDeviceProperty
 
             ' 1024 bytes hold the descriptor plus the data its offsets point to. rawData is
             ' handed back so callers can read that data.
@@ -327,8 +327,8 @@ Public Class Win32Utils
                 Dim returnSize As Integer
                 ' The output size passed must equal rawData.Length so native writes stay
                 ' inside the pinned array.
-                If Not Native.DeviceIoControl(fileHandle, Native.IOCTL_STORAGE_QUERY_PROPERTY, buffer, _
-                                              Marshal.SizeOf(buffer), bufPtr, _
+                If Not Native.DeviceIoControl(fileHandle, Native.IOCTL_STORAGE_QUERY_PROPERTY, query, _
+                                              Marshal.SizeOf(query), bufPtr, _
                                               rawData.Length, returnSize, IntPtr.Zero) Then
                     StaticLog.WarnFormat("DeviceIoControl failed, error code: {0}", Marshal.GetLastWin32Error)
                     ' rawData has already been replaced with the new array, even though this
@@ -354,20 +354,20 @@ Public Class Win32Utils
             Return False
         End If
 
-        Dim buffer As New Native.STORAGE_DEVICE_DESCRIPTOR()
+        Dim descriptor As New Native.STORAGE_DEVICE_DESCRIPTOR()
         Dim rawData As Byte() = Nothing
         ' If the device cannot be queried, the drive counts as not fixed.
-        If Not QueryStorageDeviceDescriptor(driveName, buffer, rawData) Then
+        If Not QueryStorageDeviceDescriptor(driveName, descriptor, rawData) Then
             Return False
         End If
 
 
         StaticLog.DebugFormat("driveName={0}, RemovableMedia={1}, BusType={2}", _
-                              driveName, buffer.RemovableMedia, buffer.BusType)
+                              driveName, descriptor.RemovableMedia, descriptor.BusType)
 
         ' A drive flagged as removable is rejected unless it is on a SATA bus, so
         ' removable-flagged SATA disks still pass.
-        If buffer.RemovableMedia <> 0 AndAlso buffer.BusType <> Native.STORAGE_BUS_TYPE.BusTypeSata Then
+        If descriptor.RemovableMedia <> 0 AndAlso descriptor.BusType <> Native.STORAGE_BUS_TYPE.BusTypeSata Then
             Return False
         End If
 
@@ -377,7 +377,7 @@ Public Class Win32Utils
                                                                                                Native.STORAGE_BUS_TYPE.BusTypeMmc, Native.STORAGE_BUS_TYPE.BusTypeSd, _
                                                                                                Native.STORAGE_BUS_TYPE.BusTypeUsb}
         ' IndexOf returns -1 when the bus type is not in the list.
-        If Array.IndexOf(removableBusTypes, buffer.BusType) > -1 Then
+        If Array.IndexOf(removableBusTypes, descriptor.BusType) > -1 Then
             Return False
         End If
 

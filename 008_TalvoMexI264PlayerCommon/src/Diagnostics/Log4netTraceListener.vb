@@ -45,8 +45,8 @@ Namespace Diagnostics
 
 			' Static, so the compiled regex is built once and not on every call. The assembly
 			' group also accepts a drive-letter prefix such as "C:\...".
-			Static L4NTrcRegex As New Regex("^(?<assembly>[^\:]+|[^\:]\:[^\:]+)\s+(?<eventType>[A-Za-z]+)\s+\:\s+0\s+\:\s+(?<message>.*)$", RegexOptions.ExplicitCapture Or RegexOptions.Compiled Or RegexOptions.Singleline)
-			Dim traceMatch As Match = L4NTrcRegex.Match(message)
+			Static traceLineRegex As New Regex("^(?<assembly>[^\:]+|[^\:]\:[^\:]+)\s+(?<eventType>[A-Za-z]+)\s+\:\s+0\s+\:\s+(?<message>.*)$", RegexOptions.ExplicitCapture Or RegexOptions.Compiled Or RegexOptions.Singleline)
+			Dim traceMatch As Match = traceLineRegex.Match(message)
 			If Not traceMatch.Success Then
 				LoggingUtils.Verbose(TraceLog, message)
 				Return

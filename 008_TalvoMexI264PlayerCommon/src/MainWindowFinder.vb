@@ -123,9 +123,9 @@ Friend NotInheritable Class MainWindowFinder
 		End Class
 
 		Public Function EnumWindowsCallback(ByVal handle As IntPtr, ByVal extraParameter As IntPtr) As Boolean
-			Dim wid As Integer
-			NativeMethods.GetWindowThreadProcessId(New HandleRef(Me, handle), wid)
-			If wid = processId AndAlso IsMainWindow(handle) Then
+			Dim windowProcessId As Integer
+			NativeMethods.GetWindowThreadProcessId(New HandleRef(Me, handle), windowProcessId)
+			If windowProcessId = processId AndAlso IsMainWindow(handle) Then
 				bestHandle = handle
 				' Returning False stops EnumWindows at the first match.
 				Return False

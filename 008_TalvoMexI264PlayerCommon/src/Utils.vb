@@ -247,8 +247,8 @@ Public NotInheritable Class Utils
         End If
         Dim currentVersion As String = asm.GetName().Version.ToString()
 
-        Dim versionStr As String() = currentVersion.Split(New [Char]() {"."c})
-        Dim result As String = String.Format("{0:N}{1}.{2}.{3}.{4}.{5}", instanceGuid, versionStr(0), versionStr(1), Environment.UserDomainName, _
+        Dim versionParts As String() = currentVersion.Split(New [Char]() {"."c})
+        Dim result As String = String.Format("{0:N}{1}.{2}.{3}.{4}.{5}", instanceGuid, versionParts(0), versionParts(1), Environment.UserDomainName, _
             Environment.UserName, GetSessionId()).Replace("\"c, "_"c)
         ' Backslashes have already become underscores; upper-casing makes case differences in
         ' names irrelevant.

@@ -123,12 +123,12 @@ Public Class ConfigurationManager
                             Continue For ' don't merge too large ones
                         End If
 
-                        Dim destPath As New FileInfo(Path.Combine(cItem.Value, sourceFile.Name))
-                        If Not destPath.Exists OrElse destPath.LastWriteTimeUtc <= sourceFile.LastWriteTimeUtc Then
-                            If Not destPath.Directory.Exists Then
-                                destPath.Directory.Create()
+                        Dim destFile As New FileInfo(Path.Combine(cItem.Value, sourceFile.Name))
+                        If Not destFile.Exists OrElse destFile.LastWriteTimeUtc <= sourceFile.LastWriteTimeUtc Then
+                            If Not destFile.Directory.Exists Then
+                                destFile.Directory.Create()
                             End If
-                            sourceFile.CopyTo(destPath.FullName, True)
+                            sourceFile.CopyTo(destFile.FullName, True)
                         End If
                         Try
                             sourceFile.Delete()

@@ -16,10 +16,10 @@ Friend NotInheritable Class ISO639_2LanguageNameMapping
 		_mapping = New Dictionary(Of String, String)(cultures.Length + 1, StringComparer.InvariantCultureIgnoreCase)
 
            For Each culture As CultureInfo In cultures
-               Dim name As String = culture.ThreeLetterISOLanguageName
+               Dim languageCode As String = culture.ThreeLetterISOLanguageName
                ' The first culture seen with a code supplies its name, and later cultures with
                ' the same code are skipped.
-               If _mapping.ContainsKey(name) Then
+               If _mapping.ContainsKey(languageCode) Then
                    Continue For
                End If
 
@@ -30,10 +30,10 @@ Friend NotInheritable Class ISO639_2LanguageNameMapping
                End If
 
                Dim languageName As String = ExtractLanguageName(culture.DisplayName)
-               _mapping.Add(name, languageName)
+               _mapping.Add(languageCode, languageName)
 
                ' "chi" is added as a second key holding the same name as "zho".
-               If name.ToLowerInvariant().Equals("zho") Then
+               If languageCode.ToLowerInvariant().Equals("zho") Then
                    _mapping.Add("chi", languageName)
                End If
            Next culture

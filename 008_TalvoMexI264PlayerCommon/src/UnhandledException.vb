@@ -46,8 +46,7 @@ Public NotInheritable Class UnhandledExceptionHandler
 	End Sub
 
     Private Shared Sub FlushLog()
-        Dim appenders As Log4Net.Appender.IAppender() = log4net.LogManager.GetRepository().GetAppenders()
-        For Each appender As IAppender In appenders
+        For Each appender As IAppender In log4net.LogManager.GetRepository().GetAppenders()
             Dim bufferingAppender As BufferingAppenderSkeleton = TryCast(appender, BufferingAppenderSkeleton)
             If bufferingAppender IsNot Nothing Then
                 bufferingAppender.Flush(True)

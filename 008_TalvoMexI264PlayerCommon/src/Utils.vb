@@ -171,8 +171,7 @@ Public NotInheritable Class Utils
 
     Public Shared Function GetApplicationInstanceID() As String
         ' Needs a managed entry assembly; otherwise this is Nothing and GetInstanceID fails.
-        Dim asm As [Assembly] = [Assembly].GetEntryAssembly()
-        Return GetInstanceID(asm)
+        Return GetInstanceID([Assembly].GetEntryAssembly())
     End Function
 
 	Public Shared Function GetDirectorySize(path As String) As Long

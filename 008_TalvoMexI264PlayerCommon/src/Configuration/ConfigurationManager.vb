@@ -87,8 +87,7 @@ Public Class ConfigurationManager
             Return Nothing
         End If
 
-        Dim retType As Type = GetType(TConfigClass)
-        Return CType(GetConfiguration(retType), TConfigClass)
+        Return CType(GetConfiguration(GetType(TConfigClass)), TConfigClass)
     End Function
 
     Private Shared _profileLocations As String()

@@ -72,8 +72,7 @@ Namespace Diagnostics
 		Public Function GetLog(ByVal logName As String, ByVal instanceId As String) As ILog
 			' The name is logName, then the separator, then instanceId. Until ConfigureLog4net
 			' sets the separator, logName and instanceId are joined directly.
-			Dim result As ILog = LogManager.GetLogger(String.Format("{0}{1}{2}", logName, _instanceIdSeparator, instanceId))
-			Return result
+			Return LogManager.GetLogger(String.Format("{0}{1}{2}", logName, _instanceIdSeparator, instanceId))
 		End Function
 
 		Public Function GetLog(ByVal type As Type) As ILog

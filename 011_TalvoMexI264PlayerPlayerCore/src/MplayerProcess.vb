@@ -331,14 +331,14 @@ Friend Class MplayerProcess
 	End Sub
 
 	Protected Sub OnMPlayerExceptionallyExited(ByVal sender As Object, ByVal e As EventArgs)
-		Dim exit_codeStr As String = String.Empty
+		Dim exitReason As String = String.Empty
 		Dim signalStr As String = String.Empty
-		_idEntries.TryGetValue("EXIT", exit_codeStr)
+		_idEntries.TryGetValue("EXIT", exitReason)
 		_idEntries.TryGetValue("SIGNAL", signalStr)
 
 		' Absent EXIT or SIGNAL entries arrive as Nothing, because TryGetValue overwrites the
 		' initial empty string.
-		RaiseEvent ExceptionallyExited(Me, New ExceptionallyExitedEventArgs(_mplayerProcess.ExitCode, exit_codeStr, signalStr))
+		RaiseEvent ExceptionallyExited(Me, New ExceptionallyExitedEventArgs(_mplayerProcess.ExitCode, exitReason, signalStr))
 	End Sub
 
 	Protected Sub OnStdErrDataReceived(ByVal sender As Object, ByVal e As StandardStreamDataReceivedEventArgs) Handles _standardStreamReader.StdErrDataReceived
@@ -797,12 +797,12 @@ Friend Class MplayerProcess
 		' url
 		arguments.AppendFormat(" ""{0}""", url.Replace("""", "%22"))
 
-		Dim returnPath As String = System.Reflection.Assembly.GetExecutingAssembly().Location
+		Dim assemblyPath As String = System.Reflection.Assembly.GetExecutingAssembly().Location
 
 		With playerProcess.StartInfo
 			.Arguments = arguments.ToString()
 			' The engine executable is expected in the same directory as this assembly.
-			.FileName = Path.Combine(Path.GetDirectoryName(returnPath), MPLAYER_FILENAME)
+			.FileName = Path.Combine(Path.GetDirectoryName(assemblyPath), MPLAYER_FILENAME)
 			PlayerCoreUtils.SetMplayerEnvironmentVariables(playerProcess)
 			.CreateNoWindow = True
 			.RedirectStandardInput = True

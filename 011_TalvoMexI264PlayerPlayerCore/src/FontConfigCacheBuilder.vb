@@ -58,27 +58,27 @@ Public Class FontConfigCacheBuilder
         ' Returns True when the cache is already built or finishes within the waits below. On
         ' False, BuildComplete is raised later on a thread-pool thread.
         SyncLock _syncRoot
-            Dim _objectCreated As Boolean
+            Dim createdNew As Boolean
 
             ' creates a new event when called for the first time, from different instances
             If _buildEvent Is Nothing Then
-                ' _objectCreated is True only when this call created the named event. Otherwise
+                ' createdNew is True only when this call created the named event. Otherwise
                 ' another instance or process owns the build, and this one only reports or waits.
-                _buildEvent = New EventWaitHandle(False, EventResetMode.ManualReset, Utils.GenerateObjectName(Me.GetType.Assembly, "FontConfigCacheBuilderCompleteEvent"), _objectCreated)
+                _buildEvent = New EventWaitHandle(False, EventResetMode.ManualReset, Utils.GenerateObjectName(Me.GetType.Assembly, "FontConfigCacheBuilderCompleteEvent"), createdNew)
             Else
                 ' WaitHandle has already been created.
-                _objectCreated = False
+                createdNew = False
             End If
 
             ' Checks whether cache has been built before, or build has been completed by other process/instance.
-            If Not _objectCreated AndAlso _buildEvent.WaitOne(0, False) Then
+            If Not createdNew AndAlso _buildEvent.WaitOne(0, False) Then
                 ' The event is already signaled: the build finished earlier here or in another
                 ' process.
                 Return True
             End If
 
             ' Cache hasn't been built before or build hasn't completed yet.
-            If Not _objectCreated Then
+            If Not createdNew Then
                 ' Second call to execute same build process, defer until the first one finished.
                 RegisterCompleteNotification()
                 Return False

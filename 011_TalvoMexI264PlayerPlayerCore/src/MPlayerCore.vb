@@ -1029,20 +1029,20 @@ Public Partial Class MPlayerCore
     Private Sub IdHandler_DEMUXER_SEEK_COMPLETED(e As IdReceivedEventArgs)
         'Seek completed
 
-        Dim seekTarget2 = _seekTarget
+        Dim seekTarget = _seekTarget
 
         ' With no pending target, GetValueOrDefault gives 0, so the comparison only matches
         ' when the last seek was to 0. The target is read once here; DoSeek reads it again
         ' under the lock.
-        If _lastSeek <> seekTarget2.GetValueOrDefault() Then
+        If _lastSeek <> seekTarget.GetValueOrDefault() Then
             'There is another seek task
             SyncLock _seekLock
                 DoSeek()
             End SyncLock
         Else
-            If seekTarget2.HasValue Then
+            If seekTarget.HasValue Then
                 SyncLock _seekLock
-                    _currentPos = seekTarget2.Value
+                    _currentPos = seekTarget.Value
                     _seekTarget = Nothing
                 End SyncLock
             End If

@@ -147,7 +147,7 @@ Partial Public Class ConfigurationUI
         tbShadowAlpha.Enabled = tbShadow.Value > 0
     End Sub
 
-    Private Sub tbBorderThickness_LostFocus(sender As Object, e As EventArgs) Handles _
+    Private Sub Slider_Scroll(sender As Object, e As EventArgs) Handles _
         tbBorderThickness.Scroll, tbPosition.Scroll, tbShadow.Scroll, tbShadowAlpha.Scroll, tbSize.Scroll
         If SubtitleSettingsElementBindingSource.DataSource Is Nothing Then
             Return

@@ -104,7 +104,7 @@ Friend Class PlayerCoreServices
 		' BufferingTimeOut is not a video-present state, so its position is reported as 0.
 		If (IsVideoPresent) OrElse mplayer.State = PlayerState.BufferingTimeOut Then
 			Dim position As Double = If(IsVideoPresent, Me.Position, 0)
-			Dim downloadStatus As Integer = GetDownloadSpeed
+			Dim downloadSpeed As Integer = GetDownloadSpeed
 			Dim downloadCompleted As Boolean = Me.IsDownloadCompleted
 
 			' NaN means "no buffer progress to report"; only Buffering and BufferingTimeOut
@@ -114,7 +114,7 @@ Friend Class PlayerCoreServices
 			' The values are read on the timer thread, and only the sink calls are posted to
 			' the container window's thread.
 			video.BeginInvoke(Sub()
-												_eventSink.UpdatePlayStatus(position, downloadStatus, downloadCompleted)
+												_eventSink.UpdatePlayStatus(position, downloadSpeed, downloadCompleted)
 
 												If Not [Double].IsNaN(bufferProgress) Then
 													_eventSink.UpdateBufferProgress(bufferProgress)
@@ -138,7 +138,7 @@ Friend Class PlayerCoreServices
 	''' Everything above the InvokeRequired check runs on the raising thread, and runs again
 	''' when the handler is re-posted to the window thread.
 	''' </summary>
-	Private Sub _mplayer_StateChanged(ByVal sender As Object, ByVal e As PlayerStateChangedEventArgs) Handles _playerCore.StateChanged
+	Private Sub _playerCore_StateChanged(ByVal sender As Object, ByVal e As PlayerStateChangedEventArgs) Handles _playerCore.StateChanged
 		If e.NewState = PlayerState.Playing OrElse e.OldState = PlayerState.Playing Then
 			FrontEndUtils.ToggleScreenSaverEnable(Not (e.NewState = PlayerState.Playing))
 		End If
@@ -151,7 +151,7 @@ Friend Class PlayerCoreServices
 		End If
 
 		If _window.InvokeRequired Then
-			_window.BeginInvoke(New EventHandler(Of PlayerStateChangedEventArgs)(AddressOf _mplayer_StateChanged), sender, e)
+			_window.BeginInvoke(New EventHandler(Of PlayerStateChangedEventArgs)(AddressOf _playerCore_StateChanged), sender, e)
 			Return
 		End If
 
@@ -229,7 +229,7 @@ Friend Class PlayerCoreServices
 		End If
 	End Sub
 
-	Private Sub _containerWindow_Click(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles _containerWindow.MouseUp
+	Private Sub _containerWindow_MouseUp(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs) Handles _containerWindow.MouseUp
 		' MouseUp with Clicks = 2 is treated as a double-click on the video area.
 		If e.Button = System.Windows.Forms.MouseButtons.Left AndAlso e.Clicks = 2 Then
 			_eventSink.OnVideoAreaDoubleClick()

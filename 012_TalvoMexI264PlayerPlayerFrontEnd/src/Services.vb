@@ -203,11 +203,11 @@ Friend Class PlayerWindowServices
         If (btn And System.Windows.Forms.MouseButtons.XButton2) = System.Windows.Forms.MouseButtons.XButton2 Then
             wParam = wParam Or NativeConstants.MK_XBUTTON2
         End If
-        Dim VKeyName As Keys = System.Windows.Forms.Control.ModifierKeys
-        If (VKeyName And System.Windows.Forms.Keys.Control) = System.Windows.Forms.Keys.Control Then
+        Dim modifiers As Keys = System.Windows.Forms.Control.ModifierKeys
+        If (modifiers And System.Windows.Forms.Keys.Control) = System.Windows.Forms.Keys.Control Then
             wParam = wParam Or NativeConstants.MK_CONTROL
         End If
-        If (VKeyName And System.Windows.Forms.Keys.Shift) = System.Windows.Forms.Keys.Shift Then
+        If (modifiers And System.Windows.Forms.Keys.Shift) = System.Windows.Forms.Keys.Shift Then
             wParam = wParam Or NativeConstants.MK_SHIFT
         End If
         ' lParam holds x in the low word and y in the high word, e.g. x = 20, y = 30 gives

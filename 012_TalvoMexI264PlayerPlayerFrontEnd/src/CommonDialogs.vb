@@ -225,9 +225,9 @@ Public NotInheritable Class CommonDialogs
         Dim windowHandle As IntPtr = (If(ownerWindow IsNot Nothing, ownerWindow.Handle, IntPtr.Zero))
         Dim rootFolderId As IntPtr = IntPtr.Zero
         Dim result As String = Nothing
-        Dim hwndResult As IntPtr = IntPtr.Zero
+        Dim pidlSelected As IntPtr = IntPtr.Zero
         Dim hDisplayName As IntPtr = IntPtr.Zero
-        Dim hMessage As IntPtr = IntPtr.Zero
+        Dim hPath As IntPtr = IntPtr.Zero
 
 
         ' Environment.SpecialFolder values are passed as CSIDL numbers. If the root cannot be
@@ -250,7 +250,7 @@ Public NotInheritable Class CommonDialogs
             ' Each buffer is 260 characters, for example 520 bytes when SystemDefaultCharSize is
             ' 2.
             hDisplayName = Marshal.AllocCoTaskMem(260 * Marshal.SystemDefaultCharSize)
-            hMessage = Marshal.AllocCoTaskMem(260 * Marshal.SystemDefaultCharSize)
+            hPath = Marshal.AllocCoTaskMem(260 * Marshal.SystemDefaultCharSize)
             myBrowser.pidlRoot = rootFolderId
             myBrowser.hwndOwner = windowHandle
             myBrowser.pszDisplayName = hDisplayName
@@ -260,24 +260,24 @@ Public NotInheritable Class CommonDialogs
             myBrowser.iImage = 0
 
             ' Zero means the user cancelled, and result then stays Nothing.
-            hwndResult = CommonDialogs.SHBrowseForFolder(myBrowser)
-            If hwndResult <> IntPtr.Zero Then
-                CommonDialogs.SHGetPathFromIDList(hwndResult, hMessage)
+            pidlSelected = CommonDialogs.SHBrowseForFolder(myBrowser)
+            If pidlSelected <> IntPtr.Zero Then
+                CommonDialogs.SHGetPathFromIDList(pidlSelected, hPath)
                 ' Reads up to the first null written by SHGetPathFromIDList.
-                result = Marshal.PtrToStringAuto(hMessage)
+                result = Marshal.PtrToStringAuto(hPath)
             End If
         Finally
             ' rootFolderId is never zero here, because the zero case throws before Try.
             Marshal.FreeCoTaskMem(rootFolderId)
 
-            If hwndResult <> IntPtr.Zero Then
+            If pidlSelected <> IntPtr.Zero Then
                 ' The shell allocates the returned item list with the COM task allocator, so it is
                 ' released with FreeCoTaskMem.
-                Marshal.FreeCoTaskMem(hwndResult)
+                Marshal.FreeCoTaskMem(pidlSelected)
             End If
 
-            If hMessage <> IntPtr.Zero Then
-                Marshal.FreeCoTaskMem(hMessage)
+            If hPath <> IntPtr.Zero Then
+                Marshal.FreeCoTaskMem(hPath)
             End If
 
             If hDisplayName <> IntPtr.Zero Then

@@ -118,7 +118,7 @@ Friend NotInheritable Class FrontEndUtils
         End If
 
         Dim aspectRatio As Double = videoAspectRatio
-        Dim isStretchToFill As Boolean = False
+        Dim isResizeToFill As Boolean = False
 
         If (aspectRatio = VIDEOAREA_ASPECTRATIO_STRETCH_TO_FILL) Then
 
@@ -130,7 +130,7 @@ Friend NotInheritable Class FrontEndUtils
             '' The outer container will take the same size as the inner container, which is going to be
             '' the maximum size ensuring no black borders could be seen.
             '' Therefore now the aspect ratio should be the one from movie.
-            isStretchToFill = True
+            isResizeToFill = True
 
             aspectRatio = playerCore.DisplayAspectRatio
 
@@ -168,7 +168,7 @@ Friend NotInheritable Class FrontEndUtils
         ' overflows on the other axis instead of showing borders. Example: outer 1000x500 with
         ' ratio 1.778 gives a width of 1000, a height of about 562 and a Y offset of about
         ' -31.
-        If (isStretchToFill) Then
+        If (isResizeToFill) Then
             preferWidth = Not preferWidth
         End If
 

@@ -314,13 +314,13 @@ Public Class SubtitleSettings
 
     Public ReadOnly Property BorderThicknessMax() As Integer Implements Common.Interfaces.ISubtitleSettingsMetadata.BorderThicknessMax
         Get
-            Return 8
+            Return BORDERTHICKNESS_MAX
         End Get
     End Property
 
     Public ReadOnly Property BorderThicknessMin() As Integer Implements Common.Interfaces.ISubtitleSettingsMetadata.BorderThicknessMin
         Get
-            Return 0
+            Return BORDERTHICKNESS_MIN
         End Get
     End Property
 
@@ -332,7 +332,7 @@ Public Class SubtitleSettings
 
     Public ReadOnly Property PositionMin() As Integer Implements Common.Interfaces.ISubtitleSettingsMetadata.PositionMin
         Get
-            Return 0
+            Return POSITION_MIN
         End Get
     End Property
 
@@ -344,7 +344,7 @@ Public Class SubtitleSettings
 
     Public ReadOnly Property ShadowMin() As Integer Implements Common.Interfaces.ISubtitleSettingsMetadata.ShadowMin
         Get
-            Return 0
+            Return SHADOW_MIN
         End Get
     End Property
 

@@ -1267,7 +1267,7 @@ Public Partial Class MPlayerCore
     Private Function CalculateSubtitleMarginV() As Integer
         ' Vertical reference height for the ASS margin. Example: a position of 90 in bounds
         ' gives (1 - 0.9) * 300 = 30.
-        Dim subtitleAssReferenceY As Integer = 300
+        Dim subtitleAssReferenceY As Integer = PlayerCoreUtils.ASS_PLAYRESY
         Return _
             CInt(
                 (1 - GetSubtitlePositionInBounds(_config.SubtitleSettings.Position)/100)*subtitleAssReferenceY)

@@ -446,12 +446,12 @@ Public Partial Class MPlayerCore
     ''' SubtitleSize uses the same units in both modes. Example: size 2.5 sends 0.5.
     ''' </summary>
     Private Sub SendSubScaleCommand(value As Double)
-        SendCommand("pausing_keep sub_scale {0} 1", value/If(_config.SubtitleSettings.EnableLibass, 5, 1))
+        SendCommand("pausing_keep sub_scale {0} 1", value/If(_config.SubtitleSettings.EnableLibass, PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT, 1))
     End Sub
 
     Public Property SubtitleSize As Double Implements IPlayerCore.SubtitleSize
         Get
-            Return QueryDoubleProperty("sub_scale")*If(_config.SubtitleSettings.EnableLibass, 5, 1)
+            Return QueryDoubleProperty("sub_scale")*If(_config.SubtitleSettings.EnableLibass, PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT, 1)
         End Get
         Set(ByVal value As Double)
             SendSubScaleCommand(value)

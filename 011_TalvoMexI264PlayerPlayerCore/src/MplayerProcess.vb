@@ -761,7 +761,7 @@ Friend Class MplayerProcess
 			arguments.AppendFormat(
 				" -ass -ass-force-style ""{0}"" -ass-font-scale {1}",
 				assStyles,
-				subtitles.Size / 5.0,
+				subtitles.Size / PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT,
 				subtitles.Color.R,
 				subtitles.Color.G,
 				subtitles.Color.B,

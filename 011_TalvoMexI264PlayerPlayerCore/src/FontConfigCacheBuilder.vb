@@ -173,7 +173,7 @@ Public Class FontConfigCacheBuilder
 
         With mpProcess.StartInfo
             .Arguments = "-rawvideo pal -demuxer rawvideo -vc null -vo null -fontconfig -ass -"
-            .FileName = Path.Combine(Path.GetDirectoryName(location), "i264core.exe")
+            .FileName = Path.Combine(Path.GetDirectoryName(location), MplayerProcess.MPLAYER_FILENAME)
             PlayerCoreUtils.SetMplayerEnvironmentVariables(mpProcess)
             .CreateNoWindow = True
             .RedirectStandardInput = True

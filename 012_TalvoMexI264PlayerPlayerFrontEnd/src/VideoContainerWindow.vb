@@ -105,7 +105,7 @@ Public Class VideoContainerWindow
 
     Protected Overrides Sub WndProc(ByRef m As System.Windows.Forms.Message)
         ' WM_DROPFILES goes to the owner and is not passed to the base procedure.
-        If m.Msg = &H233 Then
+        If m.Msg = NativeMessages.WM_DROPFILES Then
             _owner.OnWmDropFiles(m)
         Else
             ' WM_SHOWWINDOW on Mono also goes to the default procedure before the base

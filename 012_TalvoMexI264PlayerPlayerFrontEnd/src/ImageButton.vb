@@ -146,7 +146,7 @@ Partial Public Class ImageButton
 
         ' A disabled button always shows frame 3. The stored state is kept for when it is
         ' enabled again.
-        Dim imageIndex As Integer = If(Me.Enabled, CInt(_imageIndex), 3)
+        Dim imageIndex As Integer = If(Me.Enabled, CInt(_imageIndex), ButtonState.Disabled)
 
         ' Example: index 2 in a 120 px strip reads the source from x 60, 30 px wide.
         g.DrawImage(_image, New Rectangle(location, Me.Size),

@@ -47,7 +47,7 @@ Public NotInheritable Class PlayerCoreUtils
         ' has no such property, the field stays Nothing and GetValue below throws
         ' NullReferenceException rather than ExternalException.
         If _fontFamilyNativeObjectPropInfo Is Nothing Then
-            _fontFamilyNativeObjectPropInfo = CType(GetType(FontFamily).GetProperty("NativeObject", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, GetType(IntPtr), Type.EmptyTypes, Nothing), PropertyInfo)
+            _fontFamilyNativeObjectPropInfo = GetType(FontFamily).GetProperty("NativeObject", BindingFlags.Instance Or BindingFlags.NonPublic, Nothing, GetType(IntPtr), Type.EmptyTypes, Nothing)
         End If
 
         Dim sb As New System.Text.StringBuilder(32)

@@ -17,10 +17,10 @@ Public NotInheritable Class ResPool
         ' 0x110020.
         Dim key As Integer = CInt(textAlign)
         If autoEllipsis Then
-            key = key Or CInt(&H10000)
+            key = key Or &H10000
         End If
         If useMnemonic Then
-            key = key Or CInt(&H100000)
+            key = key Or &H100000
         End If
         If _stringFormats.TryGetValue(key, ret) Then
             Return ret

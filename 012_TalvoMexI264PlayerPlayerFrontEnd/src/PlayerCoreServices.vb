@@ -462,8 +462,7 @@ Friend Class PlayerCoreServices
 														Select String.Format("{{""TrackId"":{0},""Type"":{1},""Name"":""{2}"",""Language"":""{3}"",""LanguageDisplayName"":""{4}""}}",
 																								 info.TrackId, CInt(info.Type), info.Name, info.Language, info.LanguageDisplayName)).ToArray()
 
-		Dim str As String = String.Format("[{0}]", String.Join(",", items))
-		Return str
+		Return String.Format("[{0}]", String.Join(",", items))
 	End Function
 
 	Public Function GetJsonSerializedAudioTrackInfoList() As String Implements IPlayerCore.GetJsonSerializedAudioTrackInfoList

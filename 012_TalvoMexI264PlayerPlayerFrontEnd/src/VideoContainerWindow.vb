@@ -82,9 +82,7 @@ Public Class VideoContainerWindow
             Return
         End If
 
-        Dim bounds As Rectangle = CalculateBounds()
-
-        Me.Bounds = bounds
+        Me.Bounds = CalculateBounds()
 
         SetZOrder()
     End Sub

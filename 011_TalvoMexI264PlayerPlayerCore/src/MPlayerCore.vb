@@ -446,12 +446,12 @@ Public Partial Class MPlayerCore
     ''' SubtitleSize uses the same units in both modes. Example: size 2.5 sends 0.5.
     ''' </summary>
     Private Sub SendSubScaleCommand(value As Double)
-        SendCommand("pausing_keep sub_scale {0} 1", value/If(_config.SubtitleSettings.EnableLibass, 5, 1))
+        SendCommand("pausing_keep sub_scale {0} 1", value/If(_config.SubtitleSettings.EnableLibass, PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT, 1))
     End Sub
 
     Public Property SubtitleSize As Double Implements IPlayerCore.SubtitleSize
         Get
-            Return QueryDoubleProperty("sub_scale")*If(_config.SubtitleSettings.EnableLibass, 5, 1)
+            Return QueryDoubleProperty("sub_scale")*If(_config.SubtitleSettings.EnableLibass, PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT, 1)
         End Get
         Set(ByVal value As Double)
             SendSubScaleCommand(value)
@@ -1029,20 +1029,20 @@ Public Partial Class MPlayerCore
     Private Sub IdHandler_DEMUXER_SEEK_COMPLETED(e As IdReceivedEventArgs)
         'Seek completed
 
-        Dim seekTarget2 = _seekTarget
+        Dim seekTarget = _seekTarget
 
         ' With no pending target, GetValueOrDefault gives 0, so the comparison only matches
         ' when the last seek was to 0. The target is read once here; DoSeek reads it again
         ' under the lock.
-        If _lastSeek <> seekTarget2.GetValueOrDefault() Then
+        If _lastSeek <> seekTarget.GetValueOrDefault() Then
             'There is another seek task
             SyncLock _seekLock
                 DoSeek()
             End SyncLock
         Else
-            If seekTarget2.HasValue Then
+            If seekTarget.HasValue Then
                 SyncLock _seekLock
-                    _currentPos = seekTarget2.Value
+                    _currentPos = seekTarget.Value
                     _seekTarget = Nothing
                 End SyncLock
             End If
@@ -1267,7 +1267,7 @@ Public Partial Class MPlayerCore
     Private Function CalculateSubtitleMarginV() As Integer
         ' Vertical reference height for the ASS margin. Example: a position of 90 in bounds
         ' gives (1 - 0.9) * 300 = 30.
-        Dim subtitleAssReferenceY As Integer = 300
+        Dim subtitleAssReferenceY As Integer = PlayerCoreUtils.ASS_PLAYRESY
         Return _
             CInt(
                 (1 - GetSubtitlePositionInBounds(_config.SubtitleSettings.Position)/100)*subtitleAssReferenceY)

@@ -338,7 +338,7 @@ Namespace Client
 
         Private Shared Function DecodePeers(ByVal peers As BEncodedString, ByVal protocol As String) As MonoTorrentCollection(Of Peer)
             Dim peersBytes As Byte() = peers.TextBytes
-            Dim byteOffest As Integer = 0
+            Dim byteOffset As Integer = 0
             Dim sb As New StringBuilder(27)
             ' One slot per 6-byte record, plus one spare.
             Dim newPeers As MonoTorrentCollection(Of Peer) = New MonoTorrentCollection(Of Peer)(peersBytes.Length \ 6 + 1)
@@ -347,30 +347,30 @@ Namespace Client
             ' Compact peers are 6 bytes each: 4 bytes of IPv4 address, then a 2-byte port. The
             ' loop runs only while a full record remains, so leftover bytes are dropped. For
             ' example, 13 bytes yield 2 peers and the last byte is ignored.
-            While (byteOffest + 5 < peersBytes.Length)
+            While (byteOffset + 5 < peersBytes.Length)
                 ' The builder is reused for every record, so it is emptied first.
                 sb.Remove(0, sb.Length)
                 sb.Append(String.Format("{0}://", protocol))
 
-                sb.Append(peersBytes(byteOffest))
-                byteOffest += 1
+                sb.Append(peersBytes(byteOffset))
+                byteOffset += 1
                 sb.Append("."c)
 
-                sb.Append(peersBytes(byteOffest))
-                byteOffest += 1
+                sb.Append(peersBytes(byteOffset))
+                byteOffset += 1
                 sb.Append("."c)
 
-                sb.Append(peersBytes(byteOffest))
-                byteOffest += 1
+                sb.Append(peersBytes(byteOffset))
+                byteOffset += 1
                 sb.Append("."c)
 
-                sb.Append(peersBytes(byteOffest))
-                byteOffest += 1
+                sb.Append(peersBytes(byteOffset))
+                byteOffset += 1
 
                 ' The port is stored big-endian. ToInt16 reads it as signed, so masking with
                 ' &HFFFF restores the unsigned value. For example, bytes 0x1A 0xE1 give 6881.
-                port = CUShort(IPAddress.NetworkToHostOrder(BitConverter.ToInt16(peersBytes, byteOffest)) And &HFFFF)
-                byteOffest += 2
+                port = CUShort(IPAddress.NetworkToHostOrder(BitConverter.ToInt16(peersBytes, byteOffset)) And &HFFFF)
+                byteOffset += 2
                 sb.Append(":"c)
                 sb.Append(port)
 

@@ -130,7 +130,7 @@ Namespace Client
 			Dim stateBatch = New Queue(Of UdtTrackerRequestState)(REQUEST_PER_BATCH)
 			Dim connectionRetries = 0
 
-			Dim udtSocket As IDisposable = Nothing
+			Dim connection As IDisposable = Nothing
 			Dim socketStream As IO.Stream = Nothing
 
 			Try
@@ -180,15 +180,15 @@ Namespace Client
 
 						' The connection is reused across batches and is rebuilt only after an
 						' error has cleared it.
-						If udtSocket Is Nothing Then
+						If connection Is Nothing Then
 							While True
 								Try
-									TcpConnectAndGetStream(udtSocket, socketStream)
+									TcpConnectAndGetStream(connection, socketStream)
 									Exit While
 								Catch ex As Exception
 
-									If udtSocket IsNot Nothing Then udtSocket.Dispose()
-									udtSocket = Nothing
+									If connection IsNot Nothing Then connection.Dispose()
+									connection = Nothing
 
 									' Once connectionRetries exceeds 3, every pending request, in
 									' the batch and in the queue, gets the connection error and
@@ -275,8 +275,8 @@ Namespace Client
 						socketStream = Nothing
 
 						' close and dispose of the socket so that we fully disconnect
-						If udtSocket IsNot Nothing Then udtSocket.Dispose()
-						udtSocket = Nothing
+						If connection IsNot Nothing Then connection.Dispose()
+						connection = Nothing
 
 						SyncLock requestQueue
 
@@ -301,8 +301,8 @@ Namespace Client
 				If socketStream IsNot Nothing Then socketStream.Close()
 				socketStream = Nothing
 
-				If udtSocket IsNot Nothing Then udtSocket.Dispose()
-				udtSocket = Nothing
+				If connection IsNot Nothing Then connection.Dispose()
+				connection = Nothing
 
 			End Try
 

@@ -302,11 +302,11 @@ Namespace NatTraversal
             End If
 
             Do
-                Dim port As New IPEndPoint(remoteEP.Address, remoteEP.Port + i)
+                Dim targetEndPoint As New IPEndPoint(remoteEP.Address, remoteEP.Port + i)
                 Dim trial As Integer = 0
 
                 Do
-                    Dim ar As IAsyncResult = (connectDelegate.BeginInvoke(port, Nothing, Nothing))
+                    Dim ar As IAsyncResult = (connectDelegate.BeginInvoke(targetEndPoint, Nothing, Nothing))
 
                     activeConnections.Add(ar)
 

@@ -447,14 +447,14 @@ Namespace NatTraversal
         Private Sub ProcessAcknowledgeMessage(clientSocket As UDTSocket, message As NatTraversalMessage)
             ' Check if the initiator is waiting crazy enough to make a request for that source.
             Dim requestEndPoint As IPEndPoint
-            Dim initiatorInfo As LinkedList(Of ConnectionRequest) = Nothing
+            Dim initiatorRequests As LinkedList(Of ConnectionRequest) = Nothing
             SyncLock _pendingConnectionRequests
                 ' message.EndPoint names the initiator; its pending requests are matched to this
                 ' acknowledger by address only, not port.
-                _pendingConnectionRequests.TryGetValue(message.EndPoint, initiatorInfo)
+                _pendingConnectionRequests.TryGetValue(message.EndPoint, initiatorRequests)
             End SyncLock
 
-            If initiatorInfo Is Nothing Then
+            If initiatorRequests Is Nothing Then
                 SendFailedMessageAndCloseAsync(clientSocket)
                 Return
             End If
@@ -462,21 +462,21 @@ Namespace NatTraversal
             Dim request As ConnectionRequest = Nothing
             requestEndPoint = DirectCast(clientSocket.RemoteEndPoint, IPEndPoint)
 
-            SyncLock initiatorInfo
+            SyncLock initiatorRequests
                 ' The Count check is needed because the loop dereferences First before testing
                 ' anything.
-                If initiatorInfo.Count > 0 Then
+                If initiatorRequests.Count > 0 Then
                     Dim current As LinkedListNode(Of ConnectionRequest) = Nothing
                     Do
-                        current = If(current Is Nothing, initiatorInfo.First, current.Next)
+                        current = If(current Is Nothing, initiatorRequests.First, current.Next)
                         If current.Value.DestinationEndPoint.Address.Equals(requestEndPoint.Address) Then
                             request = current.Value
                             ' Removed under the list lock so the sweep cannot dispose this request
                             ' while it is being answered.
-                            initiatorInfo.Remove(current)
+                            initiatorRequests.Remove(current)
                             Exit Do
                         End If
-                    Loop While (current IsNot initiatorInfo.Last)
+                    Loop While (current IsNot initiatorRequests.Last)
                 End If
             End SyncLock
 
@@ -533,17 +533,17 @@ Namespace NatTraversal
                 End SyncLock
             End If
 
-            Dim info As LinkedList(Of ConnectionRequest) = Me._pendingConnectionRequests(requestEndPoint)
+            Dim pendingRequests As LinkedList(Of ConnectionRequest) = Me._pendingConnectionRequests(requestEndPoint)
             Dim connectionRequest As LinkedListNode(Of ConnectionRequest)
-            SyncLock info
+            SyncLock pendingRequests
                 ' The requester's socket is kept open in the request so ConnectionAccepted can be
                 ' sent on it when the target acknowledges.
-                connectionRequest = info.AddLast(New ConnectionRequest(message.EndPoint, clientSocket, destInfo))
+                connectionRequest = pendingRequests.AddLast(New ConnectionRequest(message.EndPoint, clientSocket, destInfo))
             End SyncLock
 
             Dim onRequestFailure = Sub(ex As Exception)
-                                       SyncLock info
-                                           info.Remove(connectionRequest)
+                                       SyncLock pendingRequests
+                                           pendingRequests.Remove(connectionRequest)
                                        End SyncLock
 
                                        SyncLock _connectedClients

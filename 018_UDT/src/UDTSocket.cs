@@ -517,14 +517,14 @@ namespace UDT
 
             // 256 bytes is the most any option value can return; the array is trimmed to the
             // length the library reports.
-            byte[] vbuf = new byte[256];
-            int vbc;
-            if (API_Getsockopt(this._handle, (int)optionLevel, optionName, vbuf, out vbc) == UDT_ERROR)
+            byte[] optionValue = new byte[256];
+            int optionLength;
+            if (API_Getsockopt(this._handle, (int)optionLevel, optionName, optionValue, out optionLength) == UDT_ERROR)
             {
                 throw new UDTSocketException();
             }
-            Array.Resize(ref vbuf, vbc);
-            return vbuf;
+            Array.Resize(ref optionValue, optionLength);
+            return optionValue;
         }
         #endregion
 
@@ -826,11 +826,11 @@ namespace UDT
             if (!_async.IsInPollingThread())
             {
                 // standard way
-                bool ready, writable, broken;
-                GetSocketState(out ready, out writable, out broken);
+                bool readable, writable, broken;
+                GetSocketState(out readable, out writable, out broken);
                 // Broken counts as ready so the operation runs and reports the error instead of
                 // waiting forever.
-                if (trySyncFirst(ready, writable, broken))
+                if (trySyncFirst(readable, writable, broken))
                 {
                     Exception ex;
                     result.Result = operation(out ex);

@@ -298,9 +298,9 @@ namespace UDT
                 // Message sockets go through sendmsg with ttl -1 and in-order delivery; stream
                 // sockets use send.
                 if (_socketType == SocketType.Dgram)
-                    ret = API_Sendmsg(this._handle, base_, length, (int)-1, true);
+                    ret = API_Sendmsg(this._handle, base_, length, -1, true);
                 else
-                    ret = API_Send(this._handle, base_, length, (int)0);
+                    ret = API_Send(this._handle, base_, length, 0);
                 if (ret == UDT_ERROR)
                 {
                     var exc = new UDTSocketException();
@@ -370,7 +370,7 @@ namespace UDT
                 if (_socketType == SocketType.Dgram)
                     ret = API_Recvmsg(this._handle, base_, length);
                 else
-                    ret = API_Receive(this._handle, base_, length, (int)0);
+                    ret = API_Receive(this._handle, base_, length, 0);
 
                 if (ret == UDT_ERROR)
                 {

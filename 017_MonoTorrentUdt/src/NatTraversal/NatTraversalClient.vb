@@ -321,7 +321,7 @@ Namespace NatTraversal
                         End If
 
                         If processor IsNot Nothing AndAlso result Is Nothing Then
-                            result = DirectCast(processor.GetSocket(), UDTSocket)
+                            result = processor.GetSocket()
                         End If
 
                         If result IsNot Nothing Then
@@ -367,7 +367,7 @@ Namespace NatTraversal
                 End If
 
                 If Not isIncomingRequest AndAlso processor IsNot Nothing Then
-                    result = DirectCast(processor.GetSocket(), UDTSocket)
+                    result = processor.GetSocket()
 
                     If result IsNot Nothing Then
                         Exit Do

@@ -193,7 +193,7 @@ Namespace Client
 									' Once connectionRetries exceeds 3, every pending request, in
 									' the batch and in the queue, gets the connection error and
 									' the thread stops.
-									If connectionRetries > 3 Then
+									If connectionRetries > MAX_CONNECTION_RETRIES Then
 
 										CallbackWithException(stateBatch, ex)
 

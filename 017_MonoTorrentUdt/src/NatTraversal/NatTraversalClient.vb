@@ -198,8 +198,8 @@ Namespace NatTraversal
                 dgramSocket.Connect(_serverEP)
                 NatTraversalMessage.Send(dgramSocket, Messages.Acknowledge, message.EndPoint)
 
-                Dim buffer = New Byte(255) {}
-                Dim bytes = dgramSocket.Receive(buffer, 256, SocketFlags.None)
+                Dim buffer = New Byte(NatTraversalMessage.MAX_MESSAGE_LENGTH - 1) {}
+                Dim bytes = dgramSocket.Receive(buffer, NatTraversalMessage.MAX_MESSAGE_LENGTH, SocketFlags.None)
                 Dim responseMessage = New NatTraversalMessage(buffer, 0, bytes)
 
                 Select Case responseMessage.MessageCode
@@ -234,8 +234,8 @@ Namespace NatTraversal
 
                 ' Receive server messages until a message other than TryPrivateEndPoint is got
                 Do
-                    buffer = New Byte(255) {}
-                    bytesReceived = dgramSocket.Receive(buffer, 0, 256, SocketFlags.None)
+                    buffer = New Byte(NatTraversalMessage.MAX_MESSAGE_LENGTH - 1) {}
+                    bytesReceived = dgramSocket.Receive(buffer, 0, NatTraversalMessage.MAX_MESSAGE_LENGTH, SocketFlags.None)
                     responseMessage = New NatTraversalMessage(buffer, 0, bytesReceived)
 
                     Select Case responseMessage.MessageCode

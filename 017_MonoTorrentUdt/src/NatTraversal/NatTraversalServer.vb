@@ -379,7 +379,7 @@ Namespace NatTraversal
 
             Try
                 ' A message must arrive in a single receive of at most 256 bytes.
-                Dim receiveBuffer As Byte() = New Byte(255) {}
+                Dim receiveBuffer As Byte() = New Byte(NatTraversalMessage.MAX_MESSAGE_LENGTH - 1) {}
                 socket.BeginReceive(
                     receiveBuffer,
                     0,

@@ -78,7 +78,7 @@ namespace UDT.EventNotification
                 SocketId = s.Handle;
                 Socket = s;
                 // One-shot wait with no timeout on the close event.
-                _closeEventReg = ThreadPool.RegisterWaitForSingleObject(_closeEvent, OnClose, null, -1, true);
+                _closeEventReg = ThreadPool.RegisterWaitForSingleObject(_closeEvent, OnClose, null, Timeout.Infinite, true);
             }
         }
 
@@ -116,11 +116,11 @@ namespace UDT.EventNotification
                 if ((req.Type & AsyncNotificationType.Read) == AsyncNotificationType.Read)
                     handles.Add(ThreadPool.RegisterWaitForSingleObject(_readEvent,
                         (state, isTimeout) => ProcessRequest(AsyncNotificationType.Read, isTimeout, req, handles), null,
-                        Socket.ReceiveTimeOut > 0 ? Socket.ReceiveTimeOut : -1, true));
+                        Socket.ReceiveTimeOut > 0 ? Socket.ReceiveTimeOut : Timeout.Infinite, true));
                 if ((req.Type & AsyncNotificationType.Write) == AsyncNotificationType.Write)
                     handles.Add(ThreadPool.RegisterWaitForSingleObject(_writeEvent,
                         (state, isTimeout) => ProcessRequest(AsyncNotificationType.Write, isTimeout, req, handles), null,
-                        Socket.SendTimeOut > 0 ? Socket.SendTimeOut : -1, true));
+                        Socket.SendTimeOut > 0 ? Socket.SendTimeOut : Timeout.Infinite, true));
             }
         }
 

@@ -28,13 +28,13 @@ Public Class ContentServerTests
     Public Sub New(fixture As ControllerFixture)
         _fixture = fixture
         _controller = fixture.Controller
-        Dim ports = Enumerable.Range(0, 2).Select(Function(i) New TcpListener(IPAddress.Loopback, 0)).ToList()
-        ports.ForEach(Sub(l) l.Start())
-        Dim numbers = ports.Select(Function(l) CType(l.LocalEndpoint, IPEndPoint).Port).ToList()
-        ports.ForEach(Sub(l) l.Stop())
-        _server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort {2}", fixture.Folder, numbers(0), numbers(1)), True)
+        Dim listeners = Enumerable.Range(0, 2).Select(Function(i) New TcpListener(IPAddress.Loopback, 0)).ToList()
+        listeners.ForEach(Sub(l) l.Start())
+        Dim ports = listeners.Select(Function(l) CType(l.LocalEndpoint, IPEndPoint).Port).ToList()
+        listeners.ForEach(Sub(l) l.Stop())
+        _server = StartMono("I264Server.exe", String.Format("-folder ""{0}"" -port {1} -servicePort {2}", fixture.Folder, ports(0), ports(1)), True)
         Assert.StartsWith("Listening", _server.StandardOutput.ReadLine())
-        _url = String.Format("i264://127.0.0.1:{0}/ClientServices?id=", numbers(1))
+        _url = String.Format("i264://127.0.0.1:{0}/ClientServices?id=", ports(1))
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

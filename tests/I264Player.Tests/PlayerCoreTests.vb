@@ -178,11 +178,11 @@ Public Class PlayerCoreTests
     Public Sub RotatingRestartsTheEngineAtTheSamePosition()
         OpenClip()
         WaitFor(Function() _core.Position > 3, "three seconds played")
-        Dim oldEngine = CType(Engine().Process, Process).Id
+        Dim oldEngineId = CType(Engine().Process, Process).Id
         Try
             _core.RotateFlipMode = RotateFlipMode.RotateClockwise90
-            WaitFor(Function() _core.State = PlayerState.Playing AndAlso Engine().Process IsNot Nothing AndAlso CType(Engine().Process, Process).Id <> oldEngine, "the new engine")
-            Assert.True(Ended(oldEngine))
+            WaitFor(Function() _core.State = PlayerState.Playing AndAlso Engine().Process IsNot Nothing AndAlso CType(Engine().Process, Process).Id <> oldEngineId, "the new engine")
+            Assert.True(Ended(oldEngineId))
             Assert.Contains("rotate=1", CType(Engine().Process, Process).StartInfo.Arguments)
             WaitFor(Function() _core.Position > 3, "the position")
             Assert.InRange(_core.Position, 3.0, 7.0)

@@ -198,8 +198,8 @@ Namespace NatTraversal
                 dgramSocket.Connect(_serverEP)
                 NatTraversalMessage.Send(dgramSocket, Messages.Acknowledge, message.EndPoint)
 
-                Dim buffer = New Byte(255) {}
-                Dim bytes = dgramSocket.Receive(buffer, 256, SocketFlags.None)
+                Dim buffer = New Byte(NatTraversalMessage.MAX_MESSAGE_LENGTH - 1) {}
+                Dim bytes = dgramSocket.Receive(buffer, NatTraversalMessage.MAX_MESSAGE_LENGTH, SocketFlags.None)
                 Dim responseMessage = New NatTraversalMessage(buffer, 0, bytes)
 
                 Select Case responseMessage.MessageCode
@@ -234,8 +234,8 @@ Namespace NatTraversal
 
                 ' Receive server messages until a message other than TryPrivateEndPoint is got
                 Do
-                    buffer = New Byte(255) {}
-                    bytesReceived = dgramSocket.Receive(buffer, 0, 256, SocketFlags.None)
+                    buffer = New Byte(NatTraversalMessage.MAX_MESSAGE_LENGTH - 1) {}
+                    bytesReceived = dgramSocket.Receive(buffer, 0, NatTraversalMessage.MAX_MESSAGE_LENGTH, SocketFlags.None)
                     responseMessage = New NatTraversalMessage(buffer, 0, bytesReceived)
 
                     Select Case responseMessage.MessageCode
@@ -302,11 +302,11 @@ Namespace NatTraversal
             End If
 
             Do
-                Dim port As New IPEndPoint(remoteEP.Address, remoteEP.Port + i)
+                Dim targetEndPoint As New IPEndPoint(remoteEP.Address, remoteEP.Port + i)
                 Dim trial As Integer = 0
 
                 Do
-                    Dim ar As IAsyncResult = (connectDelegate.BeginInvoke(port, Nothing, Nothing))
+                    Dim ar As IAsyncResult = (connectDelegate.BeginInvoke(targetEndPoint, Nothing, Nothing))
 
                     activeConnections.Add(ar)
 
@@ -321,7 +321,7 @@ Namespace NatTraversal
                         End If
 
                         If processor IsNot Nothing AndAlso result Is Nothing Then
-                            result = DirectCast(processor.GetSocket(), UDTSocket)
+                            result = processor.GetSocket()
                         End If
 
                         If result IsNot Nothing Then
@@ -367,7 +367,7 @@ Namespace NatTraversal
                 End If
 
                 If Not isIncomingRequest AndAlso processor IsNot Nothing Then
-                    result = DirectCast(processor.GetSocket(), UDTSocket)
+                    result = processor.GetSocket()
 
                     If result IsNot Nothing Then
                         Exit Do

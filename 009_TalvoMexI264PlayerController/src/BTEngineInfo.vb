@@ -129,18 +129,18 @@ Public Class BTEngineInfo
     Private Sub LstTorrents_SelectedIndexChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles lstTorrents.SelectedIndexChanged
         ' Unhook the previous manager first, so a deselected torrent no longer redraws the grid.
         If Me.DataGridView1.DataSource IsNot Nothing Then
-            Dim tml = CType(Me.DataGridView1.Tag, TorrentManager)
-            RemoveHandler tml.PeerConnected, AddressOf RefreshDataGrid
-            RemoveHandler tml.PeerDisconnected, AddressOf RefreshDataGrid
+            Dim previousManager = CType(Me.DataGridView1.Tag, TorrentManager)
+            RemoveHandler previousManager.PeerConnected, AddressOf RefreshDataGrid
+            RemoveHandler previousManager.PeerDisconnected, AddressOf RefreshDataGrid
         End If
 
         If lstTorrents.SelectedIndex = -1 Then
             DataGridView1.Tag = Nothing
         Else
-            Dim tm = CType(lstTorrents.SelectedItem, TorrentManager)
-            DataGridView1.Tag = tm
-            AddHandler tm.PeerConnected, AddressOf RefreshDataGrid
-            AddHandler tm.PeerDisconnected, AddressOf RefreshDataGrid
+            Dim selectedManager = CType(lstTorrents.SelectedItem, TorrentManager)
+            DataGridView1.Tag = selectedManager
+            AddHandler selectedManager.PeerConnected, AddressOf RefreshDataGrid
+            AddHandler selectedManager.PeerDisconnected, AddressOf RefreshDataGrid
         End If
 
         RefreshDataGrid(lstTorrents, EventArgs.Empty)

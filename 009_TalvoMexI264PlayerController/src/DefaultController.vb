@@ -227,8 +227,8 @@ Partial Public Class DefaultController
     ''' Whether the list was empty is passed on to EndEdit.
     ''' </summary>
     Private Sub OnPlayListLoadComplete(ByVal sender As Object, ByVal e As OperationResultEventArgs)
-        Dim ctrl = CType(sender, IAsyncLoad)
-        RemoveHandler ctrl.LoadComplete, AddressOf OnPlayListLoadComplete
+        Dim loader = CType(sender, IAsyncLoad)
+        RemoveHandler loader.LoadComplete, AddressOf OnPlayListLoadComplete
 
         If e.Success Then
             SyncLock PlayList

@@ -159,12 +159,12 @@ Friend MustInherit Class PlayListItemBase
             Return False
         End If
 
-        Dim pwi As PlayListItemBase = TryCast(other, PlayListItemBase)
-        If pwi Is Nothing Then
+        Dim otherBase As PlayListItemBase = TryCast(other, PlayListItemBase)
+        If otherBase Is Nothing Then
             Return Me.Url.Equals(other.Url)
         End If
 
-        Return Me.Equals(pwi)
+        Return Me.Equals(otherBase)
     End Function
 
     ''' <summary>
@@ -175,9 +175,9 @@ Friend MustInherit Class PlayListItemBase
     ''' </returns>
     ''' <param name="obj">The object to compare with the current object. </param>
     Public Overrides Function Equals(ByVal obj As Object) As Boolean
-        Dim base As IControllerPlayListItem = TryCast(obj, IControllerPlayListItem)
-        If base IsNot Nothing Then
-            Return Me.Equals(base)
+        Dim item As IControllerPlayListItem = TryCast(obj, IControllerPlayListItem)
+        If item IsNot Nothing Then
+            Return Me.Equals(item)
         End If
         Return False
     End Function

@@ -29,21 +29,21 @@ Public Class PlayListItemSaverImpl
 
        Private Sub ThreadProc(ByVal state As Object)
            Dim tempFilePath As String = Nothing
-           Dim s As PlayListItemSaverState = TryCast(state, PlayListItemSaverState)
+           Dim saverState As PlayListItemSaverState = TryCast(state, PlayListItemSaverState)
 
            Try
-               Dim regularFilePath As String = System.IO.Path.GetFullPath(s.FilePath)
+               Dim regularFilePath As String = System.IO.Path.GetFullPath(saverState.FilePath)
                tempFilePath = System.IO.Path.ChangeExtension(regularFilePath, (New Random()).Next().ToString() & ".tmp")
 
-               PlayListItemSerializer.Serialize(tempFilePath, s.Item, s.Receiver, s.ProgressReportSink)
+               PlayListItemSerializer.Serialize(tempFilePath, saverState.Item, saverState.Receiver, saverState.ProgressReportSink)
 
                If File.Exists(regularFilePath) Then
                    File.Delete(regularFilePath)
                End If
                File.Move(tempFilePath, regularFilePath)
                ' The save is complete once the movie file stands under its own name.
-               If s.ProgressReportSink IsNot Nothing Then
-                   s.ProgressReportSink.ReportProgress(1)
+               If saverState.ProgressReportSink IsNot Nothing Then
+                   saverState.ProgressReportSink.ReportProgress(1)
                End If
            Catch ex As Exception
                Log.Error("Error in SaverImpl.ThreadProc: ", ex)
@@ -55,8 +55,8 @@ Public Class PlayListItemSaverImpl
                    End Try
                End If
 
-               If s.ProgressReportSink IsNot Nothing Then
-                   s.ProgressReportSink.ReportError(ex)
+               If saverState.ProgressReportSink IsNot Nothing Then
+                   saverState.ProgressReportSink.ReportError(ex)
                End If
            End Try
        End Sub

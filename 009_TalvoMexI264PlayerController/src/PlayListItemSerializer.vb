@@ -28,7 +28,7 @@ Friend NotInheritable Class PlayListItemSerializer
                Throw New ArgumentException("{0} doesn't exist. ", filePath)
            End If
 
-           Dim i As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+           Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
            Dim item As IControllerPlayListItem
            Using s As Stream = File.OpenRead(filePath)
                Dim lenBuf(3) As Byte
@@ -42,7 +42,7 @@ Friend NotInheritable Class PlayListItemSerializer
                Using dms As New MemoryStream(buf, False)
                    Using cs As CryptoStream = TalvoMex.I264Player.Common.EncryptionManager.CreateDecryptStream(dms, CryptoStreamMode.Read)
                        Try
-                           item = DirectCast(i.Deserialize(cs), IControllerPlayListItem)
+                           item = DirectCast(formatter.Deserialize(cs), IControllerPlayListItem)
                        Catch ex As System.Runtime.Serialization.SerializationException
                            Throw New InvalidDataException("The movie file is invalid.", ex)
                        End Try

@@ -318,12 +318,12 @@ Friend Class CacheDiskWriter
                                                       item.SetValid(0, item.ValidParts.Length, True)
                                                   Else
                                                       'read part
-                                                      Dim f As Integer = buf.Offset \ CacheItem.FULL_BLOCK_SIZE
+                                                      Dim firstBlock As Integer = buf.Offset \ CacheItem.FULL_BLOCK_SIZE
                                                       ' Only the missing blocks under this range are read.
                                                       ' For example, offset 20000 and count 30000 cover
                                                       ' blocks 1 through 3.
-                                                      Dim t As Integer = (buf.Offset + buf.Count - 1) \ CacheItem.FULL_BLOCK_SIZE
-                                                      For block As Integer = f To t
+                                                      Dim lastBlock As Integer = (buf.Offset + buf.Count - 1) \ CacheItem.FULL_BLOCK_SIZE
+                                                      For block As Integer = firstBlock To lastBlock
                                                           If item.ValidParts(block) = False Then
                                                               _innerWriter.ReadChunk(item.CreateBufferedIO(block))
                                                               item.ValidParts.SetRange(block, 1, True)

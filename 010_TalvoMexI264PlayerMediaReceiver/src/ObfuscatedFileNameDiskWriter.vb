@@ -31,10 +31,10 @@ Friend Class ObfuscatedFileNameDiskWriter
     Public Shared Function ObfuscateFileName(ByVal file As MonoTorrent.Common.TorrentFile) As String
         ' The name depends only on path and length: path "a.mkv" with length 100 hashes
         ' "a.mkv100", giving 24 Base64 characters plus ".data".
-        Dim Bytes As Byte() = Encoding.UTF8.GetBytes(file.Path + file.Length.ToString)
+        Dim nameBytes As Byte() = Encoding.UTF8.GetBytes(file.Path + file.Length.ToString)
         SyncLock _hasher
             _hasher.Initialize()
-            _hasher.TransformFinalBlock(Bytes, 0, Bytes.Length)
+            _hasher.TransformFinalBlock(nameBytes, 0, nameBytes.Length)
             ' '/' is replaced because it cannot appear in a file name.
             Return String.Format("{0}.{1}", Convert.ToBase64String(_hasher.Hash).Replace("/", "@"), "data")
         End SyncLock

@@ -54,11 +54,11 @@ Public Class UdtBitTorrentMediaReceiverInitData
             ' Zero keeps settings without torrent data hashing alike.
             _hashCode = 0
         Else
-            Dim len As Integer = -1
+            Dim index As Integer = -1
 
             _hashCode = TorrentData.Aggregate(Function(seed As Byte, b As Byte)
-                                                  len += 1
-                                                  Return seed Xor (b << (len Mod 4) * 8)
+                                                  index += 1
+                                                  Return seed Xor (b << (index Mod 4) * 8)
                                               End Function)
         End If
 

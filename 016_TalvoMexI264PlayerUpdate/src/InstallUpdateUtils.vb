@@ -70,8 +70,8 @@ Public NotInheritable Class InstallUpdateUtils
             Using newStream As FileStream = File.OpenRead(newFile)
                 ' The .sha1 file must hold the raw 20 hash bytes, not hex text, because its bytes
                 ' are compared directly with the computed hash.
-                Dim checksum As Boolean = Enumerable.SequenceEqual(sha1.ComputeHash(newStream), File.ReadAllBytes(Path.ChangeExtension(deltaFile, ".sha1")))
-                If checksum = False Then
+                Dim hashMatches As Boolean = Enumerable.SequenceEqual(sha1.ComputeHash(newStream), File.ReadAllBytes(Path.ChangeExtension(deltaFile, ".sha1")))
+                If hashMatches = False Then
                     Log.WriteLine(String.Format("Hash of {0} is not correct", Path.GetFileNameWithoutExtension(deltaFile)))
                     succeeded = False
                     Exit For

@@ -44,9 +44,9 @@ Public NotInheritable Class UpdateServices
         Get
             If _currentVersion Is Nothing Then
                 Try
-                    Dim xd As New Xml.XmlDocument()
-                    xd.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "version.xml"))
-                    _currentVersion = New Version(xd.SelectSingleNode("/version/@value").Value)
+                    Dim versionDocument As New Xml.XmlDocument()
+                    versionDocument.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "version.xml"))
+                    _currentVersion = New Version(versionDocument.SelectSingleNode("/version/@value").Value)
                 Catch ex As Exception
                     Log.WarnFormat("Unable to get current version. The program may be corrupted. {0}", ex)
                     _currentVersion = New Version(Assembly.GetEntryAssembly.GetName().Version.Major, 0, 0, 0)
@@ -70,9 +70,9 @@ Public NotInheritable Class UpdateServices
 
             Dim hash As HashAlgorithm = HashAlgorithm.Create(UpdateServices.HASH_NAME)
             Using fs As FileStream = File.OpenRead(fileName)
-                Dim signature As Byte() = hash.ComputeHash(fs)
+                Dim fileHash As Byte() = hash.ComputeHash(fs)
 
-                Return key.VerifyHash(signature, MapNameToOID(UpdateServices.HASH_NAME), File.ReadAllBytes(signatureFileName))
+                Return key.VerifyHash(fileHash, MapNameToOID(UpdateServices.HASH_NAME), File.ReadAllBytes(signatureFileName))
             End Using
         Catch ex As Exception
             Log.ErrorFormat("Exception when verifying signature for {0}: {1}", fileName, ex)
@@ -211,16 +211,16 @@ Public NotInheritable Class UpdateServices
 
     Private Shared Function GetCommandLineParameter() As String
         Dim result As New StringBuilder()
-        Dim rawData() As String = Environment.GetCommandLineArgs()
-        For i As Integer = 1 To rawData.Length - 1
+        Dim commandLineArgs() As String = Environment.GetCommandLineArgs()
+        For i As Integer = 1 To commandLineArgs.Length - 1
             If result.Length > 0 Then
                 result.Append(" ")
             End If
 
-            If rawData(i).Contains(" ") Then
-                result.AppendFormat("""{0}""", rawData(i))
+            If commandLineArgs(i).Contains(" ") Then
+                result.AppendFormat("""{0}""", commandLineArgs(i))
             Else
-                result.Append(rawData(i))
+                result.Append(commandLineArgs(i))
             End If
         Next
 

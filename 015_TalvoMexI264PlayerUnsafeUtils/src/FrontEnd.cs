@@ -46,10 +46,10 @@ namespace TalvoMex.I264Player.UnsafeUtils
                         if (*ptrData == colorKey)
                         {
                             // transparent run found!
-                            int idx = x;
+                            int runStart = x;
                             for (; x < width && *ptrData == colorKey; ++x, ++ptrData) ;
                             // A run of key pixels at x = 3, 4 and 5 gives Rectangle(3, y, 3, 1).
-                            gp.AddRectangle(new Rectangle(idx, y, x - idx, 1));
+                            gp.AddRectangle(new Rectangle(runStart, y, x - runStart, 1));
                         }
                         // After a run, x sits on a non-key pixel, or on width, so skipping it
                         // loses nothing and x past width still ends the row.

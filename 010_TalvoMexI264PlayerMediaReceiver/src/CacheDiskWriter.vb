@@ -123,8 +123,7 @@ Friend Class CacheDiskWriter
         Else
             For i = 0 To item.DirtyParts.Length - 1
                 If item.DirtyParts(i) Then
-                    Dim io = item.CreateBufferedIO(i)
-                    _innerWriter.Write(io)
+                    _innerWriter.Write(item.CreateBufferedIO(i))
                 End If
             Next
         End If
@@ -149,7 +148,7 @@ Friend Class CacheDiskWriter
         If item.IsHot() Then
             Return Nothing
         End If
-        Dim bRet = _cache.Remove(New CacheKey(item.Files, item.PieceIndex))
+        _cache.Remove(New CacheKey(item.Files, item.PieceIndex))
         ' The item leaves the dictionary before its dirty blocks are written. Its buffer is handed
         ' back so the caller can reuse it.
         FlushCache(item)
@@ -191,7 +190,7 @@ Friend Class CacheDiskWriter
 
         ' The returned byte count is not checked, and all blocks are marked valid regardless.
         If readFromBase Then
-            Dim nReadBytes = _innerWriter.ReadChunk(itm.CreateBufferedIO())
+            _innerWriter.ReadChunk(itm.CreateBufferedIO())
         End If
 
         ' Without a base read every block starts invalid, so a later Read fetches only the blocks

@@ -43,8 +43,7 @@ Friend Class ObfuscatedFileNameDiskWriter
     Protected Overloads Function GenerateFilePath(ByVal file As TorrentFile) As String
         ' Each file's location is looked up once and reused for later reads and writes.
         If Not _paths.ContainsKey(file) Then
-            Dim ObfuscatedPath As String = ObfuscateFileName(file)
-            _paths.Add(file, CacheManager.LocateCacheFile(ObfuscatedPath))
+            _paths.Add(file, CacheManager.LocateCacheFile(ObfuscateFileName(file)))
         End If
         Return _paths(file)
     End Function

@@ -564,7 +564,7 @@ Friend Class CacheDiskWriter
 
             ' The bit count is rounded up. For example, start 16384 and length 20000 at the end of
             ' the data set bits 1 and 2.
-            bitField.SetRange(CInt(dataStart \ FULL_BLOCK_SIZE), _
+            bitField.SetRange(dataStart \ FULL_BLOCK_SIZE, _
                               CInt(Math.Ceiling(length / FULL_BLOCK_SIZE)), _
                               isValid)
 

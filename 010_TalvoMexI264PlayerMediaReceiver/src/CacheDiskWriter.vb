@@ -123,8 +123,7 @@ Friend Class CacheDiskWriter
         Else
             For i = 0 To item.DirtyParts.Length - 1
                 If item.DirtyParts(i) Then
-                    Dim io = item.CreateBufferedIO(i)
-                    _innerWriter.Write(io)
+                    _innerWriter.Write(item.CreateBufferedIO(i))
                 End If
             Next
         End If
@@ -149,7 +148,7 @@ Friend Class CacheDiskWriter
         If item.IsHot() Then
             Return Nothing
         End If
-        Dim bRet = _cache.Remove(New CacheKey(item.Files, item.PieceIndex))
+        _cache.Remove(New CacheKey(item.Files, item.PieceIndex))
         ' The item leaves the dictionary before its dirty blocks are written. Its buffer is handed
         ' back so the caller can reuse it.
         FlushCache(item)
@@ -191,7 +190,7 @@ Friend Class CacheDiskWriter
 
         ' The returned byte count is not checked, and all blocks are marked valid regardless.
         If readFromBase Then
-            Dim nReadBytes = _innerWriter.ReadChunk(itm.CreateBufferedIO())
+            _innerWriter.ReadChunk(itm.CreateBufferedIO())
         End If
 
         ' Without a base read every block starts invalid, so a later Read fetches only the blocks
@@ -318,12 +317,12 @@ Friend Class CacheDiskWriter
                                                       item.SetValid(0, item.ValidParts.Length, True)
                                                   Else
                                                       'read part
-                                                      Dim f As Integer = buf.Offset \ CacheItem.FULL_BLOCK_SIZE
+                                                      Dim firstBlock As Integer = buf.Offset \ CacheItem.FULL_BLOCK_SIZE
                                                       ' Only the missing blocks under this range are read.
                                                       ' For example, offset 20000 and count 30000 cover
                                                       ' blocks 1 through 3.
-                                                      Dim t As Integer = (buf.Offset + buf.Count - 1) \ CacheItem.FULL_BLOCK_SIZE
-                                                      For block As Integer = f To t
+                                                      Dim lastBlock As Integer = (buf.Offset + buf.Count - 1) \ CacheItem.FULL_BLOCK_SIZE
+                                                      For block As Integer = firstBlock To lastBlock
                                                           If item.ValidParts(block) = False Then
                                                               _innerWriter.ReadChunk(item.CreateBufferedIO(block))
                                                               item.ValidParts.SetRange(block, 1, True)
@@ -565,7 +564,7 @@ Friend Class CacheDiskWriter
 
             ' The bit count is rounded up. For example, start 16384 and length 20000 at the end of
             ' the data set bits 1 and 2.
-            bitField.SetRange(CInt(dataStart \ FULL_BLOCK_SIZE), _
+            bitField.SetRange(dataStart \ FULL_BLOCK_SIZE, _
                               CInt(Math.Ceiling(length / FULL_BLOCK_SIZE)), _
                               isValid)
 

@@ -1,5 +1,5 @@
 ' Stand-in for MonoTorrent (old 0.x API): bencoding, as far as the project's tracker client
-' (017/Client/UdtTrackerClient*.vb) and this engine's torrent files use it.
+' (MonoTorrent.Udt/Client/UdtTrackerClient*.vb) and this engine's torrent files use it.
 Imports System.Globalization
 Imports System.Text
 

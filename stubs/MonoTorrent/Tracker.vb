@@ -1,5 +1,5 @@
 ' Stand-in for MonoTorrent (old 0.x API): the tracker base class that the project's tracker client
-' (017/Client/UdtTrackerClient.vb) derives from, what it announces and what it answers.
+' (MonoTorrent.Udt/Client/UdtTrackerClient.vb) derives from, what it announces and what it answers.
 Imports MonoTorrent.Client.Encryption
 Imports MonoTorrent.Common
 

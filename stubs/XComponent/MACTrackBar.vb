@@ -1,6 +1,7 @@
 ' Stand-in for XComponent.SliderBar.MACTrackBar, a third-party Windows Forms slider that no
 ' registry serves. A small working horizontal slider with the members the project calls
-' (011/ConfigurationUI.Designer.vb, 012/MACTrackBarEx.vb): Value within Minimum..Maximum, the
+' (TalvoMex.I264Player.PlayerCore/ConfigurationUI.Designer.vb,
+' TalvoMex.I264Player.PlayerFrontEnd/MACTrackBarEx.vb): Value within Minimum..Maximum, the
 ' Scroll event when the user moves it, ValueChanged (which also drives data binding of Value),
 ' and the colours and sizes it is painted with.
 Imports System.ComponentModel

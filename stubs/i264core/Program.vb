@@ -1,8 +1,8 @@
 ' Stand-in for i264core.exe, the product's own mplayer build, which can't be had. The player core
-' (011/MplayerProcess.vb) starts it beside its assembly with mplayer's options and talks to it in
-' mplayer's slave mode. It runs Debian's mplayer with the same options and hands commands and
-' output through, translating only what Debian's build lacks, each answer taken from mplayer's
-' own output:
+' (TalvoMex.I264Player.PlayerCore/MplayerProcess.vb) starts it beside its assembly with mplayer's
+' options and talks to it in mplayer's slave mode. It runs Debian's mplayer with the same options
+' and hands commands and output through, translating only what Debian's build lacks, each answer
+' taken from mplayer's own output:
 ' - the options -threaded-fontconfig-update (dropped) and -cache 0 (-nocache), and the Windows
 '   video outputs the settings offer (-vo directx, directx:noaccel, direct3d) as X11's;
 ' - set_property pause (Debian answers NOT_IMPLEMENTED): mplayer is asked for its pause state and

@@ -136,8 +136,13 @@ Public Class VideoContainerWindow
     End Sub
 
     Friend Sub SetZOrder()
-        ' SetWindowPos is Windows API; elsewhere the z-order is left as it is.
-        If Not Me.Visible OrElse Not Utils.IsRunningOnWindows Then Return
+        If Not Me.Visible Then Return
+        ' SetWindowPos is Windows API. Elsewhere the video can't show through the owner's region,
+        ' so the video window is raised above the owner instead.
+        If Not Utils.IsRunningOnWindows Then
+            Me.BringToFront()
+            Return
+        End If
 
         ' A VB Static local keeps its value across calls. This guard stops re-entry while
         ' SetWindowPos is running.

@@ -86,6 +86,36 @@ Public Class Player
         Return OnUi(Function() If(container.Visible, Window.RectangleToClient(container.Bounds), Rectangle.Empty))
     End Function
 
+    Private Declare Function XOpenDisplay Lib "libX11" (ByVal name As IntPtr) As IntPtr
+    Private Declare Function XCloseDisplay Lib "libX11" (ByVal display As IntPtr) As Integer
+    Private Declare Function XDefaultRootWindow Lib "libX11" (ByVal display As IntPtr) As IntPtr
+    Private Declare Function XTranslateCoordinates Lib "libX11" (ByVal display As IntPtr, ByVal source As IntPtr, ByVal target As IntPtr, ByVal x As Integer, ByVal y As Integer, ByRef targetX As Integer, ByRef targetY As Integer, ByRef child As IntPtr) As Boolean
+
+    ''' <summary>
+    ''' Whether the video container is the window seen at its centre: the X server, on a
+    ''' connection of the test's own, names the uppermost window there, level by level from the root.
+    ''' </summary>
+    Public Function VideoIsSeen() As Boolean
+        Dim container = Window.PlayerCoreServices.ContainerWindow
+        Dim video = OnUi(Function() container.Handle)
+        Dim centre = OnUi(Function() New Point(container.ClientSize.Width \ 2, container.ClientSize.Height \ 2))
+        Dim display = XOpenDisplay(IntPtr.Zero)
+        Try
+            Dim root = XDefaultRootWindow(display)
+            Dim x, y As Integer
+            Dim child As IntPtr
+            XTranslateCoordinates(display, video, root, centre.X, centre.Y, x, y, child)
+            child = root
+            Do
+                XTranslateCoordinates(display, root, child, x, y, 0, 0, child)
+                If child = video Then Return True
+            Loop Until child = IntPtr.Zero
+            Return False
+        Finally
+            XCloseDisplay(display)
+        End Try
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If UiThread.IsAlive Then CallService("IApplicationWindow", "Close")
         UiThread.Join(60000)
@@ -168,7 +198,8 @@ Public Class PlayerTests
     End Sub
 
     ''' <summary>
-    ''' While video plays the window is cut away over it, but for the regions the GUI adds.
+    ''' While video plays the window is cut away over it, but for the regions the GUI adds, and the
+    ''' video stays in sight when the window is maximised and restored.
     ''' </summary>
     <Fact>
     Public Sub RegionOverTheVideoStaysInTheWindow()
@@ -187,6 +218,12 @@ Public Class PlayerTests
 
             Player.WaitFor(Function() inWindow(New Point(video.X + 30, video.Y + 30)), "the region to be in the window")
             Assert.False(inWindow(New Point(video.X + 70, video.Y + 30)))
+
+            For Each state In {"maximised", "restored"}
+                _player.CallService("IApplicationWindow", "ToggleMaximized")
+                Player.WaitFor(Function() CBool(_player.CallService("IApplicationWindow", "get_IsMaximized")) = (state = "maximised"), "the window to be " & state)
+                Player.WaitFor(AddressOf _player.VideoIsSeen, "the video to be seen with the window " & state)
+            Next
             _player.CallService("IPlayerCore", "Stop")
             Player.WaitFor(Function() _player.VideoArea().IsEmpty, "the video container to hide")
         Finally

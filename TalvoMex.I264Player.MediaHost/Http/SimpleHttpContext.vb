@@ -95,7 +95,7 @@ Namespace Http
             Dim line = _reader.ReadLine
             ' Only GET with HTTP/1.0 or 1.1 is accepted. The url group takes everything in
             ' between, so "GET /a b HTTP/1.1" gives "/a b".
-            Dim m = Regex.Match(line, "^GET (?<url>.+) HTTP/1\.(0|1)$", RegexOptions.ExplicitCapture Or RegexOptions.Singleline)
+            Dim m = Regex.Match(If(line, ""), "^GET (?<url>.+) HTTP/1\.(0|1)$", RegexOptions.ExplicitCapture Or RegexOptions.Singleline)
             If Not m.Success Then
                 Dispose()
                 Throw New InvalidOperationException("Invalid request")

@@ -133,6 +133,7 @@ Public Class HttpMediaHost
                     _curPos = _receiver.FileLength - _endPos
                     _endPos = MaxRight
                 End If
+                If _endPos > MaxRight Then _endPos = MaxRight
 
                 ' For an empty file MaxRight is -1, so every range ends here with 416.
                 If _curPos > MaxRight OrElse _curPos < 0 Then
@@ -289,8 +290,10 @@ Public Class HttpMediaHost
             ' After disposal the events may be closed or Nothing. The Try below absorbs a
             ' Dispose that lands between this check and Set.
             If disposedValue Then Exit Sub
+            Dim Receiver As IMediaDataReceiver = _receiver
+            If Receiver Is Nothing Then Exit Sub
             '_curPos is always less than or equal to the actual position.
-            If Interlocked.Read(_curPos) \ _receiver.BlockSize = e.BlockIndex Then
+            If Interlocked.Read(_curPos) \ Receiver.BlockSize = e.BlockIndex Then
                 Try
                     _blockArrivedEvent.Set()
                 Catch ex As Exception
@@ -572,10 +575,18 @@ Public Class HttpMediaHost
                 AddHandler Processor.FetcherBufferFull, AddressOf OnFetcherBufferFull
                 ' Added before Start, so a Disposed raised by the running worker always finds
                 ' it in the list.
+                Dim Added As Boolean = False
                 SyncLock _syncRoot
-                    _startedProcessors.Add(Processor)
+                    If _startedProcessors IsNot Nothing Then
+                        _startedProcessors.Add(Processor)
+                        Added = True
+                    End If
                 End SyncLock
-                Processor.Start()
+                If Added Then
+                    Processor.Start()
+                Else
+                    Processor.Dispose()
+                End If
 
             Catch ex As UnservableRequestException
                 Log.Warn("The request is unserviceable.", ex)

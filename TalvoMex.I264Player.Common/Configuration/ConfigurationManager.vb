@@ -212,7 +212,9 @@ Public Class ConfigurationManager
     Private Shared Sub ReloadConfiguration()
         LoggingUtils.Enter(Log, "ReloadConfiguration")
 
-        _provider.ReloadFromStorage(ConfigFileName)
+        SyncLock _provider
+            _provider.ReloadFromStorage(ConfigFileName)
+        End SyncLock
 
         LoggingUtils.Exit(Log, "ReloadConfiguration")
     End Sub

@@ -123,7 +123,9 @@ Public Class JsonConfigurationProvider
 
     Public Sub LoadDefaultConfigurations() Implements IConfigurationProvider.LoadDefaultConfigurations
         Log.InfoFormat("Loading default configurations...")
-        _cache.Clear()
+        SyncLock _cache
+            _cache.Clear()
+        End SyncLock
         Dim filePath As String = Path.Combine(Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location), "DefaultConfiguration.json")
         ReloadFromStorageImpl(filePath)
     End Sub

@@ -99,13 +99,9 @@ Namespace Diagnostics
 			' Plain concatenation, e.g. "Trace-Net" and "N/A" give "Trace-NetN/A".
 			Dim key = logName + instanceId
 			Dim result As ILogger = Nothing
-			If Logs.TryGetValue(key, result) Then
-				Return result
-			End If
-
 			SyncLock Logs
-				' Checked again under the lock so two threads never Add the same key, because Add
-				' throws on a duplicate.
+				' Checked under the lock, so no read runs during an Add and two threads never Add the
+				' same key, because Add throws on a duplicate.
 				If Logs.TryGetValue(key, result) Then
 					Return result
 				Else

@@ -34,7 +34,9 @@ Public NotInheritable Class Utils
 		' The event is never set, so the wait ends only by timeout, and executeOnlyOnce runs the
 		' callback once. A timeout of -1 waits forever, so the callback never runs; other negative
 		' values throw.
-		timeoutState.Handle = ThreadPool.RegisterWaitForSingleObject(_neverSignalEvent, AddressOf SetTimeoutCallback, timeoutState, millisecondsTimeout, True)
+		SyncLock timeoutState
+			timeoutState.Handle = ThreadPool.RegisterWaitForSingleObject(_neverSignalEvent, AddressOf SetTimeoutCallback, timeoutState, millisecondsTimeout, True)
+		End SyncLock
 		' Unregistering this handle before the timeout cancels the callback.
 		Return timeoutState.Handle
     End Function
@@ -45,7 +47,9 @@ Public NotInheritable Class Utils
 			_neverSignalEvent.Reset()
 		End If
 		Dim timeoutState As SetTimeoutState = TryCast(state, SetTimeoutState)
-		timeoutState.Handle.Unregister(Nothing)
+		SyncLock timeoutState
+			timeoutState.Handle.Unregister(Nothing)
+		End SyncLock
 		' Runs on a thread-pool thread, so UI work must be marshalled back to the UI thread.
 		timeoutState.Callback.Invoke(timeoutState.State)
     End Sub

@@ -10,6 +10,7 @@ Friend Class ADWrapper
     Private _adFullyPlayed As Boolean = False
     Private _adHost As IMediaHost
     Private _adLatestPosition As Double = 0
+    Private _monitorRunning As Boolean = False
     Private _adReceiver As IMediaDataReceiver
     Private WithEvents _playerCore As IPlayerCore
     Private ReadOnly _syncRoot As New Object()
@@ -94,9 +95,12 @@ Friend Class ADWrapper
 
         ' Monitor is started only when the clip has not been watched yet, so repeat plays do not
         ' add more watchers.
-        If Not _adFullyPlayed AndAlso _adLatestPosition = 0 Then
-            ThreadPool.QueueUserWorkItem(AddressOf Monitor)
-        End If
+        SyncLock _syncRoot
+            If Not _monitorRunning AndAlso Not _adFullyPlayed AndAlso _adLatestPosition = 0 Then
+                _monitorRunning = True
+                ThreadPool.QueueUserWorkItem(AddressOf Monitor)
+            End If
+        End SyncLock
     End Sub
 
     Private _disposedValue As Boolean = False
@@ -104,6 +108,13 @@ Friend Class ADWrapper
     Protected Overrides Sub Dispose(disposing As Boolean)
         If Not _disposedValue Then
             If disposing Then
+                SyncLock _syncRoot
+                    If _adComponentsInitializeCompleteEvent IsNot Nothing Then
+                        _adComponentsInitializeCompleteEvent.Close()
+                        _adComponentsInitializeCompleteEvent = Nothing
+                    End If
+                End SyncLock
+
                 ' Dispose other managed objects.
                 Log.Info("Disposing _adHost")
                 If _adHost IsNot Nothing Then
@@ -126,25 +137,30 @@ Friend Class ADWrapper
     Private Sub Initialize(state As Object)
         Dim autoEvent = TryCast(state, EventWaitHandle)
 
-        Services.ServiceHost.Run()
+        Try
+            Services.ServiceHost.Run()
 
-        _adReceiver = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IMediaDataReceiver, MediaReceiver.StreamMediaReceiver)()
-        Using invoker = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IRemoteInvoker, ADInitializer)()
-            invoker.Invoke(_adReceiver)
-        End Using
+            _adReceiver = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IMediaDataReceiver, MediaReceiver.StreamMediaReceiver)()
+            Using invoker = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IRemoteInvoker, ADInitializer)()
+                invoker.Invoke(_adReceiver)
+            End Using
 
 
-        ' The first and last blocks are read before the host is built. For example, a FileLength
-        ' of 10000 and a BlockSize of 4096 give 3 blocks, so blocks 0 and 2 are read.
-        Dim buffer As [Byte]() = New [Byte](_adReceiver.BlockSize - 1) {}
-        _adReceiver.ReadBlock(0, buffer, 0)
-        _adReceiver.ReadBlock(CInt(Math.Ceiling(CDbl(_adReceiver.FileLength) / _adReceiver.BlockSize) - 1), buffer, 0)
+            ' The first and last blocks are read before the host is built. For example, a FileLength
+            ' of 10000 and a BlockSize of 4096 give 3 blocks, so blocks 0 and 2 are read.
+            Dim buffer As [Byte]() = New [Byte](_adReceiver.BlockSize - 1) {}
+            _adReceiver.ReadBlock(0, buffer, 0)
+            _adReceiver.ReadBlock(CInt(Math.Ceiling(CDbl(_adReceiver.FileLength) / _adReceiver.BlockSize) - 1), buffer, 0)
 
-        _adHost = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IMediaHost, MediaHost.HttpMediaHost)()
-        _adHost.SetReceiver(_adReceiver)
-
-        ' This is signalled only after the host has its receiver, which Play relies on.
-        autoEvent.[Set]()
+            _adHost = Remoting.RemotePlayerComponentFactory.CreateComponent(Of IMediaHost, MediaHost.HttpMediaHost)()
+            _adHost.SetReceiver(_adReceiver)
+        Finally
+            ' This is signalled after the host has its receiver, or after setup has failed.
+            Try
+                autoEvent.[Set]()
+            Catch disposedEx As ObjectDisposedException
+            End Try
+        End Try
     End Sub
 
     Private Sub Monitor(state As Object)
@@ -167,6 +183,7 @@ Friend Class ADWrapper
             ' ends.
             If position < Me._adLatestPosition Then
                 Me._adFullyPlayed = True
+                _monitorRunning = False
                 RaiseEvent FullyPlayed(Me, EventArgs.Empty)
                 Exit While
             Else

@@ -114,6 +114,10 @@ Public Class BTEngineInfo
         If e.CloseReason = CloseReason.UserClosing Then
             e.Cancel = True
             Me.Hide()
+        ElseIf DataGridView1.Tag IsNot Nothing Then
+            Dim tmc = CType(DataGridView1.Tag, TorrentManager)
+            RemoveHandler tmc.PeerConnected, AddressOf RefreshDataGrid
+            RemoveHandler tmc.PeerDisconnected, AddressOf RefreshDataGrid
         End If
         Timer1.Enabled = False
     End Sub

@@ -58,6 +58,7 @@ Partial Public Class DefaultController
     Private WithEvents _trialModeTimer As TrialModeTimer
     Private _shouldStop As Boolean
     Private ReadOnly _openLock As New Object
+    Private ReadOnly _preloaderLock As New Object
 
     Private ReadOnly _downloadTasks As New List(Of DownloadTask)
 
@@ -182,9 +183,14 @@ Partial Public Class DefaultController
     Private Sub DisposeTransportComponents()
         LoggingUtils.Enter(Log, "DisposeTransportComponents")
 
-        ' Interlocked.Exchange takes each component out exactly once, so calls from Dispose, Open
-        ' and DoStop never dispose the same object twice.
-        Dim preloader As MediaDataReceiverPreloader = Interlocked.Exchange(_preloader, Nothing)
+        ' Interlocked.Exchange, or the preloader lock for the event-bound preloader, takes each
+        ' component out exactly once, so calls from Dispose, Open and DoStop never dispose the
+        ' same object twice.
+        Dim preloader As MediaDataReceiverPreloader
+        SyncLock _preloaderLock
+            preloader = _preloader
+            _preloader = Nothing
+        End SyncLock
         If preloader IsNot Nothing Then
             Log.Debug("Disposing MediaDataReceiverPreloader")
             preloader.Dispose()

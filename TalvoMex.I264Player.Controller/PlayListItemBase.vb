@@ -144,7 +144,12 @@ Friend MustInherit Class PlayListItemBase
 #Region " IEquatable "
 
     Private Overloads Function Equals(ByVal other As PlayListItemBase) As Boolean
-        Return Object.Equals(Me.Query("id"), other.Query("id"))
+        Dim id As String = Me.Query("id")
+        Dim otherId As String = other.Query("id")
+        If id.IsNullOrEmpty AndAlso otherId.IsNullOrEmpty Then
+            Return Me.Url.Equals(other.Url)
+        End If
+        Return Object.Equals(id, otherId)
     End Function
 
     ''' <summary>

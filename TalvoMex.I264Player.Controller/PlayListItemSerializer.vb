@@ -25,7 +25,7 @@ Friend NotInheritable Class PlayListItemSerializer
                Throw New ArgumentException("filePath is null or empty.", "filePath")
            End If
            If Not File.Exists(filePath) Then
-               Throw New ArgumentException("{0} doesn't exist. ", filePath)
+               Throw New ArgumentException(String.Format("{0} doesn't exist. ", filePath), "filePath")
            End If
 
            Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()

@@ -314,7 +314,7 @@ Friend Class CacheDiskWriter
                                                   If item.ValidParts.TrueCount = 0 Then
                                                       'read whole
                                                       _innerWriter.ReadChunk(item.CreateBufferedIO())
-                                                      item.SetValid(0, item.ValidParts.Length, True)
+                                                      item.ValidParts.SetRange(0, item.ValidParts.Length, True)
                                                   Else
                                                       'read part
                                                       Dim firstBlock As Integer = buf.Offset \ CacheItem.FULL_BLOCK_SIZE

@@ -147,11 +147,11 @@ Public Class StreamMediaReceiver
     End Sub
 
     Public Overridable Function ReadBlock(ByVal blockIndex As Integer, ByVal buffer() As Byte, ByVal offset As Integer) As Integer Implements IMediaDataReceiver.ReadBlock
-        ' blockIndex * BlockSize is Integer arithmetic, so block 32768 and above (offset 2^31)
-        ' overflows before Seek runs.
+        ' blockIndex is widened to Long before the multiplication, so block 32768 and above
+        ' (offset 2^31) seeks without overflow.
         SyncLock _stream 'all of the functions in the class lock around the stream variable 
             'set up file for block reading
-            _stream.Seek(blockIndex * BlockSize, SeekOrigin.Begin)
+            _stream.Seek(CLng(blockIndex) * BlockSize, SeekOrigin.Begin)
 
             Dim bytesRead As Integer
             Dim bytesReadThisTime As Integer

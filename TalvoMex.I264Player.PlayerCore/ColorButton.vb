@@ -32,6 +32,9 @@ Partial Public Class ColorButton : Inherits Button
     'Form User Defined Methods
     '*****************************************************************
     Private Sub UpdateColorImage()
+        If Me.Width <= 0 OrElse Me.Height <= 0 Then
+            Exit Sub
+        End If
         ' Dispose the old swatch before replacing it, since a new bitmap is built on every colour
         ' change and every layout pass.
         If (Me.Image IsNot Nothing) Then

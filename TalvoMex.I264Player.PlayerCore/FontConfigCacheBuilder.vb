@@ -199,7 +199,8 @@ Public Class FontConfigCacheBuilder
                 mpProcess.Start()
             Catch ex As Exception
                 Log.Error("Unable to start FontConfig cache creation process ", ex)
-                Throw
+                _buildEvent.Set()
+                Return
             End Try
 
             Log.Info("FontConfig cache creation process started")

@@ -9,7 +9,7 @@ Friend Class IdReceivedEventArgs
         MyBase.New(data)
         ' Drops three characters, then splits on "=". Example: "ID_LENGTH=90" gives Key "LENGTH"
         ' and Value "90". With no "=", Value is "true".
-        Dim components As String() = data.Substring(3).Split(New Char() {"="c})
+        Dim components As String() = data.Substring(3).Split(New Char() {"="c}, 2)
         _key = components(0)
         _value = If(components.Length > 1, components(1), "true")
     End Sub

@@ -49,9 +49,9 @@ Class DownloadManager
                     End Try
                 Catch ex As Exception
                     Me.Log.Error("CreateTaskAsync:" + ex.ToString())
-                    ' OnCompleted below still follows, so on failure the observer receives OnError
-                    ' and then OnCompleted.
+                    ' On failure the observer receives OnError only; OnCompleted below is skipped.
                     observer.OnError(ex)
+                    Return
                 End Try
                 ' Called on the pool thread, not on any captured context.
                 observer.OnCompleted()

@@ -162,6 +162,7 @@ Public Partial Class FlickerFreePanel
         ' behind it.
         Dim originalState As GraphicsState = graphics.Save()
         Dim rectBounds As Rectangle = GetGlobalBounds(controlToDraw)
+        Dim targetControl As Control = controlToDraw
         Dim pendingDraws As New Stack(Of Control)
         Dim pendingPainters As New Stack(Of IControlPainter)
         Do
@@ -184,12 +185,9 @@ Public Partial Class FlickerFreePanel
         Loop
 
         ' The panel's own background is drawn only if the walk reached a direct child of the panel
-        ' and that child still needs a background.
-        If controlToDraw.Parent Is Me AndAlso _
-           pendingPainters.Peek.NeedBackground(controlToDraw) Then
-
-            DrawBackground(graphics, rectBounds)
-        End If
+        ' and that child still needs a background. It is drawn under the same clip as that child.
+        Dim backgroundNeeded As Boolean = controlToDraw.Parent Is Me AndAlso _
+           pendingPainters.Peek.NeedBackground(controlToDraw)
 
         Do While (pendingDraws.Count > 0)
             Dim control As Control = pendingDraws.Pop
@@ -211,10 +209,21 @@ Public Partial Class FlickerFreePanel
                 graphics.SetClip(rectBounds, CombineMode.Union)
             End If
 
+            If backgroundNeeded Then
+                DrawBackground(graphics, globalBounds)
+                backgroundNeeded = False
+            End If
+
             Log.DebugFormat("DoRedrawControl: {0}", control.Name)
 
             pendingPainters.Pop.Paint(control, globalBounds.Location, graphics, globalBounds)
         Loop
+
+        If Me.RecursiveDrawNeeded Then
+            For Each child As Control In targetControl.Controls
+                DrawControl(child, graphics)
+            Next
+        End If
 
         graphics.Restore(originalState)
     End Sub
@@ -399,7 +408,8 @@ RESTART:
         End If
 
         Dim bounds As Rectangle = GetGlobalBounds(ctl)
-        ' The painter receives the clipped location, not the control's own origin.
+        Dim location As Point = bounds.Location
+        ' The painter receives the control's own origin; only the clip is limited to the panel.
         bounds.Intersect(Me.ClientRectangle)
 
         If bounds.Width <= 0 OrElse _
@@ -411,7 +421,7 @@ RESTART:
         End If
 
         g.SetClip(bounds)
-        PickPainter(ctl).Paint(ctl, bounds.Location, g, bounds)
+        PickPainter(ctl).Paint(ctl, location, g, bounds)
 
         ' Subclasses can turn this off to draw only direct children.
         If Me.RecursiveDrawNeeded Then
@@ -619,6 +629,7 @@ RESTART:
 
     Protected Overridable Sub HandleControlRemoved(ByVal control As Control)
         Dim visible As Boolean
+        _controlsNeedToRedraw.RemoveAll(Function(ctl) control.IsSelfOrAncestorOf(ctl))
         ' Gives a removed control back the visibility it had before the panel hid it.
         If _controlVisibleStore.TryGetValue(control, visible) Then
             control.Visible = visible

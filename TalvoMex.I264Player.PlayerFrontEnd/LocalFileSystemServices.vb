@@ -75,7 +75,8 @@ Public Class LocalFileSystemServices
 
     Public Function BrowseForSaveFile(ByVal filter As String, ByVal defaultFileName As String) As String Implements ILocalFileSystemServices.BrowseForSaveFile
         If Me._saveFileDialog Is Nothing Then
-            Me._saveFileDialog = New SaveFileDialog() With {.AddExtension = True, .OverwritePrompt = True, .ValidateNames = True, .AutoUpgradeEnabled = True}
+            Me._saveFileDialog = New SaveFileDialog() With {.AddExtension = True, .OverwritePrompt = True, .ValidateNames = True}
+            TrySetAutoUpgradeEnabled(Me._saveFileDialog)
         End If
         Me._saveFileDialog.Filter = filter
         If System.IO.Path.IsPathRooted(defaultFileName) Then

@@ -6,6 +6,7 @@ Imports TalvoMex.I264Player.Silverlight.InteropContracts.Silverlight
 Imports TalvoMex.I264Player.Silverlight.InteropContracts.Structures
 Imports System.Drawing.Text
 Imports System.Windows.Forms
+Imports Newtonsoft.Json
 
 ''' <summary>
 ''' Implements the interface's IPlayerCore on top of the engine obtained from the controller. It
@@ -103,7 +104,7 @@ Friend Class PlayerCoreServices
 
 		' BufferingTimeOut is not a video-present state, so its position is reported as 0.
 		If (IsVideoPresent) OrElse mplayer.State = PlayerState.BufferingTimeOut Then
-			Dim position As Double = If(IsVideoPresent, Me.Position, 0)
+			Dim position As Double = If(IsVideoPresent, mplayer.Position, 0)
 			Dim downloadSpeed As Integer = GetDownloadSpeed
 			Dim downloadCompleted As Boolean = Me.IsDownloadCompleted
 
@@ -405,11 +406,12 @@ Friend Class PlayerCoreServices
 	End Property
 
 	''' <summary>
-	''' Requires _playerCore to be set. BufferingTimeOut does not count as video present.
+	''' False once _playerCore is cleared. BufferingTimeOut does not count as video present.
 	''' </summary>
 	Private ReadOnly Property IsVideoPresent() As Boolean
 		Get
-			If _playerCore.State <> PlayerState.Playing AndAlso _playerCore.State <> PlayerState.Buffering AndAlso _playerCore.State <> PlayerState.Paused Then
+			Dim core As I264Player.Common.Interfaces.Components.IPlayerCore = _playerCore
+			If core Is Nothing OrElse (core.State <> PlayerState.Playing AndAlso core.State <> PlayerState.Buffering AndAlso core.State <> PlayerState.Paused) Then
 				Return False
 			End If
 
@@ -459,8 +461,8 @@ Friend Class PlayerCoreServices
 		End If
 
 		Dim items As String() = (From info As TrackInfo In list
-														Select String.Format("{{""TrackId"":{0},""Type"":{1},""Name"":""{2}"",""Language"":""{3}"",""LanguageDisplayName"":""{4}""}}",
-																								 info.TrackId, CInt(info.Type), info.Name, info.Language, info.LanguageDisplayName)).ToArray()
+														Select String.Format("{{""TrackId"":{0},""Type"":{1},""Name"":{2},""Language"":{3},""LanguageDisplayName"":{4}}}",
+																								 info.TrackId, CInt(info.Type), JsonConvert.ToString(info.Name), JsonConvert.ToString(info.Language), JsonConvert.ToString(info.LanguageDisplayName))).ToArray()
 
 		Return String.Format("[{0}]", String.Join(",", items))
 	End Function

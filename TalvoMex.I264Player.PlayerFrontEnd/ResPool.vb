@@ -22,9 +22,11 @@ Public NotInheritable Class ResPool
         If useMnemonic Then
             key = key Or &H100000
         End If
-        If _stringFormats.TryGetValue(key, ret) Then
-            Return ret
-        End If
+        SyncLock _stringFormats
+            If _stringFormats.TryGetValue(key, ret) Then
+                Return ret
+            End If
+        End SyncLock
         ret = New StringFormat()
         ret.FormatFlags = StringFormatFlags.LineLimit
         ' An alignment outside the nine named values keeps the StringFormat defaults of Near and
@@ -69,15 +71,15 @@ Public NotInheritable Class ResPool
     End Function
     Public Shared Function GetSolidBrush(color As Color) As Brush
         Dim ret As Brush = Nothing
-        If _solidBrushes.TryGetValue(color, ret) Then
-            Return ret
-        Else
-            ret = New SolidBrush(color)
-            SyncLock _solidBrushes
+        SyncLock _solidBrushes
+            If _solidBrushes.TryGetValue(color, ret) Then
+                Return ret
+            Else
+                ret = New SolidBrush(color)
                 _solidBrushes(color) = ret
-            End SyncLock
-            Return ret
-        End If
+                Return ret
+            End If
+        End SyncLock
     End Function
 
     Private Sub New()

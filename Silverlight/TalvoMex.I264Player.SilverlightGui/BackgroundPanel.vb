@@ -249,7 +249,7 @@ Public Class BackgroundPanel
 	''' is replaced the next time the matching image changes.
 	''' </summary>
 	Public Shared ReadOnly TopCenterBrushProperty As DependencyProperty = DependencyProperty.Register("TopCenterBrush", _
-	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnTopCenterBrushChanged))
+	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(Nothing, AddressOf OnTopCenterBrushChanged))
 
 	Private Shared Sub OnTopCenterBrushChanged(o As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim source = DirectCast(o, BackgroundPanel)
@@ -277,7 +277,7 @@ Public Class BackgroundPanel
 	#End Region
 	#Region "BottomCenterBrush"
 	Public Shared ReadOnly BottomCenterBrushProperty As DependencyProperty = DependencyProperty.Register("BottomCenterBrush", _
-	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnBottomCenterBrushChanged))
+	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(Nothing, AddressOf OnBottomCenterBrushChanged))
 
 	Private Shared Sub OnBottomCenterBrushChanged(o As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim source = DirectCast(o, BackgroundPanel)
@@ -302,7 +302,7 @@ Public Class BackgroundPanel
 	#End Region
 	#Region "MiddleLeftBrush"
 	Public Shared ReadOnly MiddleLeftBrushProperty As DependencyProperty = DependencyProperty.Register("MiddleLeftBrush", _
-	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnMiddleLeftBrushChanged))
+	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(Nothing, AddressOf OnMiddleLeftBrushChanged))
 
 	Private Shared Sub OnMiddleLeftBrushChanged(o As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim source = DirectCast(o, BackgroundPanel)
@@ -327,7 +327,7 @@ Public Class BackgroundPanel
 	#End Region
 	#Region "MiddleRightBrush"
 	Public Shared ReadOnly MiddleRightBrushProperty As DependencyProperty = DependencyProperty.Register("MiddleRightBrush", _
-	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnMiddleRightBrushChanged))
+	GetType(Brush), GetType(BackgroundPanel), New PropertyMetadata(Nothing, AddressOf OnMiddleRightBrushChanged))
 
 	Private Shared Sub OnMiddleRightBrushChanged(o As DependencyObject, e As DependencyPropertyChangedEventArgs)
 		Dim source = DirectCast(o, BackgroundPanel)

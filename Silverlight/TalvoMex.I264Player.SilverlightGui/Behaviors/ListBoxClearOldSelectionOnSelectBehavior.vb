@@ -24,8 +24,12 @@ Public Class ListBoxClearOldSelectionOnSelectBehavior
         ' The selection is copied first because setting IsSelected changes SelectedItems while the
         ' loop runs.
         For Each item In New List(Of Object)(listBox.SelectedItems.Cast(Of Object)())
-            DirectCast(listBox.ItemContainerGenerator.ContainerFromItem(item), ListBoxItem).IsSelected =
-              e.AddedItems.Contains(item)
+            Dim container = TryCast(listBox.ItemContainerGenerator.ContainerFromItem(item), ListBoxItem)
+            If container IsNot Nothing Then
+                container.IsSelected = e.AddedItems.Contains(item)
+            ElseIf Not e.AddedItems.Contains(item) Then
+                listBox.SelectedItems.Remove(item)
+            End If
         Next
     End Sub
 End Class

@@ -65,7 +65,12 @@ Public Class ListBoxScrollSelectedItemIntoViewBehavior
         If listBox.SelectedItem IsNot Nothing Then
             ' The offset assumes every row is as tall as the selected one. For example, a 24-pixel
             ' row at index 5 scrolls to 120.
-            _scrollViewer.ScrollToVerticalOffset(DirectCast(listBox.ItemContainerGenerator.ContainerFromItem(listBox.SelectedItem), FrameworkElement).ActualHeight * listBox.SelectedIndex)
+            Dim container = TryCast(listBox.ItemContainerGenerator.ContainerFromItem(listBox.SelectedItem), FrameworkElement)
+            If container Is Nothing Then
+                listBox.ScrollIntoView(listBox.SelectedItem)
+            Else
+                _scrollViewer.ScrollToVerticalOffset(container.ActualHeight * listBox.SelectedIndex)
+            End If
         End If
     End Sub
 End Class

@@ -24,7 +24,7 @@ Namespace Behaviors
         Private WithEvents _visibilityListener As New PropertyChangeNotifier()
 
 
-        Private _lastBounds As Rect
+        Private _lastBounds As Rect = Rect.Empty
         Private _isLoaded As Boolean
         Protected Overrides Sub OnAttached()
             MyBase.OnAttached()
@@ -47,7 +47,7 @@ Namespace Behaviors
 
             _opacityListener.SetNotificationProperty(Nothing, Nothing)
             _visibilityListener.SetNotificationProperty(Nothing, Nothing)
-            _lastBounds = New Rect()
+            _lastBounds = Rect.Empty
 
 
             MyBase.OnDetaching()

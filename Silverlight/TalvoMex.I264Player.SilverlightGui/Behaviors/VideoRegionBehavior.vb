@@ -184,13 +184,15 @@ Public Class VideoRegionBehavior
     Private Sub _visibilityListener_PropertyChanged(sender As Object, e As DependencyPropertyChangedEventArgs) Handles _visibilityListener.PropertyChanged
         ' Only changes made from outside reach this handler, because UpdateVisibility disables the
         ' listener while it writes. Collapsed unloads the region; any other value reloads it if
-        ' the element is loaded.
+        ' the element is loaded and the region is not already registered.
         If CType(e.NewValue, Visibility) = Visibility.Collapsed Then
             If _associatedObject IsNot Nothing Then
                 Me.OnAssociatedObjectUnloaded(AssociatedObject, EventArgs.Empty)
+                ' Keeps listening so that a later visible value can reload the region.
+                _visibilityListener.SetNotificationProperty(AssociatedObject, "Visibility")
             End If
         Else
-            If AssociatedObject.IsLoaded() Then
+            If _associatedObject Is Nothing AndAlso AssociatedObject.IsLoaded() Then
                 Me.OnAssociatedObjectLoaded(AssociatedObject, EventArgs.Empty)
             End If
         End If

@@ -182,8 +182,11 @@ Public Class ChangePropertyActionEx
         ' lands on the target. Detaching right after leaves the trigger free to attach again
         ' on the next firing.
         _trigger.Attach(_cachedTarget)
-        _trigger.Fire(parameter)
-        _trigger.Detach()
+        Try
+            _trigger.Fire(parameter)
+        Finally
+            _trigger.Detach()
+        End Try
     End Sub
 
     Protected Overrides Sub OnDetaching()

@@ -49,9 +49,21 @@ Public Class CompactModeState
     Public Sub New()
         ' Each instance turns the shared change into its own PropertyChanged for IsEnabled, so
         ' bindings on any instance update.
-        AddHandler IsEnabledInternalChanged, Sub()
-                                                 RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsEnabled"))
-                                             End Sub
+        Dim weakSelf As New WeakReference(Me)
+        Dim handler As IsEnabledInternalChangedEventHandler = Nothing
+        handler = Sub(sender As Object, e As EventArgs)
+                      Dim target = TryCast(weakSelf.Target, CompactModeState)
+                      If target Is Nothing Then
+                          RemoveHandler IsEnabledInternalChanged, handler
+                      Else
+                          target.RaiseIsEnabledChanged()
+                      End If
+                  End Sub
+        AddHandler IsEnabledInternalChanged, handler
+    End Sub
+
+    Private Sub RaiseIsEnabledChanged()
+        RaiseEvent PropertyChanged(Me, New PropertyChangedEventArgs("IsEnabled"))
     End Sub
 
     Private Shared Event IsEnabledInternalChanged(sender As Object, e As EventArgs)

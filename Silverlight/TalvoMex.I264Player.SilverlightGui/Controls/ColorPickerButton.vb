@@ -229,7 +229,7 @@ Public Class ColorPickerButton
         Dim target = FocusManager.GetFocusedElement
         ' Focus moving during a press inside the control is ignored. The matching button-up
         ' handler refocuses the control.
-        If Not _isMouseDown Then
+        If Not _isMouseDown AndAlso Not IsMyChild(TryCast(target, DependencyObject)) Then
             IsExpanded = False
         End If
     End Sub

@@ -56,7 +56,7 @@ Public Class FishEyeControl
         "ItemContainerStyle",
         GetType(Style),
         GetType(FishEyeControl),
-        New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnItemContainerStyleChanged))
+        New PropertyMetadata(Nothing, AddressOf OnItemContainerStyleChanged))
 
     Private Shared Sub OnItemContainerStyleChanged(o As DependencyObject, e As DependencyPropertyChangedEventArgs)
         Dim control As FishEyeControl = CType(o, FishEyeControl)

@@ -40,6 +40,8 @@ Public Class CustomizableSlider
     Private Sub _leftTrack_MouseLeftButtonDown(sender As Object, e As MouseButtonEventArgs) _
         Handles _leftTrack.MouseLeftButtonDown, _rightTrack.MouseLeftButtonDown
 
+        If Not IsMoveToPointEnabled Then Return
+
         Dim mousePos As Point = e.GetSafePosition(Me)
 
         Dim newValue As Double, zoom As Double

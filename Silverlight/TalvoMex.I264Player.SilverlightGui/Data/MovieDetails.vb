@@ -50,10 +50,10 @@ Public Class MovieDetails
                         _episodes.Add(New MovieEpisodeGroup(My.Resources.Strings.Data_MovieEpisodeDisplayName_PlayAll, individualEpisodeItems))
                         _episodes.AddRange(individualEpisodeItems.Select(Function(pair As KeyValuePair(Of String, String)) New MovieEpisodeGroup(pair.Key, pair.Value)))
 
-                    Case Else
+                    Case 1
 
-                        ' One id gives a single unnamed entry; an empty list throws here because
-                        ' Single needs exactly one element.
+                        ' One id gives a single unnamed entry; an empty list matches no case and
+                        ' leaves Episodes empty.
                         _episodes.Add(New MovieEpisodeGroup("", value.Single))
                 End Select
             End If

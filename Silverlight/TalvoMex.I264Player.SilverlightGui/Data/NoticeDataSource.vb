@@ -82,6 +82,7 @@ Public Class NoticeDataSource
     Private Sub _noticeDownloader_DownloadComplete(ByVal sender As Object, ByVal e As JsonObjectDownloadCompleteEventArgs(Of IEnumerable(Of Notice))) Handles _noticeDownloader.DownloadComplete
         If e.Exception IsNot Nothing Then
             Debug.Assert(False, e.Exception.ToString)
+            _noticeDownloader = Nothing
             Exit Sub
         End If
 

@@ -151,9 +151,12 @@ Public Class PagableDataSource(Of T)
     _isPageChanging.Value = True
 
     StopFiller()
+    IsLoadingDataFromServer = False
 
     If pageIndex = -1 Then
       CompletePageMove(pageIndex, Nothing)
+      _isPageChanging.Value = False
+      RaiseEvent PageChanged(Me, EventArgs.Empty)
       Return True
     End If
 

@@ -16,12 +16,12 @@ Public Class Debug
   End Sub
   Overloads Shared Sub Assert(condition As Boolean, message As String, detailMessage As String)
     If Not condition Then
-      Log.WarnFormat("Assertion failed: {0}, stack trace: {1}", detailMessage, New StackFrame)
+      Log.WarnFormat("Assertion failed: {0} {1}, stack trace: {2}", message, detailMessage, New StackFrame)
     End If
   End Sub
   Overloads Shared Sub Assert(condition As Boolean, message As String, detailMessageFormat As String, ParamArray args As Object())
     If Not Condition Then
-      Log.WarnFormat("Assertion failed: {0}, stack trace: {1}", String.Format(detailMessageFormat, args), New StackFrame)
+      Log.WarnFormat("Assertion failed: {0} {1}, stack trace: {2}", message, String.Format(detailMessageFormat, args), New StackFrame)
     End If
   End Sub
   Overloads Shared Sub WriteLine(value As Object)

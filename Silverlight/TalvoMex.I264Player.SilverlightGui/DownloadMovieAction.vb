@@ -60,11 +60,11 @@ Public Class DownloadMovieAction
 	Public Shared ReadOnly MovieItemProperty As DependencyProperty = DependencyProperty.Register("MovieItem", GetType(MovieItem), GetType(DownloadMovieAction), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnMovieItemChanged))
 
 	''' <summary>
-	''' Replaces every invalid path character, plus "/" and "\", with "_", so "Ep 1/2" becomes "Ep
+	''' Replaces every invalid path character, plus "/", "\", ":", "*" and "?", with "_", so "Ep 1/2" becomes "Ep
 	''' 1_2".
 	''' </summary>
 	Private Function SanitizeFileName(ByVal fileName As String) As String
-		Return Text.RegularExpressions.Regex.Replace(fileName, String.Format("[{0}]", Text.RegularExpressions.Regex.Escape(New String(IO.Path.GetInvalidPathChars) & "/\")), "_")
+		Return Text.RegularExpressions.Regex.Replace(fileName, String.Format("[{0}]", Text.RegularExpressions.Regex.Escape(New String(IO.Path.GetInvalidPathChars) & "/\:*?")), "_")
 	End Function
 
 	Private Sub DoDownloadMovie()

@@ -4,6 +4,8 @@ Partial Public Class FavoritePlayItems
     Inherits UserSpecificDataCollection(Of FavoritePlayItem)
 
     Private Shared ReadOnly _instance As New FavoritePlayItems
+    ' Items the user removed while their add request was still waiting for an Id.
+    Private ReadOnly _removedBeforeSent As New List(Of FavoritePlayItem)
 
     Public Overloads Sub Add(item As Data.MovieItem)
         If item Is Nothing Then
@@ -29,10 +31,15 @@ Partial Public Class FavoritePlayItems
             .Select(Of AddFavoriteServerResponse)(Function(s) Newtonsoft.Json.JsonConvert.DeserializeObject(Of AddFavoriteServerResponse)(s)) _
             .Subscribe(Sub(resp)
                            ' The Id stays -1 until this response arrives, so an item removed
-                           ' before then is not deleted on the server.
+                           ' before then is deleted on the server here.
                            item.Id = resp.Id
+                           If _removedBeforeSent.Remove(item) Then
+                               RemoveItemFromServerAsync(item)
+                               item.Id = -1
+                           End If
                        End Sub,
                        Sub(ex)
+                           _removedBeforeSent.Remove(item)
                            Debug.WriteLine("Unable to add favorite in server: {0}", ex)
                        End Sub)
     End Sub
@@ -79,11 +86,14 @@ Partial Public Class FavoritePlayItems
         Dim item As FavoritePlayItem = Me(index)
         MyBase.RemoveItem(index)
 
-        ' Only items with a server Id are deleted remotely. Resetting the Id to -1 means that
-        ' adding the same object again posts it anew.
+        ' Only items with a server Id are deleted remotely; one still waiting for its Id is deleted
+        ' when the Id arrives. Resetting the Id to -1 means that adding the same object again
+        ' posts it anew.
         If item.Id >= 0 Then
             RemoveItemFromServerAsync(item)
             item.Id = -1
+        Else
+            _removedBeforeSent.Add(item)
         End If
     End Sub
 

@@ -38,8 +38,8 @@ Namespace Interactivity.Data
 
 
         Protected Overrides Sub Invoke(ByVal o As Object)
-            ' With no selection nothing loads, even when Item is set.
-            If (Me.Target.SelectedIndex < 0) Then
+            ' With no Item and no selection nothing loads.
+            If (Me.Item Is Nothing AndAlso Me.Target.SelectedIndex < 0) Then
                 Return
             Else
                 ' Item wins over the selection. The selected entry is used only if it is a

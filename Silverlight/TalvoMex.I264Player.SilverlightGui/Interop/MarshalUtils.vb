@@ -57,6 +57,7 @@ Namespace Interop
                 Return Nothing
             ElseIf TypeOf (argValue) Is Double AndAlso parameterType.Equals(GetType(Double)) = False Then
                 ' Numeric types are normally cast to double in a ScriptableObject (argValue was a System.Double here). Handle this.
+                parameterType = If(Nullable.GetUnderlyingType(parameterType), parameterType)
                 If parameterType.IsEnum Then
                     ' The Double is converted to the enum's underlying type first, with banker's
                     ' rounding. For example, 2.0 gives member value 2 and 2.5 also gives 2. A

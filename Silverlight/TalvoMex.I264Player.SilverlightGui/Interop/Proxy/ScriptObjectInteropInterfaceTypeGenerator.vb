@@ -17,8 +17,8 @@ Public NotInheritable Class ScriptObjectInteropInterfaceTypeGenerator
     Private _typeCache As New Dictionary(Of Type, Type)
 
     ''' <summary>
-    ''' True when any method returns an exception type, or takes an interface, exception or
-    ''' JSON-marshalled parameter. Other return types are not checked, and with no match the result
+    ''' True when any method returns an exception type, or takes an interface, exception,
+    ''' JSON-marshalled or 64-bit integer parameter. Other return types are not checked, and with no match the result
     ''' is False.
     ''' </summary>
     Private Function IsGenerationNeeded(type As Type) As Boolean
@@ -32,6 +32,7 @@ Public NotInheritable Class ScriptObjectInteropInterfaceTypeGenerator
                 If p.ParameterType.IsInterface Then
                 ElseIf GetType(Exception).IsAssignableFrom(p.ParameterType) Then
                 ElseIf MarshalUtils.NeedJsonMarshalling(p.ParameterType) Then
+                ElseIf p.ParameterType.Equals(GetType(Long)) OrElse p.ParameterType.Equals(GetType(ULong)) Then
                 Else
                     Continue For
                 End If

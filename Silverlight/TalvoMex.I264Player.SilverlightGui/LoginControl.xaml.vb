@@ -9,7 +9,7 @@ Partial Public Class LoginControl
     ''' </summary>
     Public Shared ReadOnly CancelButtonLabelProperty As DependencyProperty = DependencyProperty.Register("CancelButtonLabel", GetType(String), GetType(LoginControl), New PropertyMetadata(My.Resources.LoginControlResources.Button_CancelLogin, AddressOf OnCancelButtonLabelChanged))
 
-    Public Shared ReadOnly MessageProperty As DependencyProperty = DependencyProperty.Register("Message", GetType(String), GetType(LoginControl), New PropertyMetadata(DependencyProperty.UnsetValue, AddressOf OnMessageChanged))
+    Public Shared ReadOnly MessageProperty As DependencyProperty = DependencyProperty.Register("Message", GetType(String), GetType(LoginControl), New PropertyMetadata(Nothing, AddressOf OnMessageChanged))
 #End Region
 
 #Region "Construction"

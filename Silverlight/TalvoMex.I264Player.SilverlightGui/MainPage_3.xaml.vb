@@ -7,7 +7,7 @@ Partial Public Class MainPage_3
     Public Shared ReadOnly AnnouncementContainerControlProperty As DependencyProperty =
        DependencyProperty.Register("AnnouncementContainerControl",
        GetType(AnnouncementContainerControl), GetType(MainPage_3), New PropertyMetadata(
-                                            DependencyProperty.UnsetValue,
+                                            Nothing,
                                             AddressOf OnAnnouncementContainerControlChanged))
 
     Private Shared Sub OnAnnouncementContainerControlChanged(ByVal o As DependencyObject,

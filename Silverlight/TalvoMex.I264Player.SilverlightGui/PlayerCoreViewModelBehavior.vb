@@ -76,9 +76,9 @@ Partial Public Class PlayerCoreViewModelBehavior
         ' The video area is hidden while the page is switched out. OnAfterSwitchIn unhides it.
         _playerCore.ForceHideVideoArea = True
 
-        ' Stopping and Buffering are stopped outright. Playing and Paused are only paused, which
+        ' Opening and Buffering are stopped outright. Playing and Paused are only paused, which
         ' keeps the position for when the page comes back.
-        If CurrentState = PlayerState.Stopping OrElse CurrentState = PlayerState.Buffering Then
+        If CurrentState = PlayerState.Opening OrElse CurrentState = PlayerState.Buffering Then
             StopPlaying()
         ElseIf CurrentState = PlayerState.Playing OrElse CurrentState = PlayerState.Paused Then
             _playerCore.Pause()
@@ -128,7 +128,9 @@ Partial Public Class PlayerCoreViewModelBehavior
 
         ' The event sink is detached first, so the core stops calling into this instance once it
         ' is detached.
-        _playerCore.SetEventSink(Nothing)
+        If _playerCore IsNot Nothing Then
+            _playerCore.SetEventSink(Nothing)
+        End If
         _playerCore = Nothing
         _playList = Nothing
 

@@ -21,6 +21,7 @@ Public MustInherit Class PlayerCoreViewModelCommandBase
         End Get
         Set(ByVal value As PlayerCoreViewModelBehavior)
             _viewModel = value
+            OnCanExecuteChanged()
         End Set
     End Property
 

@@ -18,7 +18,7 @@ Public Class RegisterInfoDataModel
             If Object.Equals(value, CType(context.ObjectInstance, RegisterInfoDataModel).Password) Then
                 Return ValidationResult.Success
             End If
-            Return New ValidationResult(My.Resources.RegisterInfoDataModelResources.ConfirmPasswordDoesntMatch)
+            Return New ValidationResult(My.Resources.RegisterInfoDataModelResources.ConfirmPasswordDoesntMatch, New String() {context.MemberName})
         End Function
     End Class
 
@@ -156,7 +156,7 @@ Public Class RegisterInfoDataModel
         Dim results As New List(Of ValidationResult)
         Dim context As New ValidationContext(Me, Nothing, Nothing)
 
-        If Not Validator.TryValidateObject(Me, context, results) Then
+        If Not Validator.TryValidateObject(Me, context, results, True) Then
             For Each item As ValidationResult In results.Where(Function(r) r IsNot ValidationResult.Success)
                 For Each memberName As String In item.MemberNames
                     If memberNamePredicate.Invoke(memberName) Then

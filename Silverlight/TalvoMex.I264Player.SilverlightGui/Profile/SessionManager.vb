@@ -229,7 +229,7 @@ Namespace Profile
             If e.Cancelled Then
                 Exit Sub
             End If
-            If e.Error Is Nothing Then
+            If e.Error Is Nothing AndAlso (_loginInProgress OrElse IsLoggedOn) Then
                 Token = e.Result
                 Debug.Assert(Not String.IsNullOrEmpty(_token), "Server returned nothing with no error code.")
                 StartTimer()

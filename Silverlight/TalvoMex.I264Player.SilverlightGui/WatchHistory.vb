@@ -12,6 +12,7 @@ End Class
 Public Class WatchHistory
     Inherits UserSpecificDataCollection(Of WatchHistoryItem)
     Private _archivedData As IEnumerable(Of WatchHistoryItem)
+    Private ReadOnly _sentItems As New List(Of WatchHistoryItem)
 
     Public ReadOnly Property CombinedData As IEnumerable(Of WatchHistoryItem)
         Get
@@ -36,7 +37,10 @@ Public Class WatchHistory
         If item Is Nothing Then Throw New ArgumentNullException("item", "item is nothing.")
         Debug.WriteLine("WatchHistory.Add: {0}", item)
         Dim wh As New WatchHistoryItem With {.Item = item, .WatchTime = DateTime.Now}
-        If SessionManager.Instance.IsLoggedOn AndAlso Not item.IsLocalFile Then Me.SendHistoryAsync(New WatchHistoryItem() {wh})
+        If SessionManager.Instance.IsLoggedOn AndAlso Not item.IsLocalFile Then
+            _sentItems.Add(wh)
+            Me.SendHistoryAsync(New WatchHistoryItem() {wh})
+        End If
         MyBase.Add(wh)
     End Sub
 
@@ -116,11 +120,13 @@ Public Class WatchHistory
 
                            Me.SinceId = maxBatchId
                            If SessionManager.Instance.IsLoggedOn AndAlso String.Equals(expectedUser, SessionManager.Instance.UserName) Then
-                               If Me.Count > 0 Then Me.SendHistoryAsync(Me)
+                               Dim unsentItems As List(Of WatchHistoryItem) = Me.Where(Function(i) Not _sentItems.Contains(i)).ToList
+                               If unsentItems.Count > 0 Then Me.SendHistoryAsync(unsentItems)
 
                                ' ok since we are using .Subscibe(Sub(), we are effectively calling it in the same synchronization context we were invoked from.
                                _archivedData = If(_archivedData, Enumerable.Empty(Of WatchHistoryItem)()).Concat(archivedDataLoadingCollection).Concat(Me).ToList
                                Me.ClearItemsInternal()
+                               _sentItems.Clear()
                            End If
                        End Sub)
     End Sub

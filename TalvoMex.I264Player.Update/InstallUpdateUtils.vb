@@ -98,16 +98,20 @@ Public NotInheritable Class InstallUpdateUtils
 
         ' New files are installed only when this folder and every subfolder succeeded; otherwise
         ' they are discarded so nothing here is half-updated.
+        Dim allInstalled As Boolean = True
         For Each newFile As String In Directory.GetFiles(targetPath, "*.new")
             If succeeded Then
                 Dim targetName As String = Path.ChangeExtension(newFile, Nothing)
-                LockedAwareInstallFile(newFile, targetName)
+                If Not LockedAwareInstallFile(newFile, targetName) Then
+                    Log.WriteLine("Unable to install {0}", targetName)
+                    allInstalled = False
+                End If
             Else
                 TryDelete(newFile)
             End If
         Next
 
-        Return succeeded
+        Return succeeded And allInstalled
     End Function
 
     ''' <summary>If the file exists, installs it, even if it is "locked" in the filesystem.</summary>

@@ -90,7 +90,11 @@ Public Class UpdateDownloader
     End Sub
 
     Private Shared Sub Unpack(state As Object)
-        Unpack()
+        SyncLock _syncRoot
+            If _receiver IsNot Nothing AndAlso _receiver.PercentCompleted = 1 Then
+                Unpack()
+            End If
+        End SyncLock
     End Sub
 
     Private Shared Sub Unpack()

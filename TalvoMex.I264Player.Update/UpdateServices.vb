@@ -110,14 +110,15 @@ Public NotInheritable Class UpdateServices
             Dim extension As String = Path.GetExtension(updateFile).ToLowerInvariant
             Select Case extension
                 Case ".exe"
+                    If proc IsNot Nothing Then Exit For
                     File.Delete(updateFile + UpdateServices.SIGNATURE_EXTENSION)
 
                     proc = New Process()
                     With proc.StartInfo
                         Utils.FillManagedProcessStartInfo(Assembly.GetEntryAssembly.Location, proc.StartInfo)
 
-                        .EnvironmentVariables("POSTINSTALLEXECUTE") = .FileName
-                        .EnvironmentVariables("POSTINSTALLEXECUTEPARAM") = String.Format("{0} {1}", .Arguments, GetCommandLineParameter)
+                        Environment.SetEnvironmentVariable("POSTINSTALLEXECUTE", .FileName)
+                        Environment.SetEnvironmentVariable("POSTINSTALLEXECUTEPARAM", String.Format("{0} {1}", .Arguments, GetCommandLineParameter))
 
                         .FileName = updateFile
                         .Arguments = String.Format("/VERYSILENT /DIR=""{0}"" /SUPPRESSMSGBOXES", targetDir)

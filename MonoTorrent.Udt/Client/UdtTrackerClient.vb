@@ -209,28 +209,32 @@ Namespace Client
             ElseIf state.Response.ContainsKey("files") = False Then
                 failed = True
             Else
-                Dim dict = DirectCast(state.Response("files"), BEncodedDictionary)
-                ' When the reply lists several torrents, each one overwrites the counts, so the
-                ' last torrent wins.
-                For Each torrentInfoPair As KeyValuePair(Of BEncodedString, BEncodedValue) In dict
-                    Dim torrentInfo = DirectCast(torrentInfoPair.Value, BEncodedDictionary)
-                    ' Each dictionary key in 'torrentInfo' is statistical information
-                    ' about the torrent. For the moment Monotorrent only looks at
-                    ' Complete, downloaded, incomplete
-                    For Each keypair As KeyValuePair(Of BEncodedString, BEncodedValue) In torrentInfo
+                Try
+                    Dim dict = DirectCast(state.Response("files"), BEncodedDictionary)
+                    ' When the reply lists several torrents, each one overwrites the counts, so the
+                    ' last torrent wins.
+                    For Each torrentInfoPair As KeyValuePair(Of BEncodedString, BEncodedValue) In dict
+                        Dim torrentInfo = DirectCast(torrentInfoPair.Value, BEncodedDictionary)
+                        ' Each dictionary key in 'torrentInfo' is statistical information
+                        ' about the torrent. For the moment Monotorrent only looks at
+                        ' Complete, downloaded, incomplete
+                        For Each keypair As KeyValuePair(Of BEncodedString, BEncodedValue) In torrentInfo
 
-                        Select Case keypair.Key.ToString()
-                            Case "complete"
-                                ' CInt throws on values outside Int32 range, and nothing here
-                                ' catches it.
-                                Complete = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
-                            Case "downloaded"
-                                Downloaded = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
-                            Case "incomplete"
-                                Incomplete = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
-                        End Select
+                            Select Case keypair.Key.ToString()
+                                Case "complete"
+                                    ' CInt throws on values outside Int32 range, which marks the
+                                    ' scrape as failed.
+                                    Complete = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
+                                Case "downloaded"
+                                    Downloaded = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
+                                Case "incomplete"
+                                    Incomplete = CInt(DirectCast(keypair.Value, BEncodedNumber).Number)
+                            End Select
+                        Next
                     Next
-                Next
+                Catch ex As Exception
+                    failed = True
+                End Try
             End If
 
             ' Raise the complete event.

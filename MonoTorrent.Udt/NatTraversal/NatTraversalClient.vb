@@ -97,20 +97,25 @@ Namespace NatTraversal
 
             SyncLock _syncRoot
                 Dim client = New Sockets.TcpClient()
-                client.NoDelay = True
-                client.Connect(serverEndPoint)
+                Try
+                    client.NoDelay = True
+                    client.Connect(serverEndPoint)
 
-                Dim stream = client.GetStream()
-                ' Only 4 address bytes fit the registration field, so the local address is treated
-                ' as IPv4.
-                stream.Write(CType(client.Client.LocalEndPoint, IPEndPoint).Address.GetAddressBytes(), 0, 4)
-                ' BitConverter uses machine byte order. On little-endian hosts port 6881 (0x1AE1)
-                ' is sent as E1 1A, which makes 6 registration bytes in total.
-                stream.Write(BitConverter.GetBytes(CType(UdtSocketManager.LocalPort, UShort)), 0, 2)
+                    Dim stream = client.GetStream()
+                    ' Only 4 address bytes fit the registration field, so the local address is treated
+                    ' as IPv4.
+                    stream.Write(CType(client.Client.LocalEndPoint, IPEndPoint).Address.GetAddressBytes(), 0, 4)
+                    ' BitConverter uses machine byte order. On little-endian hosts port 6881 (0x1AE1)
+                    ' is sent as E1 1A, which makes 6 registration bytes in total.
+                    stream.Write(BitConverter.GetBytes(CType(UdtSocketManager.LocalPort, UShort)), 0, 2)
 
-                ' Reading is armed before _keepaliveClient is published. Both happen under the
-                ' lock, so KeepAlive never sees a half-initialised client.
-                BeginReadMessage(stream)
+                    ' Reading is armed before _keepaliveClient is published. Both happen under the
+                    ' lock, so KeepAlive never sees a half-initialised client.
+                    BeginReadMessage(stream)
+                Catch
+                    client.Close()
+                    Throw
+                End Try
 
                 _keepaliveClient = client
             End SyncLock
@@ -192,9 +197,10 @@ Namespace NatTraversal
 
             ' Create new socket for each request to keep code clean.
             ' Extra code complexity and performance boost is not tangible here, so we'll stick to the first approach 
-            Dim dgramSocket As UDTSocket = Me.CreateDgramSocket()
+            Dim dgramSocket As UDTSocket = Nothing
 
             Try
+                dgramSocket = Me.CreateDgramSocket()
                 dgramSocket.Connect(_serverEP)
                 NatTraversalMessage.Send(dgramSocket, Messages.Acknowledge, message.EndPoint)
 
@@ -216,7 +222,9 @@ Namespace NatTraversal
             Catch ex As Exception
 
             Finally
-                dgramSocket.Close()
+                If dgramSocket IsNot Nothing Then
+                    dgramSocket.Close()
+                End If
             End Try
         End Sub
 
@@ -275,7 +283,9 @@ Namespace NatTraversal
             Catch ex As TimeoutException
             Catch ex As Exception
             Finally
-                dgramSocket.Close()
+                If dgramSocket IsNot Nothing Then
+                    dgramSocket.Close()
+                End If
             End Try
 
             Return Nothing
@@ -318,6 +328,10 @@ Namespace NatTraversal
                         If ar.IsCompleted Then
                             activeConnections.Remove(ar)
                             result = connectDelegate.EndInvoke(ar)
+
+                            If isIncomingRequest AndAlso result IsNot Nothing Then
+                                potentialConnections.Add(result)
+                            End If
                         End If
 
                         If processor IsNot Nothing AndAlso result Is Nothing Then

@@ -39,6 +39,17 @@ Public Class HttpMediaHostTests
             Assert.Equal(HttpStatusCode.PartialContent, response.StatusCode)
             Assert.Equal(data.Skip(65530).Take(16).ToArray(), body.ToArray())
         End Using
+
+        ' A range that ends past the file is served up to its last byte.
+        request = CType(WebRequest.Create(_host.Url), HttpWebRequest)
+        request.Proxy = Nothing
+        request.Timeout = 10000
+        request.AddRange(199990L, 300000L)
+        Using response = CType(request.GetResponse(), HttpWebResponse), body As New MemoryStream()
+            response.GetResponseStream().CopyTo(body)
+            Assert.Equal("bytes 199990-199999/200000", response.Headers("Content-Range"))
+            Assert.Equal(data.Skip(199990).ToArray(), body.ToArray())
+        End Using
     End Sub
 
     <Fact>

@@ -69,7 +69,7 @@ Public Class WindowContext
 End Class
 
 ''' <summary>
-''' A 20 s clip with two audio tracks, made by ffmpeg.
+''' A 20 s clip with two audio tracks, the second titled a=b "c", made by ffmpeg.
 ''' </summary>
 Public Class TwoTrackClip
     Implements IDisposable
@@ -81,7 +81,7 @@ Public Class TwoTrackClip
         Directory.CreateDirectory(Folder)
         Dim clip = Path.Combine(Folder, "two tracks.mkv")
         Using ffmpeg = Process.Start(New ProcessStartInfo("ffmpeg", "-v error -y -f lavfi -i testsrc=size=160x120:rate=25:duration=20 -f lavfi -i sine=f=440:d=20 " &
-                                                          "-f lavfi -i sine=f=880:d=20 -map 0 -map 1 -map 2 -c:v mpeg4 -c:a mp2 """ & clip & """") With {.UseShellExecute = False})
+                                                          "-f lavfi -i sine=f=880:d=20 -map 0 -map 1 -map 2 -c:v mpeg4 -c:a mp2 -metadata:s:a:1 ""title=a=b \""c\"""" """ & clip & """") With {.UseShellExecute = False})
             ffmpeg.WaitForExit(60000)
         End Using
         Url = "i264-local:///" & clip
@@ -189,6 +189,8 @@ Public Class PlayerControlsTests
         Assert.True(reported.Last() > reported.First(), "The reported position does not advance")
         Player.WaitFor(Function() _player.OnUi(Function() sink.AudioTracks) IsNot Nothing, "the track info")
         Assert.Equal(2, _player.OnUi(Function() sink.AudioTracks).Split({"""TrackId"""}, StringSplitOptions.None).Length - 1)
+        ' The title's "=" and quotes reach the GUI whole, in valid JSON.
+        Assert.Equal("a=b ""c""", Newtonsoft.Json.Linq.JArray.Parse(_player.OnUi(Function() sink.AudioTracks))(1)("Name").ToString())
 
         CallCore("Pause")
         Player.WaitFor(Function() State() = PlayerState.Paused, "paused")

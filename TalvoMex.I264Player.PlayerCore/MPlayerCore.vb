@@ -218,7 +218,7 @@ Public Partial Class MPlayerCore
     ''' Throws if VIDEO_ASPECT hasn't been reported yet.
     ''' </summary>
     Private Function GetDisplayAspectRatioInternal() As Double
-        Return Double.Parse(_mplayerProcess.IdEntries("VIDEO_ASPECT"))
+        Return Double.Parse(_mplayerProcess.IdEntries("VIDEO_ASPECT"), Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Public ReadOnly Property DisplayAspectRatio As Double _
@@ -470,7 +470,7 @@ Public Partial Class MPlayerCore
             If _totalDuration <= 0 Then
                 Dim result As String = Nothing
                 If _mplayerProcess.IdEntries.TryGetValue("LENGTH", result) Then
-                    Double.TryParse(result, _totalDuration)
+                    Double.TryParse(result, Globalization.NumberStyles.Float Or Globalization.NumberStyles.AllowThousands, Globalization.CultureInfo.InvariantCulture, _totalDuration)
                 End If
 
                 If _totalDuration <= 0 Then
@@ -505,7 +505,8 @@ Public Partial Class MPlayerCore
             If Not EnsureVideoOriginalSizeValues() Then
                 Return Size.Empty
             End If
-            Dim dar As Double = GetDisplayAspectRatioInternal()
+            ' After Stop the cached size stays, but no process is left to report the aspect.
+            Dim dar As Double = If(_mplayerProcess Is Nothing, 0, GetDisplayAspectRatioInternal())
             If dar <= 0 Then
                 Return New Size(_videoOrgWidth, _videoOrgHeight)
             Else
@@ -773,7 +774,7 @@ Public Partial Class MPlayerCore
     End Sub
 
     Private Sub AnsHandler_Volume(e As AnswerReceivedEventArgs)
-        _config.Volume = CInt(Math.Round(Double.Parse(e.Value)))
+        _config.Volume = CInt(Math.Round(Double.Parse(e.Value, Globalization.CultureInfo.InvariantCulture)))
     End Sub
 
 #End Region
@@ -1031,10 +1032,9 @@ Public Partial Class MPlayerCore
 
         Dim seekTarget = _seekTarget
 
-        ' With no pending target, GetValueOrDefault gives 0, so the comparison only matches
-        ' when the last seek was to 0. The target is read once here; DoSeek reads it again
-        ' under the lock.
-        If _lastSeek <> seekTarget.GetValueOrDefault() Then
+        ' A report with no pending target (a loop restart, say) starts no seek. The target is
+        ' read once here; DoSeek reads it again under the lock.
+        If seekTarget.HasValue AndAlso _lastSeek <> seekTarget.Value Then
             'There is another seek task
             SyncLock _seekLock
                 DoSeek()
@@ -1144,7 +1144,7 @@ Public Partial Class MPlayerCore
         Dim minCacheFillBytes As Integer = _
             CInt(secondsToBePlayed*_byteRate*0.8)
 
-        Return cacheFill*_config.CacheSize*1024 < minCacheFillBytes
+        Return cacheFill/100*_config.CacheSize*1024 < minCacheFillBytes
     End Function
 
     ''' <summary>
@@ -1168,7 +1168,7 @@ Public Partial Class MPlayerCore
 
             LoggingUtils.VerboseFormat(Log, "STATUSLINE: {0}", match.Value)
 
-            _currentPos = Double.Parse(match.Groups("pos").Value)
+            _currentPos = Double.Parse(match.Groups("pos").Value, Globalization.CultureInfo.InvariantCulture)
 
             Dim cacheFill As Integer
 
@@ -1208,7 +1208,7 @@ Public Partial Class MPlayerCore
 #Region "QueryProperty"
 
     Private Function QueryDoubleProperty(name As String) As Double
-        Return Double.Parse(QueryProperty(name))
+        Return Double.Parse(QueryProperty(name), Globalization.CultureInfo.InvariantCulture)
     End Function
 
     Private Function QueryIntegerProperty(name As String) As Integer
@@ -1257,7 +1257,7 @@ Public Partial Class MPlayerCore
     End Sub
 
     Private Sub SendCommand(commandFormat As String, arg As Object)
-        SendCommand(String.Format(commandFormat, arg))
+        SendCommand(String.Format(Globalization.CultureInfo.InvariantCulture, commandFormat, arg))
     End Sub
 
     Private Sub SendQueryCacheCommand(state As Object)
@@ -1276,7 +1276,7 @@ Public Partial Class MPlayerCore
     Private Sub SetForceStyles()
         ' Backslashes are doubled because the value is sent inside a quoted slave command
         ' string.
-        Dim command As String = String.Format("pausing_keep_force set_property ass_force_styles ""{0},ScaleX={1}""",
+        Dim command As String = String.Format(Globalization.CultureInfo.InvariantCulture, "pausing_keep_force set_property ass_force_styles ""{0},ScaleX={1}""",
                                               PlayerCoreUtils.MakeAssForceStyles(_config.SubtitleSettings,
                                                                                  CalculateSubtitleMarginV()) _
                                                                    .Replace("\", "\\"), GetSubtitleARCompensationScaleX())

@@ -443,7 +443,7 @@ Friend Class MplayerProcess
 			' The new engine starts at the old position only if a handler sets Processed.
 			' Otherwise the unstarted instance is disposed.
 			If hotSwapArgs.Processed Then
-				newMplayer.StartMPlayer(_ownerWindow, currentFileName, Double.Parse(currentPosition), "")
+				newMplayer.StartMPlayer(_ownerWindow, currentFileName, Double.Parse(currentPosition, Globalization.CultureInfo.InvariantCulture), "")
 			Else
 				newMplayer.Dispose()
 			End If
@@ -710,7 +710,7 @@ Friend Class MplayerProcess
 
 		' bluring or sharpening init
 		If config.BlurOrSharpeningStrength <> 0.0 Then
-			arguments.AppendFormat("-vf-add smartblur=2.5:{0}:0 ", config.BlurOrSharpeningStrength)
+			arguments.AppendFormat(Globalization.CultureInfo.InvariantCulture, "-vf-add smartblur=2.5:{0}:0 ", config.BlurOrSharpeningStrength)
 		End If
 
 		' common init
@@ -732,7 +732,7 @@ Friend Class MplayerProcess
 		' start position init
 		If startPosition <> 0.0 Then
 			' -ss is only passed for a non-zero start position.
-			arguments.AppendFormat(" -ss {0}", startPosition)
+			arguments.AppendFormat(Globalization.CultureInfo.InvariantCulture, " -ss {0}", startPosition)
 		End If
 
 		' subtitle init
@@ -750,6 +750,7 @@ Friend Class MplayerProcess
 		If subtitles.EnableLibass = False Then
 			' libass is disabled
 			arguments.AppendFormat(
+				Globalization.CultureInfo.InvariantCulture,
 				" -noass -subfont-text-scale {0} -subfont-outline {1} -subfont-blur {2}",
 				subtitles.Size,
 				subtitles.BorderThickness,
@@ -759,6 +760,7 @@ Friend Class MplayerProcess
 			' libass is enabled
 			Dim assStyles As String = PlayerCoreUtils.MakeAssForceStyles(subtitles)
 			arguments.AppendFormat(
+				Globalization.CultureInfo.InvariantCulture,
 				" -ass -ass-force-style ""{0}"" -ass-font-scale {1}",
 				assStyles,
 				subtitles.Size / PlayerCoreUtils.ASS_FONT_SCALE_COEFFICIENT,

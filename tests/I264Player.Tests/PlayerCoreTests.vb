@@ -133,9 +133,11 @@ Public Class PlayerCoreTests
         Assert.True(colours.Count > 8, "The container shows " & colours.Count & " colours")
 
         Dim engineId = CType(Engine().Process, Process).Id
+        Assert.Equal(New Size(160, 120), _core.VideoSize)
         _core.Stop()
         Assert.Equal(PlayerState.Stopped, _core.State)
         Assert.True(Ended(engineId))
+        Assert.Equal(New Size(160, 120), _core.VideoSize)
     End Sub
 
     <Fact>
@@ -174,19 +176,26 @@ Public Class PlayerCoreTests
         _core.Volume = 100
     End Sub
 
+    ''' <summary>
+    ''' Rotated on a thread whose culture writes decimals with a comma, as the engine does not.
+    ''' </summary>
     <Fact>
     Public Sub RotatingRestartsTheEngineAtTheSamePosition()
         OpenClip()
         WaitFor(Function() _core.Position > 3, "three seconds played")
         Dim oldEngineId = CType(Engine().Process, Process).Id
+        Dim culture = Thread.CurrentThread.CurrentCulture
         Try
+            Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
             _core.RotateFlipMode = RotateFlipMode.RotateClockwise90
+            Thread.CurrentThread.CurrentCulture = culture
             WaitFor(Function() _core.State = PlayerState.Playing AndAlso Engine().Process IsNot Nothing AndAlso CType(Engine().Process, Process).Id <> oldEngineId, "the new engine")
             Assert.True(Ended(oldEngineId))
             Assert.Contains("rotate=1", CType(Engine().Process, Process).StartInfo.Arguments)
             WaitFor(Function() _core.Position > 3, "the position")
             Assert.InRange(_core.Position, 3.0, 7.0)
         Finally
+            Thread.CurrentThread.CurrentCulture = culture
             ConfigurationManager.GetConfiguration(Of PlayerCore.MPlayerConfiguration)().RotateFlipMode = RotateFlipMode.Normal
         End Try
     End Sub

@@ -22,17 +22,17 @@ Namespace Client
 		Private _threadLock As New Object
 		Private _processThread As Thread
 
-		Private Sub CheckOverflow()
+		Private Shared Sub CheckOverflow(ByVal requestQueue As Queue(Of UdtTrackerRequestState))
 
 			' The unlocked count check is only an early exit. Past 1000 queued requests, the whole
 			' queue is emptied under the lock and each request fails with
 			' RequestQueueOverflowedException.
-			If _requestQueue.Count <= REQUEST_QUEUE_LIMIT Then Return
+			If requestQueue.Count <= REQUEST_QUEUE_LIMIT Then Return
 
-			SyncLock _requestQueue
+			SyncLock requestQueue
 
-				While _requestQueue.Count > 0
-					_requestQueue.Dequeue.DoCallbackWithException(New RequestQueueOverflowedException)
+				While requestQueue.Count > 0
+					requestQueue.Dequeue.DoCallbackWithException(New RequestQueueOverflowedException)
 				End While
 
 			End SyncLock
@@ -137,9 +137,9 @@ Namespace Client
 
 				While True
 
-					connectionRetries += 1
+					connectionRetries = 0
 
-					CheckOverflow()
+					CheckOverflow(requestQueue)
 
 					stateBatch.Clear()
 
@@ -189,6 +189,7 @@ Namespace Client
 
 									If connection IsNot Nothing Then connection.Dispose()
 									connection = Nothing
+									connectionRetries += 1
 
 									' Once connectionRetries exceeds 3, every pending request, in
 									' the batch and in the queue, gets the connection error and
@@ -216,7 +217,7 @@ Namespace Client
 
 						Using ms = New MemoryStream(500 * stateBatch.Count)
 
-							Using sw = New StreamWriter(ms, System.Text.Encoding.UTF8)
+							Using sw = New StreamWriter(ms, New System.Text.UTF8Encoding(False))
 
 								' Each state is dequeued and requeued, so the batch keeps its send
 								' order.

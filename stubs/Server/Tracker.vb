@@ -1,6 +1,6 @@
 ' Part of the content server's stand-in (see Program.vb): the BitTorrent tracker that the player's
 ' UdtTrackerClient (017) asks over TCP. Each request comes as a 4-byte length (machine byte order),
-' a flag byte (1 = scrape) and UTF-8 key=value lines (the first of a batch starts with a BOM); each
+' a flag byte (1 = scrape) and UTF-8 key=value lines; each
 ' is answered, in request order on the same connection, with one bencoded dictionary. Per info hash
 ' it keeps the peers that announced (the connection's address, the announced port, the bytes they
 ' lack) and lists each the others, compact.
@@ -79,7 +79,7 @@ Public Class Tracker
                 Dim address = DirectCast(client.Client.RemoteEndPoint, IPEndPoint).Address
                 Do
                     Dim frame = ReadFully(stream, BitConverter.ToInt32(ReadFully(stream, 4), 0))
-                    Dim values = Encoding.UTF8.GetString(frame, 1, frame.Length - 1).TrimStart(ChrW(&HFEFF)).
+                    Dim values = Encoding.UTF8.GetString(frame, 1, frame.Length - 1).
                         Split({vbCr, vbLf}, StringSplitOptions.RemoveEmptyEntries).
                         Select(Function(line) line.Split({"="c}, 2)).
                         ToDictionary(Function(pair) pair(0), Function(pair) pair(1), StringComparer.OrdinalIgnoreCase)

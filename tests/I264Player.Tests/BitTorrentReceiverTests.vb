@@ -4,6 +4,7 @@ Imports System.Threading
 Imports MonoTorrent.BEncoding
 Imports MonoTorrent.Client
 Imports MonoTorrent.Client.PieceWriters
+Imports MonoTorrent.Client.Tracker
 Imports MonoTorrent.Common
 Imports TalvoMex.I264Player.Common.Interfaces.Components
 Imports TalvoMex.I264Player.MediaReceiver
@@ -33,7 +34,8 @@ Public Class BitTorrentReceiverTests
 
     ''' <summary>
     ''' Answers each request frame of UdtTrackerClient (a 4-byte length, then the frame) with a
-    ''' bencoded dictionary whose compact "peers" names 127.0.0.1:peerPort.
+    ''' bencoded dictionary whose compact "peers" names 127.0.0.1:peerPort, while the frame's
+    ''' key=value lines name the info hash.
     ''' </summary>
     Private Shared Function StartTracker(peerPort As Integer, clients As List(Of TcpClient)) As TcpListener
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
@@ -45,7 +47,8 @@ Public Class BitTorrentReceiverTests
                     clients.Add(accepted)
                     Using client = accepted, stream = client.GetStream()
                         Do
-                            ReadFully(stream, BitConverter.ToInt32(ReadFully(stream, 4), 0))
+                            Dim frame = ReadFully(stream, BitConverter.ToInt32(ReadFully(stream, 4), 0))
+                            If Not Text.Encoding.UTF8.GetString(frame, 1, frame.Length - 1).Split(ChrW(10)).Any(Function(line) line.StartsWith("info_hash=", StringComparison.Ordinal)) Then Exit Do
                             Dim answer As New BEncodedDictionary()
                             answer("interval") = New BEncodedNumber(1800)
                             answer("peers") = New BEncodedString(New Byte() {127, 0, 0, 1, CByte(peerPort >> 8), CByte(peerPort And 255)})
@@ -126,6 +129,28 @@ Public Class BitTorrentReceiverTests
         End Using
         File.Delete(cacheFile)
         Directory.Delete(folder, True)
+    End Sub
+
+    ''' <summary>
+    ''' A tracker that can't be reached fails the announce after the tracker client's three
+    ''' retries, five seconds apart.
+    ''' </summary>
+    <Fact>
+    Public Sub AnAnnounceToATrackerThatIsDownFails()
+        Dim closed As New TcpListener(IPAddress.Loopback, 0)
+        closed.Start()
+        Dim port = DirectCast(closed.LocalEndpoint, IPEndPoint).Port
+        closed.Stop()
+        Dim client As New MonoTorrent.Udt.Client.UdtTrackerClient(New Uri("udt://127.0.0.1:" & port & "/announce"))
+        Dim response As AnnounceResponseEventArgs = Nothing
+        Dim completed As New ManualResetEvent(False)
+        AddHandler client.AnnounceComplete, Sub(s, e)
+                                                response = e
+                                                completed.Set()
+                                            End Sub
+        client.Announce(New AnnounceParameters With {.Infohash = New Byte(19) {}, .PeerId = "down", .Port = 1}, Nothing)
+        Assert.True(completed.WaitOne(WAIT))
+        Assert.False(response.Successful)
     End Sub
 
 End Class

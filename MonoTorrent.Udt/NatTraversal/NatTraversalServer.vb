@@ -250,6 +250,13 @@ Namespace NatTraversal
                         Next
                     End SyncLock
                 Next
+
+                ' Lists left empty are dropped, so requesters that are gone leave no entry behind.
+                SyncLock _pendingConnectionRequests
+                    For Each pair In _pendingConnectionRequests.Where(Function(p) p.Value.Count = 0).ToList()
+                        _pendingConnectionRequests.Remove(pair.Key)
+                    Next
+                End SyncLock
             Finally
                 Monitor.[Exit](_garbageCollectLock)
             End Try
@@ -524,21 +531,20 @@ Namespace NatTraversal
             End If
 
             ' Pending requests are keyed by the requester's endpoint as the server sees it; the
-            ' Acknowledge message later names that endpoint to find them.
-            If Not Me._pendingConnectionRequests.ContainsKey(requestEndPoint) Then
-                SyncLock _pendingConnectionRequests
-                    If Not Me._pendingConnectionRequests.ContainsKey(requestEndPoint) Then
-                        Me._pendingConnectionRequests.Add(requestEndPoint, New LinkedList(Of ConnectionRequest))
-                    End If
-                End SyncLock
-            End If
-
-            Dim pendingRequests As LinkedList(Of ConnectionRequest) = Me._pendingConnectionRequests(requestEndPoint)
+            ' Acknowledge message later names that endpoint to find them. The list is found and
+            ' added to under the map's lock, so the sweep can't drop it in between.
+            Dim pendingRequests As LinkedList(Of ConnectionRequest)
             Dim connectionRequest As LinkedListNode(Of ConnectionRequest)
-            SyncLock pendingRequests
-                ' The requester's socket is kept open in the request so ConnectionAccepted can be
-                ' sent on it when the target acknowledges.
-                connectionRequest = pendingRequests.AddLast(New ConnectionRequest(message.EndPoint, clientSocket, destInfo))
+            SyncLock _pendingConnectionRequests
+                If Not Me._pendingConnectionRequests.ContainsKey(requestEndPoint) Then
+                    Me._pendingConnectionRequests.Add(requestEndPoint, New LinkedList(Of ConnectionRequest))
+                End If
+                pendingRequests = Me._pendingConnectionRequests(requestEndPoint)
+                SyncLock pendingRequests
+                    ' The requester's socket is kept open in the request so ConnectionAccepted can be
+                    ' sent on it when the target acknowledges.
+                    connectionRequest = pendingRequests.AddLast(New ConnectionRequest(message.EndPoint, clientSocket, destInfo))
+                End SyncLock
             End SyncLock
 
             Dim onRequestFailure = Sub(ex As Exception)

@@ -31,8 +31,8 @@ namespace UDT.EventNotification
         List<AsyncRequest> _requests = new List<AsyncRequest>();
 
         /// <summary>
-        /// Fails all pending requests with ObjectDisposedException and detaches the events by
-        /// passing invalid handles.
+        /// Fails all pending requests with ObjectDisposedException, once each, as their waits are
+        /// unregistered, and detaches the events by passing invalid handles.
         /// </summary>
         public void UnassociateSocket()
         {
@@ -45,6 +45,10 @@ namespace UDT.EventNotification
                 }
                 foreach (var req in _requests)
                 {
+                    // A wait that fired already has claimed the request and reports it itself.
+                    var handles = (List<RegisteredWaitHandle>)req.State;
+                    if (!req.InterlockedCompareSetState(null, handles)) continue;
+                    foreach (var registeredWaitHandle in handles) registeredWaitHandle.Unregister(null);
                     req.InvokeCallbackAsync(AsyncNotificationType.Error,
                         new ObjectDisposedException(typeof(UDTSocket).Name));
                 }
@@ -144,6 +148,11 @@ namespace UDT.EventNotification
                     return;
                 }
                 _requests.Remove(req);
+            }
+            if (isTimeout)
+            {
+                req.InvokeCallbackAsync(AsyncNotificationType.Error, new TimeoutException());
+                return;
             }
             // Callback declined: register again, which first re-checks the events.
             if (!req.InvokeCallbackSync(asyncNotificationType, null))

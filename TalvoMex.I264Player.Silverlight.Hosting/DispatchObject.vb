@@ -461,10 +461,11 @@ Public NotInheritable Class DispatchObject
     End Sub
 
     ''' <summary>
-    ''' Drops the implementer and releases the reference held by the managed side.
+    ''' Drops the implementer and releases the reference held by the managed side, once.
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub ManagedSideDispose()
+        If Me._implementer Is Nothing Then Return
         'this implementer should drop the only remaining reference.
         Me._implementer = Nothing
         ' This releases the reference taken in the constructor. If script holds none, the

@@ -28,7 +28,7 @@ Friend NotInheritable Class PlayListItemSerializer
                Throw New ArgumentException(String.Format("{0} doesn't exist. ", filePath), "filePath")
            End If
 
-           Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+           Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter() With {.Binder = New SavedItemBinder()}
            Dim item As IControllerPlayListItem
            Using s As Stream = File.OpenRead(filePath)
                Dim lenBuf(3) As Byte
@@ -165,4 +165,30 @@ Friend NotInheritable Class PlayListItemSerializer
                End Using
            End Using
        End Sub
+
+       ''' <summary>
+       ''' Lets the formatter make only the types a saved item holds: this program's own, and the
+       ''' framework's that they keep (a Type, the URL's query and its comparers), so the file can
+       ''' name no other type to be made.
+       ''' </summary>
+       Private NotInheritable Class SavedItemBinder
+           Inherits Runtime.Serialization.SerializationBinder
+
+           Private Shared ReadOnly FrameworkTypes As Type() = {GetType(Object), GetType(Specialized.NameValueCollection), GetType(ArrayList),
+               GetType(CaseInsensitiveHashCodeProvider), GetType(CaseInsensitiveComparer), GetType(Globalization.CompareInfo),
+               GetType(Object).Assembly.GetType("System.UnitySerializationHolder"), GetType(Object).Assembly.GetType("System.OrdinalComparer"),
+               GetType(Object).Assembly.GetType("System.CultureAwareComparer")}
+
+           Public Overrides Function BindToType(ByVal assemblyName As String, ByVal typeName As String) As Type
+               Dim name As String = New Reflection.AssemblyName(assemblyName).Name
+               If name.StartsWith("I264Player.") OrElse name.StartsWith("TalvoMex.") Then
+                   Return Nothing
+               End If
+               Dim type As Type = Array.Find(FrameworkTypes, Function(t) t IsNot Nothing AndAlso t.FullName = typeName AndAlso t.Assembly.GetName().Name = name)
+               If type Is Nothing Then
+                   Throw New Runtime.Serialization.SerializationException(String.Format("A saved item holds no {0}.", typeName))
+               End If
+               Return type
+           End Function
+       End Class
    End Class

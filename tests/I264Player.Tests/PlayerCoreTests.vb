@@ -188,7 +188,6 @@ Public Class PlayerCoreTests
         Try
             Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
             _core.RotateFlipMode = RotateFlipMode.RotateClockwise90
-            Thread.CurrentThread.CurrentCulture = culture
             WaitFor(Function() _core.State = PlayerState.Playing AndAlso Engine().Process IsNot Nothing AndAlso CType(Engine().Process, Process).Id <> oldEngineId, "the new engine")
             Assert.True(Ended(oldEngineId))
             Assert.Contains("rotate=1", CType(Engine().Process, Process).StartInfo.Arguments)

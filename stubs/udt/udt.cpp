@@ -18,9 +18,11 @@
 
 static int sock_family(int af) { return af == 23 ? AF_INET6 : af; }  // Windows AF_INET6 is 23
 
-// Mono here raises no ProcessExit, so UDT.dll's cleanup may never come; libudt's threads would then
-// outlive its static objects at exit. This exit handler, registered after libudt's (the shim is
-// initialised after it), stops them first.
+// Mono unloads the native libraries it loaded when it exits, while libudt's threads may still run:
+// UDT.dll's cleanup may never come, and a socket made after it (the process listener starts again
+// when its socket fails) keeps its threads. So the shim is linked with -z nodelete, which keeps it
+// and libudt loaded until the process ends. This exit handler, registered after libudt's (the shim
+// is initialised after it), stops UDT before libudt's static objects go, if UDT.dll's cleanup did not.
 static std::atomic<int> started(0);
 static void cleanup_at_exit() { while (started-- > 0) UDT::cleanup(); }
 __attribute__((constructor)) static void register_cleanup() { atexit(cleanup_at_exit); }

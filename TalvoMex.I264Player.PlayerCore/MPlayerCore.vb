@@ -1200,8 +1200,9 @@ Public Partial Class MPlayerCore
                 'Restore pause
                 SendCommand("pausing_keep_force set_property pause yes")
             End If
-        Catch ex As InvalidOperationException When _mplayerProcess IsNot sender
-            ' Stop closed the engine while its line was handled: the line is dropped.
+        Catch ex As Exception When (TypeOf ex Is InvalidOperationException OrElse TypeOf ex Is NullReferenceException) AndAlso
+                                   _mplayerProcess IsNot sender
+            ' Stop closed the engine, or cleared it, while its line was handled: the line is dropped.
         End Try
     End Sub
 
